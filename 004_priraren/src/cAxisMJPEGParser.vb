@@ -405,6 +405,7 @@ Public Class cAxisMJPEGParser2
 
     'NOTE: the idea here is to harvest samples and ignore the header.
 
+    If startflag Then startflag = False : readoffset = 0 : FastZeroMemory(readbuffer, 0, readsize)
     If readoffset + datasize > MAXSIZE Then
       parseerror = True
       Exit Sub

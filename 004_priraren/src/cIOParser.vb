@@ -152,10 +152,10 @@ Public MustInherit Class cIOParser
                 If clientcontext < 0 Then
                     checkhandle.WaitOne()
                     If maininputcount > 0 Or maincounter > 0 Then
-                        checktimer.Change(mainperiod, Timeout.Infinite)
+                        checktimer.Change(mainperiod, System.Threading.Timeout.Infinite)
                         ' Pushed back after every completed round. It only fires if no round
                         ' completes within STANDARDRECONNECTINTERVAL, and then restarts polling.
-                        reconnecttimer.Change(STANDARDRECONNECTINTERVAL, Timeout.Infinite)
+                        reconnecttimer.Change(STANDARDRECONNECTINTERVAL, System.Threading.Timeout.Infinite)
                     End If
                     checkhandle.Set()
                 End If
@@ -174,8 +174,8 @@ Public MustInherit Class cIOParser
     Private Sub reconnectcallback(state As Object)
         checkhandle.WaitOne()
         If maininputcount > 0 Or maincounter > 0 Then
-            checktimer.Change(mainperiod, Timeout.Infinite)
-            reconnecttimer.Change(STANDARDRECONNECTINTERVAL, Timeout.Infinite)
+            checktimer.Change(mainperiod, System.Threading.Timeout.Infinite)
+            reconnecttimer.Change(STANDARDRECONNECTINTERVAL, System.Threading.Timeout.Infinite)
         End If
         checkhandle.Set()
     End Sub
@@ -190,14 +190,14 @@ Public MustInherit Class cIOParser
         mustrun = maininputcount > 0 Or maincounter > 0
         If mustrun = True Then
             If mainrunning = False Then
-                checktimer.Change(mainperiod, Timeout.Infinite)
-                reconnecttimer.Change(STANDARDRECONNECTINTERVAL, Timeout.Infinite)
+                checktimer.Change(mainperiod, System.Threading.Timeout.Infinite)
+                reconnecttimer.Change(STANDARDRECONNECTINTERVAL, System.Threading.Timeout.Infinite)
                 mainrunning = True
             End If
         Else
             If mainrunning = True Then
-                checktimer.Change(Timeout.Infinite, Timeout.Infinite)
-                reconnecttimer.Change(Timeout.Infinite, Timeout.Infinite)
+                checktimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+                reconnecttimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
                 mainrunning = False
             End If
         End If

@@ -103,7 +103,7 @@ Public Class cIQeyeMotionParserCore4
                 Case 1
                     bytecount = datasize - pos
                     For tempint = 0 To bytecount - 1
-                        tempchar = Chr$(data(pos))
+                        tempchar = Chr(data(pos))
                         readoffset = readoffset + 1
                         pos = pos + 1
                         ' readoffset also counts the carriage return, so a 12-character text

@@ -99,6 +99,7 @@ Public Class cMotionParser
                 ' An empty row array has UBound -1, so no core is created.
                 For tempint = 0 To UBound(motionwindowrows)
                     windowid = motionwindowrows(tempint).windowid
+                    If windowid < 1 OrElse windowid > MAXCOREPARSERS Then Continue For
 
                     tempaxis = New cAxisMotionParserCore(address, username, password, timeout, usessl, deviceid, deviceport)
                     tempaxis.ProvideMetaData(metadatacode, metadatacallback)

@@ -325,6 +325,7 @@ Public Class cONVIFEventParser
             ' Reference parameters returned by CreatePullPointSubscription are handed to
             ' cHeaderAssertion for calls to the subscription endpoint.
             policy.Assertions.Add(New cHeaderAssertion(any))
+            protocol.SetPolicy(policy)
         End If
         If username <> "" And password <> "" Then
             authenticateprotocol(policy, protocol, username, password, baseauthtype)

@@ -48,8 +48,8 @@ Partial Public Class cSanyoAudioParser
     Private packetheader(PACKETHEADERSIZE - 1) As Byte
     Private packetreadheader As Boolean
     ''' <summary>
-    ''' Set by the first packet header. Every later packet must report the same size or parseerror
-    ''' is set. startflag does not reset it.
+    ''' Set by the first packet header of a connection. Every later packet must report the same
+    ''' size or parseerror is set.
     ''' </summary>
     Private packetdatasize As Integer
 
@@ -152,6 +152,7 @@ Partial Public Class cSanyoAudioParser
 
                 '/* initialize reading variables */
                 readoffset = 0
+                packetdatasize = 0
             End If
 
 

@@ -368,8 +368,8 @@ Public Class cSanyoIOParser
             '/* check if any face detected */
             Dim facedetected As Boolean = False
             For index As Integer = 0 To 8 * 4 - 1 Step 4
-                ' Face data is eight UInt32 values at bytes 80-111.
-                Dim facevalue As UInt32 = BitConverter.ToUInt32(data, 32 + FOOTERSIZE + index)
+                ' Face data is eight UInt32 values after the motion block, when that is polled.
+                Dim facevalue As UInt32 = BitConverter.ToUInt32(data, If(pollincludemotion, MOTIONSIZE, 0) + FOOTERSIZE + index)
                 If facevalue > 0 Then
                     facedetected = True
                     Exit For
@@ -378,25 +378,25 @@ Public Class cSanyoIOParser
 
 
             '/* add eventsink */
-            substring = AJoin(0, metadataforeigncodes(1), cConvert.ToString(31), IIf(facedetected, "1", "0"))
+            substring = AJoin(0, metadataforeigncodes(UBound(metadataforeigncodes)), cConvert.ToString(31), IIf(facedetected, "1", "0"))
             newitems.Add(substring)
         End If
 
 
         '/* process analytics */
         If pollincludeanalytics Then
-            ' Analytics flags are bytes 112 and 113.
-            Dim digitalmotiondetected As Byte = data(48 + 48 + 16)
-            Dim missingobjectdetected As Byte = data(48 + 48 + 16 + 1)
+            ' Analytics flags are the last two bytes.
+            Dim digitalmotiondetected As Byte = data(pollingsize - ANALYTICSSIZE)
+            Dim missingobjectdetected As Byte = data(pollingsize - ANALYTICSSIZE + 1)
 
 
             '/* add eventsink */
-            substring = AJoin(0, metadataforeigncodes(1), cConvert.ToString(21), IIf(digitalmotiondetected > 0, "1", "0"))
+            substring = AJoin(0, metadataforeigncodes(UBound(metadataforeigncodes)), cConvert.ToString(21), IIf(digitalmotiondetected > 0, "1", "0"))
             newitems.Add(substring)
 
 
             '/* add eventsink */
-            substring = AJoin(0, metadataforeigncodes(1), cConvert.ToString(20), IIf(missingobjectdetected > 0, "1", "0"))
+            substring = AJoin(0, metadataforeigncodes(UBound(metadataforeigncodes)), cConvert.ToString(20), IIf(missingobjectdetected > 0, "1", "0"))
             newitems.Add(substring)
         End If
 

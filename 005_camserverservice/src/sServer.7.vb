@@ -455,8 +455,8 @@ Partial Public Class sServer
 
                 Case cDeviceType.Brands.Sanyo
                     hasmotiondetection = devicetype.motiondetection > 0
-                    hasanalytics = (devicetype.analytics And (cDeviceType.Analytics.crowded Or cDeviceType.Analytics.exclusion)) > 0
-                    hasvideoanalytics = (devicetype.analytics And (cDeviceType.Analytics.camera Or cDeviceType.Analytics.faceprotect Or cDeviceType.Analytics.areadetection)) > 0
+                    hasanalytics = (devicetype.analytics And (AnalyticFlags.crowded Or AnalyticFlags.exclusion)) > 0
+                    hasvideoanalytics = (devicetype.analytics And (AnalyticFlags.camera Or AnalyticFlags.faceprotect Or AnalyticFlags.areadetection)) > 0
 
                     If hasmotiondetection Then metadatacodes.Add("M")
                     If hasanalytics Or hasvideoanalytics Then metadatacodes.Add("A")

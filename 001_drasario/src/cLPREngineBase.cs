@@ -1,0 +1,185 @@
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+
+namespace drasario
+{
+	/// <summary>
+	/// The program's side of the licence-plate recognition engine: the devices whose frames go to
+	/// it, its run-time parameters, and its configuration and system data, kept in two files of the
+	/// data folder. Recognition itself belongs to the engine, which overrides recognize; this class
+	/// recognizes nothing.
+	/// </summary>
+	public class cLPREngineBase
+	{
+		private const string CONFIGURATIONFILE = "lprconfiguration.dat";
+		private const string SYSTEMFILE = "lprsystem.dat";
+		private readonly object datalock = new object();
+		private readonly Dictionary<short, int> devices = new Dictionary<short, int>();
+		private string datafolder;
+		protected sLPRConfig configuration;
+		protected int threshold;
+		protected int badchars;
+		protected int grammarfilter;
+
+		public cLPREngineBase(string datafolder)
+		{
+			this.datafolder = datafolder;
+			this.MetaDataContext = -1;
+			this.configuration = this.ReadConfigurationData();
+		}
+
+		/// <summary>
+		/// The client context that receives the recognition metadata; -1 when no client does.
+		/// </summary>
+		public short MetaDataContext { get; set; }
+
+		/// <summary>
+		/// A repeat above 0 adds the device (or changes its repeat count); 0 removes it.
+		/// </summary>
+		public virtual void SetDevice(short deviceid, int repeat)
+		{
+			lock (this.devices)
+			{
+				if (repeat > 0)
+				{
+					this.devices[deviceid] = repeat;
+				}
+				else
+				{
+					this.devices.Remove(deviceid);
+				}
+			}
+		}
+
+		public virtual void SetParams(int threshold, int badchars, int grammarfilter)
+		{
+			this.threshold = threshold;
+			this.badchars = badchars;
+			this.grammarfilter = grammarfilter;
+		}
+
+		/// <summary>
+		/// Frames of devices that are not added are dropped.
+		/// </summary>
+		public void PassBitmap(short deviceid, byte[] bitmap)
+		{
+			int repeat;
+			lock (this.devices)
+			{
+				if (!this.devices.TryGetValue(deviceid, out repeat))
+				{
+					return;
+				}
+			}
+			this.recognize(deviceid, bitmap, repeat);
+		}
+
+		protected virtual void recognize(short deviceid, byte[] bitmap, int repeat)
+		{
+		}
+
+		/// <summary>
+		/// Restarts with the saved configuration.
+		/// </summary>
+		public virtual void Reattach()
+		{
+			this.configuration = this.ReadConfigurationData();
+		}
+
+		/// <summary>
+		/// All fields are 0 while nothing has been saved.
+		/// </summary>
+		public sLPRConfig ReadConfigurationData()
+		{
+			sLPRConfig conf = new sLPRConfig();
+			string[] lines;
+			lock (this.datalock)
+			{
+				try
+				{
+					lines = File.ReadAllLines(Path.Combine(this.datafolder, CONFIGURATIONFILE));
+				}
+				catch (IOException)
+				{
+					return conf;
+				}
+			}
+			foreach (string line in lines)
+			{
+				string[] pair = line.Split('=');
+				int value;
+				if (pair.Length != 2 || !int.TryParse(pair[1], out value))
+				{
+					continue;
+				}
+				switch (pair[0])
+				{
+					case "license": conf.license = value; break;
+					case "badchars": conf.badchars = value; break;
+					case "selections": conf.selections = value; break;
+					case "squareplates": conf.squareplates = value; break;
+					case "blackbackground": conf.blackbackground = value; break;
+				}
+			}
+			return conf;
+		}
+
+		/// <summary>
+		/// The licence field is the engine's own: the stored one is kept, whatever conf holds.
+		/// </summary>
+		public bool SaveConfigurationData(sLPRConfig conf)
+		{
+			lock (this.datalock)
+			{
+				conf.license = this.ReadConfigurationData().license;
+				string text = "license=" + conf.license + "\nbadchars=" + conf.badchars + "\nselections=" + conf.selections + "\nsquareplates=" + conf.squareplates + "\nblackbackground=" + conf.blackbackground + "\n";
+				return this.write(CONFIGURATIONFILE, text);
+			}
+		}
+
+		/// <summary>
+		/// Empty while nothing has been saved.
+		/// </summary>
+		public string ReadSystemData()
+		{
+			lock (this.datalock)
+			{
+				try
+				{
+					return File.ReadAllText(Path.Combine(this.datafolder, SYSTEMFILE), Encoding.UTF8);
+				}
+				catch (IOException)
+				{
+					return "";
+				}
+			}
+		}
+
+		public bool SaveSystemData(string data)
+		{
+			lock (this.datalock)
+			{
+				return this.write(SYSTEMFILE, data ?? "");
+			}
+		}
+
+		private bool write(string name, string text)
+		{
+			try
+			{
+				Directory.CreateDirectory(this.datafolder);
+				File.WriteAllText(Path.Combine(this.datafolder, name), text, new UTF8Encoding(false));
+				return true;
+			}
+			catch (IOException)
+			{
+				return false;
+			}
+			catch (System.UnauthorizedAccessException)
+			{
+				return false;
+			}
+		}
+	}
+}

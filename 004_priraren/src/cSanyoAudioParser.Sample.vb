@@ -1,0 +1,10 @@
+Imports atscommon
+
+Partial Public Class cSanyoAudioParser
+
+    ''' <summary>One packet: size payload bytes at 28.</summary>
+    Private Sub createsample(ByVal size As Integer)
+        audiosample = newaudiosample(audiosubtype, size)
+    End Sub
+
+End Class
