@@ -200,7 +200,7 @@ Public MustInherit Class cMatrixStream
   ''' moves back to it. Nothing is handled unless connected. The whole decision runs under
   ''' streamhandle, so HandleSample never overlaps Update on the same stream.
   ''' </summary>
-  Public Sub PassSample(ByVal sample As cSample)
+  Public Overridable Sub PassSample(ByVal sample As cSample)
 
     ' lock stream
     streamhandle.WaitOne()
@@ -477,7 +477,7 @@ Public Class cRecordStream
   ''' connected is true from construction, so samples are handled once Update has set a media type
   ''' and framerate.
   ''' </summary>
-  Sub New(ByVal context As Short)
+  Sub New(ByVal context As Integer)
     MyBase.New(context)
     prealarmbuffer = New cSampleBuffer
     AddHandler prealarmbuffer.FlushSample, New cSampleBuffer.FlushSampleEventHandler(AddressOf flushsamplehandler)
@@ -798,7 +798,7 @@ Public Class cFileStream
 
   Private forcetimer As New Threading.Timer(AddressOf forcetimercallback, Nothing, -1, -1)
 
-  Sub New(ByVal context As Short, ByVal number As Integer, ByVal delay As Integer, ByVal path As String, ByVal data As Object)
+  Sub New(ByVal context As Integer, ByVal number As Integer, ByVal delay As Integer, ByVal path As String, ByVal data As Object)
     MyBase.New(context)
     type = 3
     shotnumber = number
@@ -810,14 +810,14 @@ Public Class cFileStream
   End Sub
 
   ''' <summary>
-  ''' Overloads hides rather than overrides, so this runs only when called through a cFileStream
-  ''' reference. Video samples whose subtype is not 1 skip the framerate and reach HandleSample
-  ''' whenever connected.
+  ''' Video samples whose subtype is not 1 skip the framerate and reach HandleSample whenever
+  ''' connected. The flag goes on a copy, as the other streams of the channel get the same sample.
   ''' </summary>
-  Public Overloads Sub PassSample(ByVal sample As cSample)
+  Public Overrides Sub PassSample(ByVal sample As cSample)
 
     ' check sample type
     If sample.mediatype = 0 And sample.mediasubtype <> 1 Then
+      sample = cSample.FromSample(sample)
       sample.specialignoreframerate = True
     End If
 
@@ -843,7 +843,7 @@ Public Class cFileStream
     If samplecount = 0 Then
 
       ' create folder
-      savepath = rootpath & "TEMP_" & cConvert.ToString(deviceid) & "_" & cConvert.ToString(context) & "_" & cConvert.ToString(timer.GetRelativeTimeStamp()) & "\"
+      savepath = rootpath & "TEMP_" & cConvert.ToString(deviceid) & "_" & cConvert.ToString(context) & "_" & cConvert.ToString(timer.GetRelativeTimeStamp()) & IO.Path.DirectorySeparatorChar
       ' rootpath must end with a path separator. An existing folder of that name is removed.
       ' Folder errors are ignored, and the file writes that follow then fail without notice.
       If Directory.Exists(savepath) Then

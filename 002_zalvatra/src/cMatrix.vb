@@ -350,7 +350,7 @@ Public Class cMatrix
             matrixhandle.Set()
             Exit Sub
         End If
-        Dim filestream As New cFileStream(CShort(context), snapshotnumber, snapshotdelay, matrixrootpath, userdata)
+        Dim filestream As New cFileStream(context, snapshotnumber, snapshotdelay, matrixrootpath, userdata)
         filestream.timer = timer
         filestream.netmanager = netmanager
         AddHandler filestream.Exported, AddressOf exportedhandler
@@ -377,6 +377,7 @@ Public Class cMatrix
         Dim mediatype As Short = Choose(stream + 1, 0, 0, 1)
         Dim context As Integer = matrixchannels(deviceid - 1).specials(10 + stream)
         If (context = -1) Then Exit Sub
+        matrixchannels(deviceid - 1).specials(10 + stream) = -1
         Dim matrixstream As cMatrixStream = matrixstreams(context)
         Dim videocount As Integer
         Dim audiocount As Integer
@@ -564,7 +565,7 @@ Public Class cMatrix
             matrixhandle.Set()
             Return -1
         End If
-        Dim recordstream As New cRecordStream(CShort(streamcontext))
+        Dim recordstream As New cRecordStream(streamcontext)
         recordstream.timer = timer
         recordstream.netmanager = netmanager
         recordstream.recorder = recorders(context)

@@ -130,6 +130,7 @@ Public Class cUploadMatrix
 
         End Select
 
+        uploadchannels(context).deviceid = deviceid
         uploadchannels(context).uploadflag = True
         matrixhandle.Set()
 
@@ -220,6 +221,7 @@ Public Class cUploadMatrix
                 ' Zero frees the slot for getnewchannelcontext and stops sampledatahandler from
                 ' forwarding.
                 uploadchannels(i).connectionid = 0
+                uploadchannels(i).deviceid = 0
 
                 Exit For
             End If

@@ -293,7 +293,7 @@ Public MustInherit Class cRTPReceiver
         timerhandle.Set()
     End Sub
 
-    Public Function GetRTPStatistics() As mCommon.cRTPStats
+    Friend Function GetRTPStatistics() As mCommon.cRTPStats
         Dim rtpstat As New mCommon.cRTPStats
 
         rtpstathandle.WaitOne()

@@ -81,7 +81,7 @@ Public Class cRTSPParser
     '*** PUBLIC VARIABLES
     '*** PRIVATE VARIABLES
     Private DELIMITERS As Char() = New Char() {ControlChars.Cr, ControlChars.Lf}
-    Private SPACER As Char() = New Char() {ControlChars.Space}
+    Private SPACER As Char() = New Char() {" "c}
     Private metadatacontextproperty As Short = DEFAULTCONTEXT
     Private rtspbrand As Integer
     Private rtspserverid As Short
@@ -3475,11 +3475,11 @@ Public Class cRTSPParser
 
     End Function
     ''' <summary>
-    ''' HTTPS is selected by a positive HTTPS port alone, but attachcore only starts it together
-    ''' with the HTTP tunnelling flag.
+    ''' HTTPS is used for the HTTP tunnel when an HTTPS port is given; without the tunnelling flag
+    ''' the port (the device's web port) does not apply to RTSP.
     ''' </summary>
     Private Function ishttpsused() As Boolean
-        Return (Me.rtsphttpsport > 0)
+        Return (Me.rtsphttpsport > 0) And ishttpused()
     End Function
     '//////////////////////////////////////////
     '//////////////////////////////////////////

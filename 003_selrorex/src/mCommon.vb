@@ -6,6 +6,10 @@ Public Enum RTPTransport
     RTPOVERUDP = 1
     RTPOVERRTSP = 2
     RTSPOVERHTTP = 4
+    udp = RTPOVERUDP
+    tcp = RTPOVERRTSP
+    http = RTPOVERRTSP Or RTSPOVERHTTP
+    ATSONRTSPTCP = RTPOVERRTSP
 End Enum
 Module mCommon
     Public Class cRTPStats

@@ -1,5 +1,6 @@
 Imports atscommon
 Imports atscomm
+Imports atsnet
 ''' <summary>
 ''' Splits a backup window into chunks that end on :00 or :30 local minute boundaries, one file per
 ''' chunk.
@@ -44,8 +45,8 @@ Public Class cBackupTask
     baseframerate = framerate
     basedaylimit = daylimit
 
-    If basetargetpath.EndsWith("\") = False Then
-      basetargetpath += "\"
+    If basetargetpath.EndsWith(IO.Path.DirectorySeparatorChar) = False Then
+      basetargetpath += IO.Path.DirectorySeparatorChar
     End If
 
 
@@ -126,7 +127,7 @@ Public Class cBackupTask
   End Function
 
   Public Function GetFolder() As String
-    Return basetargetpath & "S" & cConvert.ToString(baseserverid) & "\" & cConvert.ToString(basedeviceid) & "\" & Format(progressstartdate, "yyyy_MM_dd") & "\"
+    Return basetargetpath & "S" & cConvert.ToString(baseserverid) & IO.Path.DirectorySeparatorChar & cConvert.ToString(basedeviceid) & IO.Path.DirectorySeparatorChar & Format(progressstartdate, "yyyy_MM_dd") & IO.Path.DirectorySeparatorChar
   End Function
 
   Public Function GetFile() As String
@@ -137,3 +138,8 @@ Public Class cBackupTask
   End Function
 
 End Class
+
+''' <summary>
+''' Callback that receives the backup task it reports on.
+''' </summary>
+Public Delegate Sub BackupTaskCallback(ByVal task As cBackupTask)

@@ -346,7 +346,7 @@ Public Class cMediaRecorder
 
         ' Starting the search one before the end skips a trailing backslash. Example:
         ' "D:\media\store1\" gives "D:\media\".
-        Dim lastfolderindex As Integer = path.LastIndexOf("\"c, path.Length - 2)
+        Dim lastfolderindex As Integer = path.LastIndexOf(IO.Path.DirectorySeparatorChar, path.Length - 2)
         mediadevice = path.Substring(0, lastfolderindex + 1)
         mediahandle.WaitOne()
         mediatotalsize = galvefenGetTotalDiskSpace(mediadevice)
@@ -515,6 +515,9 @@ Public Class cMediaRecorder
 
         'Invalidate all device contexts (atomfiles)
         closeatomfiles()
+        For deviceid As Integer = 0 To 400
+            If Not devicecontext(deviceid) Is Nothing Then devicecontext(deviceid) = New cDevice With {.recordflag = devicecontext(deviceid).recordflag}
+        Next
 
         'Delete physical atoms.
         Try
@@ -3512,7 +3515,7 @@ discardsample:
         ' Clears statistics up to the last expired atom returned by query 1030. Within that atom's
         ' hour, all 2-minute bits up to and including its block are cleared. Example: minute 37 is
         ' block 18, the mask is 524287 (bits 0..18), and the XOR keeps bits 19..31, including the
-        ' bookmark flag. statex gets 2 × 18 = 36 zero characters from position 1.
+        ' bookmark flag. statex gets 2 × 18 + 2 = 38 zero characters from position 1.
         If lastatomid > 0 Then
             timestamp = lastatomid * ATOMDIVISOR
             cCommon.ConvertTimestamp(timestamp, day, hour, minutes)
@@ -3528,7 +3531,7 @@ discardsample:
                 recordcontrol.RunOnce(2200 + hour, day, Me.globalid)
             End If
             recordcontrol.RunOnce(1300 + hour, blockmask, day, Me.globalid)
-            bitpos = 2 * Int(minutes / 2)
+            bitpos = 2 * Int(minutes / 2) + 2
             bits = StrDup(bitpos, "0"c)
             recordcontrol.RunOnce(2300 + hour, bits, bitpos + 1, day, Me.globalid)
 
@@ -3906,7 +3909,7 @@ discardsample:
             filename = atomidstring.Substring(atomidlength - 3) & ".atm"
         End If
 
-        foldername = Me.recordpath & cConvert.ToString(deviceid) & "\" & foldername & "\"
+        foldername = Me.recordpath & cConvert.ToString(deviceid) & IO.Path.DirectorySeparatorChar & foldername & IO.Path.DirectorySeparatorChar
         atompath = foldername & filename
         folderpath = foldername
 
@@ -3929,7 +3932,7 @@ discardsample:
         End If
 
         path = path.Substring(0, path.Length - 4)
-        folders = path.Split("\"c)
+        folders = path.Split(IO.Path.DirectorySeparatorChar)
         offset = UBound(folders)
         If offset < 3 Then
             Return -1
@@ -3965,7 +3968,7 @@ discardsample:
         End If
 
         path = path.Substring(0, path.Length - 4)
-        folders = path.Split("\"c)
+        folders = path.Split(IO.Path.DirectorySeparatorChar)
         offset = UBound(folders)
         If offset < 2 Then
             Return -1
@@ -4035,7 +4038,7 @@ discardsample:
     Private Function getlastfolder(ByVal path As String) As String
         Dim itemindex As String
 
-        itemindex = path.TrimEnd("\"c).LastIndexOf("\"c)
+        itemindex = path.TrimEnd(IO.Path.DirectorySeparatorChar).LastIndexOf(IO.Path.DirectorySeparatorChar)
         Return path.Substring(CDbl(itemindex) + 1)
     End Function
 
