@@ -388,48 +388,48 @@ Public MustInherit Class cBasePTZDriver
 				' duration.
 				periodstring = valuestring.Substring(0, idxname)
 
-				If Not Double.TryParse(periodstring, years) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, years) Then Return -1
 
 				yearfound = True
 
 			End If
 
-			' When a designator is missing idxname is -1, so the next search starts again at 0; in
-			' "P3D" the day value is Substring(0, 1), which is "3".
-			idxpart = idxname + 1
+			' A missing designator leaves idxpart where it was, so in "P3D" the day value is
+			' Substring(0, 1), "3", and in "PT1H30S" the seconds are "30".
+			idxpart = If(idxname > -1, idxname + 1, idxpart)
 			idxname = valuestring.IndexOf("M", idxpart, StringComparison.Ordinal)
 
 			If idxname > -1 Then
 
 				periodstring = valuestring.Substring(idxpart, idxname - idxpart)
 
-				If Not Double.TryParse(periodstring, months) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, months) Then Return -1
 
 				monthfound = True
 
 			End If
 
-			idxpart = idxname + 1
+			idxpart = If(idxname > -1, idxname + 1, idxpart)
 			idxname = valuestring.IndexOf("W", idxpart, StringComparison.Ordinal)
 
 			If idxname > -1 Then
 
 				periodstring = valuestring.Substring(idxpart, idxname - idxpart)
 
-				If Not Double.TryParse(periodstring, weeks) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, weeks) Then Return -1
 
 				weekfound = True
 
 			End If
 
-			idxpart = idxname + 1
+			idxpart = If(idxname > -1, idxname + 1, idxpart)
 			idxname = valuestring.IndexOf("D", idxpart, StringComparison.Ordinal)
 
 			If idxname > -1 Then
 
 				periodstring = valuestring.Substring(idxpart, idxname - idxpart)
 
-				If Not Double.TryParse(periodstring, days) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, days) Then Return -1
 
 				dayfound = True
 
@@ -457,33 +457,33 @@ Public MustInherit Class cBasePTZDriver
 
 				periodstring = timestring.Substring(0, idxname)
 
-				If Not Double.TryParse(periodstring, hours) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, hours) Then Return -1
 
 				hourfound = True
 
 			End If
 
-			idxpart = idxname + 1
+			idxpart = If(idxname > -1, idxname + 1, idxpart)
 			idxname = timestring.IndexOf("M", idxpart, StringComparison.Ordinal)
 
 			If idxname > -1 Then
 
 				periodstring = timestring.Substring(idxpart, idxname - idxpart)
 
-				If Not Double.TryParse(periodstring, minutes) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, minutes) Then Return -1
 
 				minutefound = True
 
 			End If
 
-			idxpart = idxname + 1
+			idxpart = If(idxname > -1, idxname + 1, idxpart)
 			idxname = timestring.IndexOf("S", idxpart, StringComparison.Ordinal)
 
 			If idxname > -1 Then
 
 				periodstring = timestring.Substring(idxpart, idxname - idxpart)
 
-				If Not Double.TryParse(periodstring, seconds) Then Return -1
+				If Not Double.TryParse(periodstring, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, seconds) Then Return -1
 
 				secondfound = True
 

@@ -67,7 +67,7 @@ Public Class cHTTPDetector
         devicetypes = types
 
         commands(6) = ATEASCMDTYPE
-        If password <> "" Then commands(6) = commands(6) & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(password))
+        If password <> "" Then commands(6) = commands(6) & Uri.EscapeDataString(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(password)))
 
         Threading.ThreadPool.QueueUserWorkItem(AddressOf detectdevicecore, params)
 
@@ -230,7 +230,7 @@ Public Class cHTTPDetector
                         indexb = commandresult.IndexOfAny(New Char() {vbLf, vbCr}, indexa)
                         If indexb > -1 Then
                             nativename = commandresult.Substring(indexa + "model_name:".Length, indexb - indexa - "model_name:".Length)
-                            nativename = nativename.Trim(New Char() {"("c, ")"c})
+                            nativename = nativename.Trim(New Char() {"("c, ")"c, " "c})
                             Exit For
                         End If
                     End If
@@ -676,7 +676,6 @@ Public Class cHTTPDetector
             .virtualports = 0
             .sharedtypeid = 0
             .analytics = atscommon.AnalyticFlags.None
-            .inputs = 0
 
         End With
         params.outdynamictype = devicetype

@@ -270,7 +270,7 @@ Public Class cONVIFPTZDriver101
 
         AddHandler onvifptz.ContinuousMoveCompleted, AddressOf onvifptzcontinuousmovecallback
         Try
-            onvifptz.ContinuousMoveAsync(Me.profiletoken, speed, Nothing, ptzparams)
+            onvifptz.ContinuousMoveAsync(Me.profiletoken, speed, Me.ptzrealtimeout, ptzparams)
         Catch ex As Exception
             'the assumption is that if the web service call throws an exception something is wrong with the Device'
             'therefore, exit immediately and discontinue processing of this and subsequent ptz commands'
@@ -650,9 +650,9 @@ Public Class cONVIFPTZDriver101
         If Me.ptztimeoutminseconds = -1 Then Me.ptztimeoutminseconds = 0
         If Me.ptztimeoutmaxseconds = -1 Then Me.ptztimeoutmaxseconds = Integer.MaxValue
 
-        ' If no generic space is found, the space stays "".
-        Me.ptzdefaultgenericpantiltvelocityspace = ""
-        Me.ptzdefaultgenericzoomvelocityspace = ""
+        ' If no generic space is found, the space stays Nothing and no space is sent.
+        Me.ptzdefaultgenericpantiltvelocityspace = Nothing
+        Me.ptzdefaultgenericzoomvelocityspace = Nothing
 
         'there is a conspicuous lack of documentation in the interoperability guidelines document.'
         'Q: how do you know which is the generic speed space of all possible options?'

@@ -358,7 +358,7 @@ Public Class cONVIFPTZDriver102
         AddHandler onvifptz.ContinuousMoveCompleted, AddressOf onvifptzcontinuousmovecallback
 
         Try
-            onvifptz.ContinuousMoveAsync(profiletoken, speed, Nothing, param)
+            onvifptz.ContinuousMoveAsync(profiletoken, speed, ptzrealtimeout, param)
         Catch ex As Exception
             onvifptzcontinuousmovecallback(onvifptz, Nothing)
             Exit Sub
@@ -484,8 +484,8 @@ Public Class cONVIFPTZDriver102
 
         speed.PanTilt = New Vector2D
         speed.PanTilt.space = ptzdefaultgenericpantiltvelocityspace
-        ' The same preset speed drives both pan/tilt and zoom, e.g. 40 becomes 0.4. The spaces may
-        ' be "" if the camera listed no generic speed space.
+        ' The same preset speed drives both pan/tilt and zoom, e.g. 40 becomes 0.4. The spaces are
+        ' Nothing, and left out, if the camera listed no generic speed space.
         speed.PanTilt.x = param.presetspeed / 100.0F
         speed.PanTilt.y = 0
 
@@ -816,8 +816,8 @@ Public Class cONVIFPTZDriver102
         If ptztimeoutminseconds = -1 Then ptztimeoutminseconds = 0
         If ptztimeoutmaxseconds = -1 Then ptztimeoutmaxseconds = Int32.MaxValue
 
-        ptzdefaultgenericpantiltvelocityspace = ""
-        ptzdefaultgenericzoomvelocityspace = ""
+        ptzdefaultgenericpantiltvelocityspace = Nothing
+        ptzdefaultgenericzoomvelocityspace = Nothing
 
         If Not (configurationoptions.Spaces Is Nothing) Then
             If Not (configurationoptions.Spaces.PanTiltSpeedSpace Is Nothing) Then

@@ -400,9 +400,8 @@ Partial Public Class sServer
 
         'case of max tours per device here
         rows = CType(serverdataset.TOURS.Select("deviceid=" + cConvert.ToString(deviceid)), TOURSRow())
-        ' A device with 100 tours has UBound 99 and still gets one more, so adding stops once 101
-        ' tours exist.
-        If UBound(rows) > 99 Then Return
+        ' A device that already has PTZMAXTOURS tours gets no more.
+        If UBound(rows) + 1 >= PTZMAXTOURS Then Return
 
         If basedevicedescriptors(deviceid - 1) Is Nothing Then Return
         If baseptzdrivers(deviceid - 1) Is Nothing Then Return
@@ -675,7 +674,7 @@ Partial Public Class sServer
         Next
         refreshserverdataset("PRESETS", "deviceid,id", "")
 
-        s1 = AJoin(0, cConvert.ToString(serverid), cConvert.ToString(deviceid), cConvert.ToString(presetid))
+        s1 = AJoin(0, cConvert.ToString(serverid), cConvert.ToString(devicearray(0)), cConvert.ToString(presetid))
         sendlogitemtoadministrator(userid, userinternalid, "PTZSETPRESET", s1)
 
     End Sub

@@ -18,7 +18,6 @@ Partial Public Class sServer
 
     'PRECONDITION: COMPUTER MUST BE SYNCHRONIZED SO BOTH CHANGING TIMEZONES AND SUMMER TIME MUST WORK
 
-    Private Const PTZTIMEWINDOW100NS As Long = 300000000L
 
     'path of "bin" directory
     'path of "temp" directory

@@ -24,7 +24,6 @@ Partial Public Class sServer
 
     'the atssystem - the sysyem object for this server
 
-    Private Property clientcommander() As atscomm.cCommander
 
     'This port forwarer redirects port 80 (not understood by ATSM) incoming streams
     'to the given device on the channel (its address is specified by channel)
@@ -694,6 +693,7 @@ Partial Public Class sServer
         For srcid = DeviceSource.Direction To DeviceSource.Virtualline - 1
             eventsourceid = GetDeviceEventSource(Me.serverid, deviceid, srcid)
             psignificancy = getscheduledeventsignificancy(eventsourceid, day, quarter)
+            If psignificancy > 0 Then Exit For
         Next
         mcrow = serverdataset.MOTIONCONFIGURATION.Select("id=" & cConvert.ToString(deviceid))
 

@@ -17,7 +17,6 @@ Imports atsva
 Partial Public Class sServer
     Inherits System.ServiceProcess.ServiceBase
 
-    Private Property clientcommander As atscomm.cCommander
 
     ''' <summary>
     ''' Starts GetVideoEncoderConfigurations on the media proxy carried in state, a

@@ -534,12 +534,11 @@ Partial Public Class sServer
             t.Commit()
 
             ' This runs after the commit, so a failure here cannot undo the 3.9.4 upgrade, and any
-            ' error is swallowed. The target folder is deleted with its contents first because
-            ' Directory.Move fails when the destination exists. If the target is missing, Delete
-            ' throws and the move is skipped.
+            ' error is swallowed. The target folder, when present, is deleted with its contents first
+            ' because Directory.Move fails when the destination exists.
             If Directory.Exists(recordrootpathold) Then
                 Try
-                    Directory.Delete(recordrootpaths(0), True)
+                    If Directory.Exists(recordrootpaths(0)) Then Directory.Delete(recordrootpaths(0), True)
                     Directory.Move(recordrootpathold.TrimEnd(New Char() {"\"c}), recordrootpaths(0).TrimEnd(New Char() {"\"c}))
                 Catch ex As Exception
 

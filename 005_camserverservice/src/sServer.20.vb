@@ -375,7 +375,7 @@ Partial Public Class sServer
             ' Only clocks set by hand are overwritten. Other DateTimeType values are left
             ' untouched. No client reply follows this step, so the client context is -1 and
             ' the uuid is empty. It is queued while centrallock is held.
-            If response.DateTimeType = dalvenia.SetDateTimeType.Manual Then onvifmaincommand(ONVIFBinding.DEVICE100, AddressOf onvifdevicesetsystemdateandtime, "setsystemdateandtime", -1, deviceid, "", New String() {response.TimeZone.TZ})
+            If response.DateTimeType = dalvenia.SetDateTimeType.Manual Then onvifmaincommand(ONVIFBinding.DEVICE, AddressOf onvifdevicesetsystemdateandtime, "setsystemdateandtime", -1, deviceid, "", New String() {response.TimeZone.TZ})
 
         End If
         centralunlock()
@@ -387,7 +387,7 @@ Partial Public Class sServer
 
         Dim onvifdevice As dalvenia.DeviceBinding = userstate.onvifdevice
 
-        Dim timenowutc As DateTime = DateTime.UtcNow
+        Dim timenowutc As System.DateTime = System.DateTime.UtcNow
         roundsecond(timenowutc) 'round up to next second if necessary
 
         Dim timezone As New dalvenia.TimeZone

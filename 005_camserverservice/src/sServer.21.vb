@@ -299,6 +299,10 @@ Partial Public Class sServer
     ' Needed because the sASQLEvent class is defined in another solution
     ' and dependency causes some cross-references between solutions.
     Private Class cEvent
+        Public Enum Significancies
+            alert = 2
+        End Enum
+
         Public eventid As String
         Public eventsourceid As Integer
         Public time As Date
@@ -434,9 +438,8 @@ Partial Public Class sServer
         Next
 
         periodicdeviceid += 5S
-        ' Batches start at 0, so the first pass covers ids 0-4 through 200-204. After 200 the id
-        ' wraps to 1, so later passes cover 1-5 through 196-200. Ids 0 and above 200 are polled
-        ' only on the first pass.
+        ' Batches start at 1 and cover 1-5 through 196-200, then wrap to 1. The server's own devices
+        ' have ids 1 to 200; 201 to 400 are the slots of cluster devices, which are not synced.
         If periodicdeviceid > 200S Then periodicdeviceid = 1S
 
     End Sub

@@ -23,7 +23,6 @@ Partial Public Class sServer
 
 #Region "Members"
 
-    Private Property clientcommander As cCommander
 
 #End Region
 

@@ -292,8 +292,8 @@ Partial Public Class sServer
         Dim rows() As DEVICERECORDINGRULERow = serverdataset2.DEVICERECORDINGRULE.Select("deviceid=" & cConvert.ToString(devicerow.id))
 
         ' determine recording rule to apply
-        If context = 0 Or rows(0).recordingruleid2 = -1 Then
-            ' no context or unset alternative rule -> use master recording rule
+        If context = 0 OrElse UBound(rows) = -1 Then
+            ' no context or no alternative rules -> use master recording rule
             recordingruleid = masterrecordingruleid
         Else
             Select Case context
@@ -306,6 +306,8 @@ Partial Public Class sServer
                 Case 4
                     recordingruleid = rows(0).recordingruleid5
             End Select
+            ' an unset alternative rule (-1) -> use master recording rule
+            If recordingruleid = -1 Then recordingruleid = masterrecordingruleid
         End If
 
         ' if no recording rule is set, then switch recording off
@@ -572,8 +574,7 @@ Partial Public Class sServer
         motionwindows = serverdataset.MOTIONWINDOWS.Select("deviceid=" & cConvert.ToString(deviceid))
 
         ' attach window
-        basemotionparsers(deviceid - 1).DetachAll()
-        basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Detections.mowing, 0, motionwindows)
+        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then basemotionparsers(deviceid - 1).DetachAll() : basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Brands.axis, 0, motionwindows)
 
 
         ' send updates to clients

@@ -324,7 +324,7 @@ Partial Public Class sServer
     ''' ByRef arguments receive the source's settings. usermessage is only filled when the caller
     ''' passes a non-Nothing string.
     ''' </summary>
-    Private Function getscheduledeventsignificancy(ByVal eventsourceid As Integer, ByVal day As Integer, ByVal quarter As Integer, ByRef usermessage As String, ByRef condition As Integer, ByRef resettime As Integer, ByRef duration As Integer, ByRef dynamicsource As Integer, ByRef extendedhandling As Integer) As Integer
+    Private Function getscheduledeventsignificancy(ByVal eventsourceid As Integer, ByVal day As Integer, ByVal quarter As Integer, Optional ByRef usermessage As String = Nothing, Optional ByRef condition As Integer = 0, Optional ByRef resettime As Integer = 0, Optional ByRef duration As Integer = 0, Optional ByRef dynamicsource As Integer = 0, Optional ByRef extendedhandling As Integer = 0) As Integer
         ' Find the devicesource row that corresponds to the eventsource
         Dim eventsourcerows() As atscommon.cServerDataSet.EVENTSOURCESRow = serverdataset.EVENTSOURCES.Select("id=" & cConvert.ToString(eventsourceid))
         ' Returns -1 when no row has this id. The table only holds active=1 rows, so an inactive

@@ -356,6 +356,12 @@ Public Class cServerDataSet
                 Return field(Of String)("ptzservice")
             End Get
         End Property
+
+        Public ReadOnly Property eventservice As String
+            Get
+                Return field(Of String)("eventservice")
+            End Get
+        End Property
     End Class
 
     Public Class DYNAMICTYPESDataTable
@@ -685,6 +691,12 @@ Public Class cServerDataSet
             MyBase.New(builder)
         End Sub
 
+        Public ReadOnly Property id As Integer
+            Get
+                Return field(Of Integer)("id")
+            End Get
+        End Property
+
         Public ReadOnly Property taskstart As Date
             Get
                 Return field(Of Date)("taskstart")
@@ -718,6 +730,24 @@ Public Class cServerDataSet
         Public ReadOnly Property storage As Integer
             Get
                 Return field(Of Integer)("storage")
+            End Get
+        End Property
+
+        Public ReadOnly Property taskpassword As String
+            Get
+                Return field(Of String)("taskpassword")
+            End Get
+        End Property
+
+        Public ReadOnly Property downloadduration As Integer
+            Get
+                Return field(Of Integer)("downloadduration")
+            End Get
+        End Property
+
+        Public ReadOnly Property framerate As Integer
+            Get
+                Return field(Of Integer)("framerate")
             End Get
         End Property
     End Class

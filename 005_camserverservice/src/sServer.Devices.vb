@@ -1,0 +1,121 @@
+Partial Public Class sServer
+
+    ''' <summary>
+    ''' Builds one device: its descriptor (with the backed-up counters of a reattach), media parser
+    ''' and matrix channel, PTZ driver and tour when the device has PTZ, and for a local device its
+    ''' motion, I/O, ping and event parsers and, for Axis, its edge storage. The parsers that the
+    ''' schedule switches (motion, inputs, ping) stay idle until updatedevice. Cluster devices take
+    ''' the slots id + 200 and get media, matrix and PTZ only.
+    ''' </summary>
+    Private Sub attachdevice(ByVal devicerow As cServerDataSet.DEVICESRow, ByVal streamrow As cServerDataSet.STREAMSRow, ByVal audiodevicerow As cServerDataSet.DEVICESRow, ByVal audiodevicetype As cDeviceType, ByVal dynamicaddressrow As cServerDataSet.DYNAMICADDRESSRow, ByVal backup As cBackupDescriptor, ByVal cluster As Boolean)
+        Dim deviceid As Short = CShort(devicerow.id + If(cluster, 200, 0))
+        Dim devicetype As cDeviceType = getdevicetype(devicerow, cluster)
+
+        basedevicedescriptors(deviceid - 1) = New cDeviceDescriptor(devicetype.brandid, deviceid, AddressOf ptzunlockdevicecallback)
+        If backup IsNot Nothing Then setbackupdescriptor(basedevicedescriptors(deviceid - 1), backup)
+
+        attachmainmediaparser(devicerow, streamrow, devicetype, audiodevicerow, audiodevicetype, dynamicaddressrow, cluster)
+        attachmatrixchannel(devicerow, streamrow, cluster)
+        If cConvert.ToInteger(devicerow("ptz")) > 0 Then
+            attachptzdriver(devicerow, streamrow, devicetype, dynamicaddressrow, cluster)
+            attachtour(devicerow, cluster)
+        End If
+        If cluster Then Return
+
+        If devicetype.motiondetection <> Motiondetection.None Then attachmotionparser(devicerow, devicetype)
+        attachioparser(devicerow, devicetype, dynamicaddressrow)
+        attachipping(devicerow)
+        attacheventparser(devicerow, devicetype, dynamicaddressrow)
+        If devicetype.brandid = cDeviceType.Brands.axis Then
+            baseedgestorage(deviceid - 1) = New cAxisEdgeStorage(serverid, devicerow.address, devicerow.username, devicerow.password, devicerow.usessl, deviceid, devicerow.port)
+            baseedgestorage(deviceid - 1).timer = timer
+        End If
+    End Sub
+
+    Private Sub detachedgestorage(ByVal deviceid As Short)
+        If baseedgestorage(deviceid - 1) Is Nothing Then Return
+        baseedgestorage(deviceid - 1).Close()
+        baseedgestorage(deviceid - 1) = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Attaches every device of DEVICES that has its stream 1, then applies the current schedule
+    ''' (recording, motion, inputs, ping, LPR, analytics) as the quarter handler does. A device that
+    ''' fails to attach is logged and left out; the others go on.
+    ''' </summary>
+    Private Sub attachbasedevices()
+        Dim streamrows() As cServerDataSet.STREAMSRow
+        Dim audiorow As cServerDataSet.DEVICESRow
+        Dim devicerow As cServerDataSet.DEVICESRow
+
+        For i As Integer = 0 To serverdataset.DEVICES.Count - 1
+            devicerow = serverdataset.DEVICES(i)
+            streamrows = CType(serverdataset.STREAMS.Select("deviceid=" & cConvert.ToString(devicerow.id) & " AND streamid=1"), cServerDataSet.STREAMSRow())
+            If UBound(streamrows) = -1 Then Continue For
+            Try
+                audiorow = getaudiodevicerow(devicerow, serverdataset)
+                attachdevice(devicerow, streamrows(0), audiorow, getdevicetype(audiorow, False), getdynamicaddressrow(CShort(devicerow.id), serverdataset), Nothing, False)
+                updatedevice(devicerow, getdevicetype(devicerow, False), timer.GetDayIndex(), timer.GetQuarterIndex(), False)
+            Catch ex As Exception
+                writeloginfo("Device " & cConvert.ToString(devicerow.id) & " not attached: " & ex.Message, EventLogEntryType.Warning)
+            End Try
+        Next
+        sendrecorderstates(-1, 0)
+    End Sub
+
+    Private Sub detachbasedevices()
+        For i As Integer = 0 To serverdataset.DEVICES.Count - 1
+            Dim deviceid As Short = CShort(serverdataset.DEVICES(i).id)
+            If basedevicedescriptors(deviceid - 1) IsNot Nothing Then detachdevice(deviceid, True)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Takes over the devices of the failed cluster peer in clusterdataset and starts their
+    ''' recording.
+    ''' </summary>
+    Private Sub attachclusterdevices()
+        Dim streamrows() As cServerDataSet.STREAMSRow
+        Dim audiorow As cServerDataSet.DEVICESRow
+        Dim devicerow As cServerDataSet.DEVICESRow
+
+        For i As Integer = 0 To clusterdataset.DEVICES.Count - 1
+            devicerow = clusterdataset.DEVICES(i)
+            streamrows = CType(clusterdataset.STREAMS.Select("deviceid=" & cConvert.ToString(devicerow.id) & " AND streamid=1"), cServerDataSet.STREAMSRow())
+            If UBound(streamrows) = -1 Then Continue For
+            Try
+                audiorow = getaudiodevicerow(devicerow, clusterdataset)
+                attachdevice(devicerow, streamrows(0), audiorow, getdevicetype(audiorow, True), getdynamicaddressrow(CShort(devicerow.id), clusterdataset), Nothing, True)
+                updatedevice(devicerow, getdevicetype(devicerow, True), timer.GetDayIndex(), timer.GetQuarterIndex(), True)
+            Catch ex As Exception
+                writeloginfo("Cluster device " & cConvert.ToString(devicerow.id) & " not attached: " & ex.Message, EventLogEntryType.Warning)
+            End Try
+        Next
+        sendrecorderstates(-1, 0)
+    End Sub
+
+    Private Sub detachclusterdevices(ByVal finalclose As Boolean)
+        If clusterdataset Is Nothing Then Return
+        For i As Integer = 0 To clusterdataset.DEVICES.Count - 1
+            Dim deviceid As Short = CShort(clusterdataset.DEVICES(i).id + 200)
+            If basedevicedescriptors(deviceid - 1) IsNot Nothing Then detachdevice(deviceid, finalclose)
+        Next
+    End Sub
+
+    Private Sub detacheventhandletimers()
+        For Each eventtimer As cEventTimer In eventhandletimers.Values
+            RemoveHandler eventtimer.Elapsed, AddressOf eventhandletimerelapsedhandler
+            eventtimer.Close()
+        Next
+        eventhandletimers.Clear()
+    End Sub
+
+    Private Sub detacheventsourcetimers()
+        For Each eventtimer As cEventTimer In eventsourcetimers.Values
+            RemoveHandler eventtimer.Elapsed, AddressOf eventsourcetimerelapsedhandler
+            eventtimer.Close()
+        Next
+        eventsourcetimers.Clear()
+    End Sub
+
+End Class
