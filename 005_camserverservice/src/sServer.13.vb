@@ -452,9 +452,9 @@ Partial Public Class sServer
             'make the server update from the update directory of camserver_service so that update of update is possible
             updatestate.executable = updatebinpath & "update.exe"
             If IntPtr.Size = 4 Then
-                updatestate.cmdline = mStrings.AJoin(0, "nortevio2202", "SERVER", updatepath & "camserver_service_setup.msi", rootpath.TrimEnd("\"c))
+                updatestate.cmdline = mStrings.AJoin(0, "nortevio2202", "SERVER", updatepath & "camserver_service_setup.msi", rootpath.TrimEnd(IO.Path.DirectorySeparatorChar))
             Else
-                updatestate.cmdline = mStrings.AJoin(0, "nortevio2202", "SERVER", updatepath & "camserver_service_setup_64.msi", rootpath.TrimEnd("\"c))
+                updatestate.cmdline = mStrings.AJoin(0, "nortevio2202", "SERVER", updatepath & "camserver_service_setup_64.msi", rootpath.TrimEnd(IO.Path.DirectorySeparatorChar))
             End If
 
             'JUMP IN A SINGLE THREADED APARTMENT AND START UPDATE

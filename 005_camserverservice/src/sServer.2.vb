@@ -539,7 +539,7 @@ Partial Public Class sServer
             If Directory.Exists(recordrootpathold) Then
                 Try
                     If Directory.Exists(recordrootpaths(0)) Then Directory.Delete(recordrootpaths(0), True)
-                    Directory.Move(recordrootpathold.TrimEnd(New Char() {"\"c}), recordrootpaths(0).TrimEnd(New Char() {"\"c}))
+                    Directory.Move(recordrootpathold.TrimEnd(New Char() {IO.Path.DirectorySeparatorChar}), recordrootpaths(0).TrimEnd(New Char() {IO.Path.DirectorySeparatorChar}))
                 Catch ex As Exception
 
                 End Try

@@ -96,26 +96,26 @@ Partial Public Class sServer
 
     Private exepath As String = System.Reflection.Assembly.GetExecutingAssembly.Location()
     ''' <summary>
-    ''' rootpath keeps the trailing backslash. For example, "C:\srv\x.exe" gives "C:\srv\", and
+    ''' rootpath keeps the trailing separator. For example, "C:\srv\x.exe" gives "C:\srv\", and
     ''' every path below is appended to it.
     ''' </summary>
-    Private rootpath As String = exepath.Substring(0, exepath.LastIndexOf("\"c) + 1)
-    Private datapath As String = rootpath + "data\"
-    Private mailpath As String = rootpath + "mail\"
-    Private updatepath As String = rootpath + "updates\"
-    Private updatebinpath As String = rootpath + "updatebin\"
-    Private addonlprpath As String = rootpath + "lpr\"
-    Private recordrootpathold As String = rootpath + "record\"
-    Private fakepath As String = rootpath + "fake\"
-    Private msepath As String = rootpath + "mse\"
-    Private importpath As String = rootpath + "import\"
-    Private logpath As String = rootpath + "log\"
+    Private rootpath As String = exepath.Substring(0, exepath.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
+    Private datapath As String = rootpath + "data" + IO.Path.DirectorySeparatorChar
+    Private mailpath As String = rootpath + "mail" + IO.Path.DirectorySeparatorChar
+    Private updatepath As String = rootpath + "updates" + IO.Path.DirectorySeparatorChar
+    Private updatebinpath As String = rootpath + "updatebin" + IO.Path.DirectorySeparatorChar
+    Private addonlprpath As String = rootpath + "lpr" + IO.Path.DirectorySeparatorChar
+    Private recordrootpathold As String = rootpath + "record" + IO.Path.DirectorySeparatorChar
+    Private fakepath As String = rootpath + "fake" + IO.Path.DirectorySeparatorChar
+    Private msepath As String = rootpath + "mse" + IO.Path.DirectorySeparatorChar
+    Private importpath As String = rootpath + "import" + IO.Path.DirectorySeparatorChar
+    Private logpath As String = rootpath + "log" + IO.Path.DirectorySeparatorChar
 
     ''' <summary>
     ''' There are five record roots, matching MAXRECORDERS = 5, recorders(0 To 4) and recorddata(4).
     ''' Keep these counts in step.
     ''' </summary>
-    Private recordrootpaths As String() = New String() {rootpath + "record1\", rootpath + "record2\", rootpath + "record3\", rootpath + "record4\", rootpath + "record5\"}
+    Private recordrootpaths As String() = New String() {rootpath + "record1" + IO.Path.DirectorySeparatorChar, rootpath + "record2" + IO.Path.DirectorySeparatorChar, rootpath + "record3" + IO.Path.DirectorySeparatorChar, rootpath + "record4" + IO.Path.DirectorySeparatorChar, rootpath + "record5" + IO.Path.DirectorySeparatorChar}
     Private serverdata As cASQLData
     Private serverset As cASQLResultSet
     Private metadata As cASQLData
@@ -458,8 +458,8 @@ startservice:
         Next
         ' Any code not listed in languagecodes, an empty one included, becomes "en".
         If Not native Then keylanguagecode = "en"
-        ' mailpath already ends with "\". For "cz" this gives rootpath + "mail\cz\".
-        mailpath = mailpath + keylanguagecode + "\"
+        ' mailpath already ends with the separator. For "cz" this gives rootpath + "mail\cz\".
+        mailpath = mailpath + keylanguagecode + IO.Path.DirectorySeparatorChar
 
         attachspecialtimers()
         attachconnectionprovider1()

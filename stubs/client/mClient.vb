@@ -2,8 +2,8 @@
 ''' Stand-in for a client of the service (no part of the program): a console program that logs on
 ''' to the service's SERVERPORT as a command client, sends the commands typed on its input, prints
 ''' every reply and broadcast, and saves the media it receives as files.
-''' mono client.exe [--port 8502] [--out media] [--user client] [--password ""] [--aes]
-''' --aes: the command link is AES-encrypted with zero keys, as the service's administrator link.
+''' mono client.exe [--port 8502] [--out media] [--user client] [--password ""]
+''' The command link is AES-encrypted with zero keys, as the service's client commander sets it.
 ''' Input (syntax in mLines), besides the service's commands:
 ''' !matrix, !sender: opens a live (Matrix) or recorded (MediaSender) media connection and prints
 ''' "# media | matrix | id"; a field "$matrix" or "$sender" in a later command is replaced by that
@@ -32,7 +32,7 @@ Module mClient
         outdir = GetOption(args, "--out", "media")
         IO.Directory.CreateDirectory(outdir)
         commander = New cCommander(ConnectionType.Client, GetOption(args, "--user", "client"), GetOption(args, "--password", ""), 0)
-        If Array.IndexOf(args, "--aes") >= 0 Then commander.SetConnectionParams(1, New Byte(7) {}, New Byte(7) {}, New Byte(15) {}, New Byte(15) {})
+        commander.SetConnectionParams(1, New Byte(7) {}, New Byte(7) {}, New Byte(15) {}, New Byte(15) {})
         commander.Connect("127.0.0.1", port, "")
         connected.WaitOne(40000)
         If connectresult <> 0 Then
