@@ -450,6 +450,10 @@ class Handler(BaseHTTPRequestHandler):
                 yield bytes(18) + struct.pack('>H', len(chunk)) + chunk, wait
         self.stream('application/octet-stream', parts())
 
+    def sanyo_pantilt(self):
+        if self.cookie():
+            self.ptz()
+
     def sanyo_opecmd(self):
         if self.query.get('ope') == '53':
             return self.output(int(self.query.get('port', '0')) + 1, int(self.query.get('num', '0')))
@@ -538,7 +542,7 @@ TABLES = {
     'sanyo': [(r'/index\.html', H.sanyo_index), (r'/cgi-bin/cam_set\.cgi', H.sanyo_status),
               (r'/liveimg\.cgi', H.sanyo_liveimg), (r'/cgi-bin/get_audio\.cgi', H.sanyo_audio),
               (r'/cgi-bin/put_audio\.cgi', H.talkback), (r'/cgi-bin/opecmd\.cgi', H.sanyo_opecmd),
-              (r'/cgi-bin/pan_tilt\.cgi', H.ptz)],
+              (r'/cgi-bin/pan_tilt\.cgi', H.sanyo_pantilt)],
     'panasonic': PANASONIC,
     'panasonic2': PANASONIC,
     'own': [(r'/ateasdetect', H.own_detect), (r'/ateasstream', H.own_stream)],
