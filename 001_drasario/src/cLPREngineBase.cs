@@ -1,14 +1,16 @@
 using System.Collections.Generic;
 using System.IO;
 using System.Text;
+using atscommon;
 
 namespace drasario
 {
 	/// <summary>
 	/// The program's side of the licence-plate recognition engine: the devices whose frames go to
 	/// it, its run-time parameters, and its configuration and system data, kept in two files of the
-	/// data folder. Recognition itself belongs to the engine, which overrides recognize; this class
-	/// recognizes nothing.
+	/// data folder. Recognition itself belongs to the engine, which overrides recognize and hands
+	/// what it reads to report; this class recognizes nothing. The engine is installed as a class
+	/// deriving from this one.
 	/// </summary>
 	public class cLPREngineBase
 	{
@@ -17,6 +19,7 @@ namespace drasario
 		private readonly object datalock = new object();
 		private readonly Dictionary<short, int> devices = new Dictionary<short, int>();
 		private string datafolder;
+		private MetaDataCallback metadatacallback;
 		protected sLPRConfig configuration;
 		protected int threshold;
 		protected int badchars;
@@ -60,11 +63,24 @@ namespace drasario
 		}
 
 		/// <summary>
-		/// Frames of devices that are not added are dropped.
+		/// Where the recognition metadata goes, with MetaDataContext as its context.
+		/// </summary>
+		public void ProvideMetaData(MetaDataCallback callback)
+		{
+			this.metadatacallback = callback;
+		}
+
+		/// <summary>
+		/// Frames of devices that are not added are dropped, and so are all frames while the
+		/// licence field says the engine is not licensed for recognition (0).
 		/// </summary>
 		public void PassBitmap(short deviceid, byte[] bitmap)
 		{
 			int repeat;
+			if (this.configuration.license == 0)
+			{
+				return;
+			}
 			lock (this.devices)
 			{
 				if (!this.devices.TryGetValue(deviceid, out repeat))
@@ -77,6 +93,18 @@ namespace drasario
 
 		protected virtual void recognize(short deviceid, byte[] bitmap, int repeat)
 		{
+		}
+
+		/// <summary>
+		/// Hands the metadata of a recognition (sentences as the service parses them) on.
+		/// </summary>
+		protected void report(short deviceid, string data)
+		{
+			MetaDataCallback callback = this.metadatacallback;
+			if (callback != null)
+			{
+				callback(this.MetaDataContext, deviceid, data);
+			}
 		}
 
 		/// <summary>

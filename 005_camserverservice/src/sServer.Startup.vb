@@ -333,27 +333,41 @@ Partial Public Class sServer
 #Region "Second stage"
     ''' <summary>
     ''' The second startup stage, run on the first administrator dataset: the recorders start, the
-    ''' devices are attached and set to the current schedule, then the LPR engine, WS-Discovery and
-    ''' the timers.
+    ''' LPR engine is loaded before the devices are attached and set to the current schedule (which
+    ''' hands their frames to it), then WS-Discovery and the timers.
     ''' </summary>
     Private Sub start2()
         For i As Integer = 0 To MAXRECORDERS - 1
             recorders(i).Start()
         Next
-        attachbasedevices()
         attachlprengine()
+        attachbasedevices()
         attachwsdiscovery()
         attachtimers()
         startupcompleted = True
         updatelicensestatus()
     End Sub
 
+    Private Const LPRENGINEFILE As String = "lprengine.dll"
+
     ''' <summary>
-    ''' The engine keeps its configuration and system data in lpr\; its licence field is its own.
+    ''' The engine is the add-on installed in lpr\: the class of lpr\lprengine.dll that derives
+    ''' from cLPREngineBase, made with lpr\ as the folder of its configuration and system data.
+    ''' Without it the add-on is not installed and lprengine stays Nothing. Its licence field is
+    ''' its own.
     ''' </summary>
     Private Sub attachlprengine()
-        lprengine = New drasario.cLPREngineBase(addonlprpath)
+        Dim enginetype As Type
+        If Not IO.File.Exists(addonlprpath & LPRENGINEFILE) Then Exit Sub
+        Try
+            enginetype = Reflection.Assembly.LoadFrom(addonlprpath & LPRENGINEFILE).GetTypes().First(Function(t) t.IsSubclassOf(GetType(drasario.cLPREngineBase)))
+            lprengine = CType(Activator.CreateInstance(enginetype, addonlprpath), drasario.cLPREngineBase)
+        Catch ex As Exception
+            writeloginfo("LPR engine not loaded: " & ex.Message, EventLogEntryType.Warning)
+            Exit Sub
+        End Try
         lprengine.SetParams(atssystem.lprthreshold, atssystem.lprunknownchars, atssystem.lprgrammarfilter)
+        lprengine.ProvideMetaData(AddressOf metadatahandlerasync)
         basematrix.lprengine = lprengine
     End Sub
 
