@@ -8,7 +8,8 @@
 ''' mono adminserver.exe [--port 8501] [--id 1] [--name Server] [--level 1] [--data file]
 ''' --id: the server id given to a service that asks for none (its FORCEDSERVERID wins);
 ''' --level: the feature level sent, which must not be below the service's FEATURELEVEL.
-''' As licence server it always refuses: the licensed device count it sends is 0.
+''' As licence server it always refuses: the licensed device count it sends is 0, typed lines
+''' included.
 ''' </summary>
 Module mAdminServer
 
@@ -51,11 +52,23 @@ Module mAdminServer
                 Note("no service connected")
                 Continue Do
             End If
-            commander.SendCommandToAll(SplitLine(line))
+            commander.SendCommandToAll(refuselicence(SplitLine(line)))
         Loop
         ' Without input it goes on serving until it is stopped.
         Thread.Sleep(Timeout.Infinite)
         Return 0
+    End Function
+
+    ''' <summary>
+    ''' Typed lines license no device either: the licensed device count of "system
+    ''' identification" and of "server update" is sent as 0.
+    ''' </summary>
+    Private Function refuselicence(ByVal fields() As String) As String()
+        Dim index As Integer = -1
+        If fields.Length > 4 AndAlso fields(0) = "system" AndAlso fields(1) = "identification" Then index = 4
+        If fields.Length > 6 AndAlso fields(0) = "server" AndAlso fields(1) = "update" Then index = 6
+        If index > 0 Then fields(index) = "0"
+        Return fields
     End Function
 
     Private Sub connectionhandler(ByVal socket As Socket, ByVal group As Integer)
