@@ -108,6 +108,14 @@ namespace drasario
 		}
 
 		/// <summary>
+		/// The licence the engine itself holds for recognition; the base class holds none (0).
+		/// </summary>
+		protected virtual int license
+		{
+			get { return 0; }
+		}
+
+		/// <summary>
 		/// Restarts with the saved configuration.
 		/// </summary>
 		public virtual void Reattach()
@@ -121,6 +129,7 @@ namespace drasario
 		public sLPRConfig ReadConfigurationData()
 		{
 			sLPRConfig conf = new sLPRConfig();
+			conf.license = this.license;
 			string[] lines;
 			lock (this.datalock)
 			{
@@ -143,7 +152,6 @@ namespace drasario
 				}
 				switch (pair[0])
 				{
-					case "license": conf.license = value; break;
 					case "badchars": conf.badchars = value; break;
 					case "selections": conf.selections = value; break;
 					case "squareplates": conf.squareplates = value; break;
@@ -154,14 +162,13 @@ namespace drasario
 		}
 
 		/// <summary>
-		/// The licence field is the engine's own: the stored one is kept, whatever conf holds.
+		/// The licence field is the engine's own: it is not stored, whatever conf holds.
 		/// </summary>
 		public bool SaveConfigurationData(sLPRConfig conf)
 		{
 			lock (this.datalock)
 			{
-				conf.license = this.ReadConfigurationData().license;
-				string text = "license=" + conf.license + "\nbadchars=" + conf.badchars + "\nselections=" + conf.selections + "\nsquareplates=" + conf.squareplates + "\nblackbackground=" + conf.blackbackground + "\n";
+				string text = "badchars=" + conf.badchars + "\nselections=" + conf.selections + "\nsquareplates=" + conf.squareplates + "\nblackbackground=" + conf.blackbackground + "\n";
 				return this.write(CONFIGURATIONFILE, text);
 			}
 		}

@@ -3,9 +3,9 @@
 ''' engine is not rebuilt): the add-on the service loads from its lpr folder as lprengine.dll. It
 ''' reads no image: the plate that device N's frames show is the text of plateN.txt in that
 ''' folder (none while the file is missing or empty), and each frame the service hands it is
-''' reported as that plate, an "L" sentence. Frames reach it only while the engine's licence field
-''' licenses recognition; the stand-in holds no licence and validates no key, so it stays as the
-''' engine's configuration file has it.
+''' reported as that plate, an "L" sentence. Frames reach it only while the engine holds a
+''' licence for recognition; like a licence server, the stand-in holds none, so it recognises
+''' nothing the service hands it.
 ''' </summary>
 Public Class cLPREngine
     Inherits drasario.cLPREngineBase
