@@ -123,6 +123,28 @@ Public Class ServiceHost
     End Function
 
     ''' <summary>
+    ''' Starts an HTTP camera stand-in (stubs/camera/httpcamera.py) of a brand at a free port, its
+    ''' output lines going to output, and returns the port once it accepts connections.
+    ''' </summary>
+    Public Function Camera(ByVal brand As String, ByVal output As DataReceivedEventHandler, Optional ByVal arguments As String = "") As Integer
+        Dim port As Integer = FreePort()
+        Dim root As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
+        Run("/usr/bin/python3", """" & Path.Combine(root, "stubs", "camera", "httpcamera.py") & """ --brand " & brand & " --port " & port & " " & arguments, output)
+        Dim deadline As Date = Date.Now.AddSeconds(30)
+        Do
+            Try
+                Using probe As New TcpClient("127.0.0.1", port)
+                End Using
+                Return port
+            Catch ex As SocketException
+                Thread.Sleep(200)
+            End Try
+        Loop While Date.Now < deadline
+        Assert.Fail("camera " & brand & " not up")
+        Return 0
+    End Function
+
+    ''' <summary>
     ''' Starts the stand-in and the service, waits until start2 has run (the service then sends its
     ''' dataset to the administration server) and connects the client.
     ''' </summary>

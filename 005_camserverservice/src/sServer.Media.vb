@@ -1,7 +1,8 @@
 ''' <summary>
-''' Client commands of recorded and edge media, bookmarks, media stores, storage and backup tasks.
-''' Media goes out on the client's media connection (recordersenderprovider), named by the
-''' connection id the client got when it connected. Times are UTC file times, as the recorder,
+''' Client commands of live, recorded and edge media, bookmarks, media stores, storage and backup
+''' tasks. Recorded media goes out on the client's media connection (recordersenderprovider), live
+''' media on its matrix connection (basematrix), each named by the connection id the client got
+''' when it connected. Times are UTC file times, as the recorder,
 ''' the edge storage and the bookmark rows hold them.
 ''' </summary>
 Partial Public Class sServer
@@ -107,32 +108,56 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' Starts a new playback of the device on the media connection: the recorder's state kept on
-    ''' the connection between single-frame requests (last frame sent, audio position) starts
-    ''' afresh. The four Integer fields are the client's own.
+    ''' A client's live view of a device through the matrix: stream 0 primary video, 1 secondary
+    ''' video, 2 audio; framerate in frames a minute (0 every frame). multicast 0: unicast on the
+    ''' client's matrix connection connectionid. multicast 1: the device's multicast group (sent
+    ''' from MULTICASTSOURCEIP), opened by the first viewer and shared, counted under the client's
+    ''' own id connectionid until media close or the client's disconnect; the reply then names the
+    ''' group and port. clientdata is the client's own.
     ''' </summary>
-    Private Sub handlemediaopen(ByVal clientcontext As Short, ByVal clientdata1 As Integer, ByVal clientdata2 As Integer, ByVal deviceid As Short, ByVal connectionid As Long, ByVal clientdata3 As Integer, ByVal clientdata4 As Integer)
-        Dim mediasender As cMediaSender = resolvemediasender(connectionid)
-        If mediasender IsNot Nothing Then
-            mediasender.userint1 = 0
-            mediasender.userbool1 = False
-            mediasender.userlong1 = 0
-            mediasender.userlong2 = 0
-            mediasender.userlong3 = 0
-            mediasender.userlong4 = 0
-            mediasender.userlong5 = 0
+    Private Sub handlemediaopen(ByVal clientcontext As Short, ByVal stream As Integer, ByVal multicast As Integer, ByVal deviceid As Short, ByVal connectionid As Long, ByVal clientdata As Integer, ByVal framerate As Integer)
+        Dim reply As New List(Of String)(New String() {"media", "openresult", cConvert.ToString(deviceid), cConvert.ToString(connectionid), "error"})
+        Dim dictionary As Dictionary(Of Long, Integer) = clientcommander.GetUserDictionary2(clientcontext)
+
+        If deviceid >= 1 AndAlso deviceid <= basedevicedescriptors.Length AndAlso stream >= 0 AndAlso stream <= 2 AndAlso basematrix.IsChannelOpen(deviceid) Then
+            If multicast = 0 Then
+                basematrix.OpenUnicastStream(deviceid, connectionid, framerate / 60, stream)
+                reply(4) = "ok"
+            ElseIf dictionary IsNot Nothing AndAlso Not dictionary.ContainsKey(connectionid) Then
+                dictionary.Add(connectionid, (deviceid - 1) * 3 + stream)
+                With basedevicedescriptors(deviceid - 1)
+                    Dim counter As Integer = Choose(stream + 1, .multicastprimarycounter, .multicastsecondarycounter, .multicastaudiocounter)
+                    If counter = 0 Then basematrix.OpenMulticastStream(serverid, deviceid, framerate / 60, stream, keymulticastsourceip)
+                    Select Case stream
+                        Case 0 : .multicastprimarycounter += 1
+                        Case 1 : .multicastsecondarycounter += 1
+                        Case 2 : .multicastaudiocounter += 1
+                    End Select
+                End With
+                reply(4) = "ok"
+                reply.Add(cCommon.GetMulticastAddressesIPv4(serverid, deviceid)(stream))
+                reply.Add(cConvert.ToString(atssystem.multicastmediaport + cCommon.GetMulticastPortOffset(deviceid, stream)))
+            End If
         End If
-        clientcommander.SendCommand(New String() {"media", "openresult", cConvert.ToString(deviceid), cConvert.ToString(connectionid), If(mediasender Is Nothing, "error", "ok")}, clientcontext, False, 0, False)
+        clientcommander.SendCommand(reply.ToArray(), clientcontext, False, 0, False)
     End Sub
 
     ''' <summary>
-    ''' Ends the playback: the media connection is closed, which stops a running load and frees
-    ''' the edge replay that used it.
+    ''' Ends the client's multicast view connectionid (a unicast view ends when the client closes
+    ''' its matrix connection); the group closes with its last viewer. The fields as in media open.
     ''' </summary>
-    Private Sub handlemediaclose(ByVal clientcontext As Short, ByVal clientdata1 As Integer, ByVal clientdata2 As Integer, ByVal deviceid As Short, ByVal connectionid As Long, ByVal clientdata3 As Integer)
-        Dim mediasender As cMediaSender = resolvemediasender(connectionid)
-        If mediasender IsNot Nothing Then mediasender.Close()
-        clientcommander.SendCommand(New String() {"media", "closeresult", cConvert.ToString(deviceid), cConvert.ToString(connectionid), If(mediasender Is Nothing, "error", "ok")}, clientcontext, False, 0, False)
+    Private Sub handlemediaclose(ByVal clientcontext As Short, ByVal stream As Integer, ByVal multicast As Integer, ByVal deviceid As Short, ByVal connectionid As Long, ByVal clientdata As Integer)
+        Dim dictionary As Dictionary(Of Long, Integer) = clientcommander.GetUserDictionary2(clientcontext)
+        Dim found As Boolean = dictionary IsNot Nothing AndAlso dictionary.ContainsKey(connectionid)
+
+        If found Then
+            found = dictionary(connectionid) = (deviceid - 1) * 3 + stream
+            If found Then
+                dictionary.Remove(connectionid)
+                multicastdecrementstreamcore(deviceid, stream)
+            End If
+        End If
+        clientcommander.SendCommand(New String() {"media", "closeresult", cConvert.ToString(deviceid), cConvert.ToString(connectionid), If(found, "ok", "error")}, clientcontext, False, 0, False)
     End Sub
 
     ''' <summary>

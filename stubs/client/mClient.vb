@@ -10,6 +10,11 @@
 ''' connection id. Each sample received is saved as out/deviceid_n.jpg (JPEG), .h264 (H.264) or
 ''' .bin, and printed as "# sample | connection id | device id | media type | subtype | time |
 ''' file"; an end-of-stream marker prints "# media | id | end".
+''' !upload: opens a MediaUpload connection ("$upload", as above); !send | file | subtype then
+''' sends the file's bytes on it as audio samples of 800 bytes (audio subtype, default 2: G.711
+''' mu-law) at 8000 bytes a second.
+''' !multicast | group | port: joins the multicast group on 127.0.0.1 and saves its samples as a
+''' media connection does, printed with connection id "group:port".
 ''' !wait | ms: pauses the input.
 ''' After the input ends, the client stays until nothing has come in for 2 s.
 ''' </summary>
@@ -26,6 +31,7 @@ Module mClient
     Private outdir As String
     Private mediaids As New Dictionary(Of String, String)
     Private samplecounts As New Dictionary(Of Short, Integer)
+    Private uploadsocket As Socket
 
     Function Main(ByVal args() As String) As Integer
         port = CInt(GetOption(args, "--port", "8502"))
@@ -50,6 +56,9 @@ Module mClient
             Select Case fields(0)
                 Case "!matrix" : openmedia(eConnectionGroup.Matrix, "matrix")
                 Case "!sender" : openmedia(eConnectionGroup.MediaSender, "sender")
+                Case "!upload" : openmedia(eConnectionGroup.MediaUpload, "upload")
+                Case "!send" : sendaudio(fields(1), If(fields.Length > 2, cConvert.ToShort(fields(2)), 2S))
+                Case "!multicast" : joinmulticast(fields(1), cConvert.ToInteger(fields(2)))
                 Case "!wait" : Thread.Sleep(If(fields.Length > 1, cConvert.ToInteger(fields(1)), 1000))
                 Case Else
                     SyncLock mediaids
@@ -103,6 +112,10 @@ Module mClient
                 mediaids("$" & name) = id
             End SyncLock
             Note("media", name, id)
+            If group = eConnectionGroup.MediaUpload Then
+                uploadsocket = socket
+                Return
+            End If
             Dim reader As New Thread(Sub() receivemedia(socket, id))
             reader.IsBackground = True
             reader.Start()
@@ -131,6 +144,65 @@ Module mClient
         Loop
         Note("media", id, "closed")
         socket.Close()
+    End Sub
+
+    Private Sub sendaudio(ByVal file As String, ByVal subtype As Short)
+        Dim data() As Byte = IO.File.ReadAllBytes(file)
+        Try
+            For offset As Integer = 0 To data.Length - 1 Step 800
+                Dim size As Integer = Math.Min(800, data.Length - offset)
+                Dim sample(cSample.HEADERSIZE + size - 1) As Byte
+                sample(0) = &HCC
+                sample(1) = &HCC
+                Array.Copy(BitConverter.GetBytes(CShort(256 + subtype)), 0, sample, 2, 2)
+                Array.Copy(BitConverter.GetBytes(Date.UtcNow.ToFileTimeUtc), 0, sample, 6, 8)
+                Array.Copy(BitConverter.GetBytes(sample.Length), 0, sample, 14, 4)
+                Array.Copy(data, offset, sample, cSample.HEADERSIZE, size)
+                uploadsocket.Send(sample)
+                Thread.Sleep(size \ 8)
+            Next
+            Note("send", file, data.Length)
+        Catch ex As Exception
+            Note("send", file, "failed", ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Datagrams of a multicast stream: a 12-byte head (Int32 sample number, Int16 fragment
+    ''' index, Int16 fragment count, Int32 sample length) before each part of the sample.
+    ''' </summary>
+    Private Sub joinmulticast(ByVal group As String, ByVal groupport As Integer)
+        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+        Dim id As String = group & ":" & cConvert.ToString(groupport)
+        socket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+        socket.Bind(New Net.IPEndPoint(Net.IPAddress.Any, groupport))
+        socket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, New MulticastOption(Net.IPAddress.Parse(group), Net.IPAddress.Loopback))
+        Note("media", "multicast", id)
+        Dim reader As New Thread(
+            Sub()
+                Dim datagram(65535) As Byte
+                Dim sample() As Byte = Nothing
+                Dim number, parts As Integer
+                Do
+                    Dim n As Integer = socket.Receive(datagram)
+                    lastactivity = Date.Now
+                    If n < 12 Then Continue Do
+                    Dim index As Integer = BitConverter.ToInt16(datagram, 4)
+                    If index = 0 OrElse BitConverter.ToInt32(datagram, 0) <> number Then
+                        number = BitConverter.ToInt32(datagram, 0)
+                        sample = New Byte(BitConverter.ToInt32(datagram, 8) - 1) {}
+                        parts = 0
+                    End If
+                    Array.Copy(datagram, 12, sample, Math.Min(index * 1400, sample.Length), Math.Min(n - 12, sample.Length - Math.Min(index * 1400, sample.Length)))
+                    parts += 1
+                    If parts < BitConverter.ToInt16(datagram, 6) Then Continue Do
+                    Dim header As cSample = cSample.FromHeader(sample, False, 0)
+                    If header Is Nothing OrElse sample.Length <= cSample.HEADERSIZE Then Continue Do
+                    Note("sample", id, header.deviceid, header.mediatype, header.mediasubtype, header.absolutetimestamp, savesample(header, sample(1) = &HCD, sample.Skip(cSample.HEADERSIZE).ToArray()))
+                Loop
+            End Sub)
+        reader.IsBackground = True
+        reader.Start()
     End Sub
 
     ''' <summary>Writes the payload to out/deviceid_n with the extension of its kind; the file's path.</summary>
