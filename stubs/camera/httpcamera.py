@@ -19,8 +19,14 @@ Control (no authentication), on the same port:
 --down-after S --down-for D does the same once, S seconds after the start.
 With --rtsp PORT, RTSP-over-HTTP tunnel requests (they carry x-sessioncookie) are relayed to the
 RTSP stand-in (rtspcamera.py) on PORT, as a camera serves both on its HTTP port.
+Axis edge storage, with --replay PORT: the SD card holds one recording, from the camera's start to
+now (/axis-cgi/record/list.cgi), replayed over RTSP on PORT (554 for the service) at
+/axis-media/media.amp?recordingid=ID&pull=0|1 with "Range: clock=START-[STOP]": RTP/JPEG
+(RFC 2435) interleaved on the RTSP connection, the frames of media/replay*.jpg (standard Huffman
+tables, which RTP/JPEG leaves out) at --replay-fps, stamped from START; pull sends them as fast as
+it can up to STOP, else in real time until the connection closes. No authentication on PORT.
 """
-import argparse, base64, hashlib, math, os, queue, re, secrets, socket, struct, threading, time
+import argparse, base64, datetime, hashlib, math, os, queue, random, re, secrets, socket, struct, threading, time
 from http.server import BaseHTTPRequestHandler
 from urllib.parse import urlsplit, parse_qs
 
@@ -61,6 +67,7 @@ class Camera:
         self.nonce, self.uids, self.cookies = secrets.token_hex(16), set(), set()
         self.connections, self.eventqueues, self.up = set(), [], threading.Event()
         self.up.set()
+        self.started = time.time()
 
     def log(self, line):
         line = time.strftime('%H:%M:%S ') + line
@@ -355,8 +362,14 @@ class Handler(BaseHTTPRequestHandler):
         self.stream('multipart/x-mixed-replace; boundary=axismdb', parts())
 
     def axis_recordings(self):
-        self.reply('<?xml version="1.0"?><root><recordings totalnumberofrecordings="0" numberofrecordings="0">'
-                   '</recordings></root>', 'text/xml')
+        recording = ''
+        if self.server.args.replay:
+            stamp = lambda t: datetime.datetime.fromtimestamp(t, datetime.timezone.utc).strftime('%Y-%m-%dT%H:%M:%S.%fZ')
+            recording = ('<recording diskid="SD_DISK" recordingid="%d" starttime="%s" stoptime="%s" source="1"/>'
+                         % (int(self.server.started), stamp(self.server.started), stamp(time.time())))
+        count = 1 if recording else 0
+        self.reply('<?xml version="1.0"?><root><recordings totalnumberofrecordings="%d" numberofrecordings="%d">%s'
+                   '</recordings></root>' % (count, count, recording), 'text/xml')
 
     # ---- IQeye ----
     def iqeye_video(self):
@@ -516,6 +529,105 @@ class Handler(BaseHTTPRequestHandler):
             self.mjpeg('--ateasboundary\r\nContent-Length:%d\r\n', b'', self.rate(self.query.get('fps')))
 
 
+class Replay:
+    """The RTSP replay of the Axis edge recording (see the top), one thread a connection."""
+
+    def __init__(self, cam):
+        self.cam = cam
+        self.frames = [self.rtpjpeg(open(os.path.join(MEDIA, 'replay%d.jpg' % i), 'rb').read()) for i in (1, 2, 3)]
+        self.listener = socket.socket()
+        self.listener.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
+        self.listener.bind(('127.0.0.1', cam.args.replay))
+        self.listener.listen(16)
+        cam.log('UP replay port %d' % cam.args.replay)
+        threading.Thread(target=self.serve, daemon=True).start()
+
+    def serve(self):
+        while True:
+            threading.Thread(target=self.session, args=(self.listener.accept()[0],), daemon=True).start()
+
+    @staticmethod
+    def rtpjpeg(jpeg):
+        """What RTP/JPEG carries of a baseline JPEG: type, width / 8, height / 8, the two quantization
+        tables (one table serves both when the file has one) and the scan data."""
+        i, tables = 2, b''
+        while True:
+            marker, length = jpeg[i + 1], struct.unpack('>H', jpeg[i + 2:i + 4])[0]
+            body = jpeg[i + 4:i + 2 + length]
+            if marker == 0xDB:
+                tables += body[1:65]
+            elif marker == 0xC0:
+                height, width = struct.unpack('>HH', body[1:5])
+                kind = 1 if body[7] == 0x22 else 0
+            elif marker == 0xDA:
+                return kind, width // 8, height // 8, (tables * 2)[:128], jpeg[i + 2 + length:-2]
+            i += 2 + length
+
+    def session(self, conn):
+        reader, session, lock = conn.makefile('rb'), '%08X' % random.getrandbits(32), threading.Lock()
+        try:
+            while True:
+                lines = [reader.readline().decode('latin-1').strip()]
+                while lines[-1]:
+                    lines.append(reader.readline().decode('latin-1').strip())
+                if len(lines) < 2:
+                    return
+                method, url = lines[0].split()[:2]
+                headers = {k.strip().lower(): v.strip() for k, _, v in (l.partition(':') for l in lines[1:-1])}
+                self.cam.log('REPLAY %s %s %s' % (method, url, headers.get('range', '')))
+                extra, body, play = '', '', None
+                if parse_qs(urlsplit(url).query).get('recordingid', [''])[0] != str(int(self.cam.started)):
+                    extra = None
+                elif method == 'DESCRIBE':
+                    body = ('v=0\r\no=- 0 0 IN IP4 127.0.0.1\r\ns=Replay\r\nt=0 0\r\nm=video 0 RTP/AVP 26\r\n'
+                            'a=rtpmap:26 JPEG/90000\r\na=control:trackID=1\r\n')
+                    extra = 'Content-Base: %s/\r\nContent-Type: application/sdp\r\n' % url
+                elif method == 'SETUP':
+                    extra = 'Transport: RTP/AVP/TCP;unicast;interleaved=0-1\r\nSession: %s;timeout=60\r\n' % session
+                elif method == 'PLAY':
+                    clock = re.findall(r'(\d{8}T\d{6})', headers.get('range', ''))
+                    times = [datetime.datetime.strptime(c, '%Y%m%dT%H%M%S').replace(tzinfo=datetime.timezone.utc).timestamp() for c in clock]
+                    play = (times + [self.cam.started])[0], (times[1:] + [time.time()])[0], re.search(r'pull=(1|true)', url, re.I) is not None
+                    extra = 'Session: %s\r\nRange: %s\r\n' % (session, headers.get('range', 'npt=0-'))
+                cseq = headers.get('cseq', '0')
+                with lock:  # the replies and the frames of play share the connection
+                    if extra is None:
+                        conn.sendall(('RTSP/1.0 404 Not Found\r\nCSeq: %s\r\n\r\n' % cseq).encode())
+                    else:
+                        conn.sendall(('RTSP/1.0 200 OK\r\nCSeq: %s\r\n%sContent-Length: %d\r\n\r\n%s' % (cseq, extra, len(body), body)).encode())
+                if play:
+                    threading.Thread(target=self.play, args=(conn, lock) + play, daemon=True).start()
+                if method == 'TEARDOWN':
+                    return
+        except (OSError, ValueError):
+            pass
+        finally:
+            conn.close()
+
+    def play(self, conn, lock, start, stop, pull):
+        """Frames stamped start, start + 1/fps, ... up to stop (without pull: as time goes on); then
+        the connection idles until it is closed."""
+        fps, base, sequence, n = self.cam.args.replay_fps, random.getrandbits(31) | 1, random.getrandbits(16), 0
+        self.cam.log('REPLAY frames from %.1f to %.1f%s' % (start, stop, ' pull' if pull else ''))
+        try:
+            while start + n / fps <= (stop if pull else time.time()):
+                kind, width, height, tables, scan = self.frames[n % 3]
+                stamp = (base + n * 90000 // fps) & 0xFFFFFFFF
+                for offset in range(0, len(scan), 1400):
+                    header = struct.pack('>I', offset) + bytes((kind, 255, width, height))
+                    if offset == 0:
+                        header += struct.pack('>BBH', 0, 0, len(tables)) + tables
+                    marker = 0x80 if offset + 1400 >= len(scan) else 0
+                    packet = struct.pack('>BBHII', 0x80, marker | 26, sequence, stamp, 0x4A504547) + header + scan[offset:offset + 1400]
+                    with lock:
+                        conn.sendall(b'$\x00' + struct.pack('>H', len(packet)) + packet)
+                    sequence = (sequence + 1) & 0xFFFF
+                n += 1
+                time.sleep(0.01 if pull else 1.0 / fps)
+        except OSError:
+            pass
+
+
 H = Handler
 PANASONIC = [
     (r'/cgi-bin/getinfo', H.panasonic_info), (r'/cgi-bin/getuid', H.panasonic_getuid),
@@ -557,10 +669,14 @@ def main():
     p.add_argument('--log', help='file the requests, outputs, PTZ commands and talk-back are appended to')
     p.add_argument('--talkback', help='file the talk-back audio is appended to')
     p.add_argument('--rtsp', type=int, default=0, help='port of rtspcamera.py that RTSP-over-HTTP tunnel requests go to')
+    p.add_argument('--replay', type=int, default=0, help='axis: port of the edge recording\'s RTSP replay (554 for the service)')
+    p.add_argument('--replay-fps', type=int, default=5)
     p.add_argument('--down-after', type=float, default=0)
     p.add_argument('--down-for', type=int, default=10)
     args = p.parse_args()
     cam = Camera(args)
+    if args.replay and args.brand == 'axis':
+        Replay(cam)
     if args.down_after > 0:
         threading.Timer(args.down_after, cam.down, (args.down_for,)).start()
     try:
