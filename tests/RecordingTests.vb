@@ -16,15 +16,17 @@ Imports Xunit
 Public Class RecordingFixture
     Inherits ServiceHost
 
-    Public ReadOnly CameraPort As Integer = camera("")
-    Public ReadOnly EdgeStart As Date = Date.UtcNow
-    Public ReadOnly EdgePort As Integer = camera("--replay 554")
+    Public CameraPort, EdgePort As Integer
+    Public EdgeStart As Date
     Public ReadOnly InputSource As Integer = cCommon.GetDeviceEventSource(ADMINID, 2, DeviceSource.Input1)
     Public ReadOnly OldAtom As Integer = CInt(Date.UtcNow.AddHours(-3).ToFileTimeUtc() \ 1200000000L)
     Public Started As Date
 
     Public Sub New()
         Try
+            CameraPort = camera("")
+            EdgeStart = Date.UtcNow
+            EdgePort = camera("--replay 554")
             rule(1, "3"c, 0)
             rule(2, "4"c, 1)
             For id As Integer = 1 To 4
@@ -86,7 +88,7 @@ Public Class RecordingFixture
                        Catch ex As SocketException
                            Return False
                        End Try
-                   End Function, 20, "camera not up")
+                   End Function, 20, "camera not up: " & arguments)
         Return port
     End Function
 
