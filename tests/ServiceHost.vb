@@ -30,13 +30,18 @@ Public Class ServiceHost
     Public ReadOnly AdminPort As Integer = FreePort()
     Private processes As New List(Of Process)
     Private adminoutput As New Text.StringBuilder
+    Private admin As Process
+    Private serviceoutput As New Text.StringBuilder
     Private client As cCommander
     Private connected As New ManualResetEvent(False)
     Private received As New List(Of String())
+    ''' <summary>Environment variables of the service's process (set before Start).</summary>
+    Protected ReadOnly ServiceVariables As New Dictionary(Of String, String)
 
     Public Sub New()
         Try
             copyfolder(buildoutput("005_camserverservice", "src"), ServiceFolder)
+            copyfolder(Path.Combine(buildoutput("005_camserverservice", "src"), "mail", "en"), Path.Combine(ServiceFolder, "mail", "en"))
             copyfolder(buildoutput("stubs", "adminserver"), Path.Combine(Root, "adminserver"))
             File.WriteAllText(Path.Combine(ServiceFolder, "server.ini"), "ADMIN=127.0.0.1" & vbLf & "LOCALIP=127.0.0.1" & vbLf & "MULTICASTSOURCEIP=127.0.0.1" & vbLf)
             ' The service's first start makes data/server.db with checkdbdata; so does this, with no start.
@@ -60,7 +65,7 @@ Public Class ServiceHost
     End Function
 
     ''' <summary>The project's build output (same configuration as the tests').</summary>
-    Private Shared Function buildoutput(ByVal folder As String, ByVal project As String) As String
+    Protected Shared Function buildoutput(ByVal folder As String, ByVal project As String) As String
         Dim tests As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Return Path.Combine(tests.Parent.Parent.Parent.Parent.FullName, folder, project, "bin", tests.Parent.Name, tests.Name)
     End Function
@@ -110,14 +115,22 @@ Public Class ServiceHost
         info.WorkingDirectory = Root
         info.RedirectStandardInput = True
         info.RedirectStandardOutput = output IsNot Nothing
+        info.RedirectStandardError = output IsNot Nothing
         info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(ServiceFolder, "eventlog")
+        If program = "mono-service" Then
+            For Each variable As KeyValuePair(Of String, String) In ServiceVariables
+                info.EnvironmentVariables(variable.Key) = variable.Value
+            Next
+        End If
         Dim started As Process = Process.Start(info)
         SyncLock processes
             processes.Add(started)
         End SyncLock
         If output IsNot Nothing Then
             AddHandler started.OutputDataReceived, output
+            AddHandler started.ErrorDataReceived, output
             started.BeginOutputReadLine()
+            started.BeginErrorReadLine()
         End If
         Return started
     End Function
@@ -150,14 +163,20 @@ Public Class ServiceHost
     ''' </summary>
     Public Sub Start()
         Try
-            Run(Path.Combine(Root, "adminserver", "adminserver.exe"), "--port " & AdminPort & " --id " & ADMINID,
+            admin = Run(Path.Combine(Root, "adminserver", "adminserver.exe"), "--port " & AdminPort & " --id " & ADMINID,
                 Sub(sender, e)
                     SyncLock adminoutput
                         adminoutput.AppendLine(e.Data)
                         Monitor.PulseAll(adminoutput)
                     End SyncLock
                 End Sub)
-            Run("mono-service", "--debug -d:""" & ServiceFolder & """ -l:""" & Path.Combine(Root, "service.lock") & """ camserverservice.exe")
+            Run("mono-service", "--debug -d:""" & ServiceFolder & """ -l:""" & Path.Combine(Root, "service.lock") & """ camserverservice.exe",
+                Sub(sender, e)
+                    SyncLock serviceoutput
+                        serviceoutput.AppendLine(e.Data)
+                        Monitor.PulseAll(serviceoutput)
+                    End SyncLock
+                End Sub)
             SyncLock adminoutput
                 Dim deadline As Date = Date.Now.AddSeconds(90)
                 While Not adminoutput.ToString().Contains("dataset | set | server") AndAlso Date.Now < deadline
@@ -216,6 +235,41 @@ Public Class ServiceHost
         SyncLock received
             Return New List(Of String())(received)
         End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Types a line into the administration stand-in, which sends it to the service as an
+    ''' administration server does; like Ask, the client's messages seen by WaitFor start anew.
+    ''' </summary>
+    Public Sub AdminSend(ByVal line As String)
+        SyncLock received
+            received.Clear()
+        End SyncLock
+        admin.StandardInput.WriteLine(line)
+        admin.StandardInput.Flush()
+    End Sub
+
+    ''' <summary>The administration stand-in's output once it holds text count times.</summary>
+    Public Function AdminWaitFor(ByVal text As String, Optional ByVal count As Integer = 1) As String
+        Return waitoutput(adminoutput, text, count)
+    End Function
+
+    ''' <summary>The service's output (standard and error) once it holds text.</summary>
+    Public Function ServiceWaitFor(ByVal text As String) As String
+        Return waitoutput(serviceoutput, text, 1)
+    End Function
+
+    Private Shared Function waitoutput(ByVal output As Text.StringBuilder, ByVal text As String, ByVal count As Integer) As String
+        Dim deadline As Date = Date.Now.AddSeconds(90)
+        SyncLock output
+            Do
+                Dim all As String = output.ToString()
+                If (all.Length - all.Replace(text, "").Length) \ text.Length >= count Then Return all
+                Monitor.Wait(output, 1000)
+            Loop While Date.Now < deadline
+            Assert.Fail("no output " & text & ": " & output.ToString())
+        End SyncLock
+        Return Nothing
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

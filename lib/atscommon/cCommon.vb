@@ -137,9 +137,9 @@ Public NotInheritable Class cCommon
 
 #Region " Dates and times "
 
-    ''' <summary>A date literal for a DataTable filter expression.</summary>
+    ''' <summary>The day of value (without its time) as a date literal for a DataTable filter expression.</summary>
     Public Shared Function JETDateSQL(ByVal value As Date) As String
-        Return "#" & value.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#"
+        Return "#" & value.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "#"
     End Function
 
     ''' <summary>
