@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Threading
+Imports atsasqlnet
 Imports atscomm
 Imports atscommon
 Imports Xunit
@@ -8,12 +9,13 @@ Imports Xunit
 ''' <summary>
 ''' The service with two Axis camera stand-ins and the mail sink. Device 1 (AXIS214, PTZ) records
 ''' on events (rule 1); device 2 (AXIS211) records by rule 2: continuously on tomorrow's weekday
-''' only. Every line the stand-ins print goes to one log.
+''' only. Device 3 is an ioImage camera (its own analytics). Every line the stand-ins print goes to
+''' one log.
 ''' </summary>
 Public Class EventFixture
     Inherits ServiceHost
 
-    Public ReadOnly Ports(2) As Integer
+    Public ReadOnly Ports(3) As Integer
     Public ReadOnly MailPort As Integer = FreePort()
     Public ReadOnly Tomorrow As Integer = (CInt(Date.Now.DayOfWeek) + 1) Mod 7
     Private ReadOnly log As New Text.StringBuilder
@@ -29,6 +31,10 @@ Public Class EventFixture
             Next
             Sql("INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(?,'rule',60,120,300,?,?,?,?,?,?,?)", id, days(0), days(1), days(2), days(3), days(4), days(5), days(6))
         Next
+        Ports(3) = Camera("ioimage", AddressOf record, "--user root --password pass")
+        AddDevice(3, 30, 1, 0)
+        Sql("UPDATE DEVICES SET address=? WHERE id=3", "127.0.0.1:" & Ports(3))
+        Sql("UPDATE STREAMS SET mediatypeid=3,profile='' WHERE deviceid=3")
         Dim repository As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
         Run("/usr/bin/python3", """" & Path.Combine(repository, "stubs", "smtp", "smtpsink.py") & """ --out mails --port " & MailPort, AddressOf record)
         Sql("INSERT INTO MOTIONCONFIGURATION(id,sensitivity,history,objectsize,fpm,mask) VALUES(1,60,30,20,60,?)", New String("0"c, 300))
@@ -116,6 +122,12 @@ Public Class EventTests
         host.Control(1, "input=1&state=" & state)
     End Sub
 
+    ''' <summary>The device's recording state in a states recording message (device,state,...).</summary>
+    Private Shared Function recording(ByVal message() As String, ByVal deviceid As Integer) As String
+        Dim fields() As String = message(2).Split(","c)
+        Return fields(2 * Enumerable.Range(0, fields.Length \ 2).First(Function(i) fields(2 * i) = CStr(deviceid)) + 1)
+    End Function
+
     Private Function mail(ByVal first As Integer) As String
         Return File.ReadAllText(Path.Combine(host.Root, host.WaitLog("MAIL ", first).Substring(5).Split(" "c)(0)))
     End Function
@@ -174,6 +186,14 @@ Public Class EventTests
         waitevent(id, "0")
     End Sub
 
+    <Fact>
+    Public Sub CameraAnalyticsNotificationIsAnEventUntilItsResetTime()
+        Dim id As Integer = eventsource(3, DeviceSource.intrusion)
+        host.Control(3, "event=intrusion_detection&channel=1")
+        waitevent(id, "1")
+        waitevent(id, "0")
+    End Sub
+
     ''' <summary>An input event records, goes to a preset, pulses an output, calls a URL and mails two snapshots.</summary>
     <Fact>
     Public Sub EventRunsItsActions()
@@ -211,12 +231,14 @@ Public Class EventTests
     <Fact>
     Public Sub TestMailGoesToTheAdministratorAddresses()
         host.Ask("notification | define | 9999=1", "notification", "defineresult", "ok")
-        host.Ask("adminemail | add | 127.0.0.1:" & host.MailPort & " | from@test | admin@test |  | ", "adminemail", "addresult", "ok")
+        host.Ask("adminemail | add | 127.0.0.1 | from@test | admin@test |  | ", "adminemail", "addresult", "ok")
+        Dim id As String = host.Value("SELECT id FROM ADMINEMAIL WHERE addressto='admin@test'")
+        host.Ask("adminemail | update | " & id & " | 127.0.0.1:" & host.MailPort & " | from@test | admin2@test |  | ", "adminemail", "updateresult", "ok")
         Dim first As Integer = host.Mark()
         host.Ask("adminemail | test", "adminemail", "testresult", "ok")
-        Assert.Contains("| admin@test |", host.WaitLog("MAIL ", first))
+        Assert.Contains("| admin2@test |", host.WaitLog("MAIL ", first))
         Assert.Contains("test mail of the notification settings", mail(first))
-        host.Ask("adminemail | remove | " & host.Value("SELECT id FROM ADMINEMAIL WHERE addressto='admin@test'"), "adminemail", "removeresult", "ok")
+        host.Ask("adminemail | remove | " & id, "adminemail", "removeresult", "ok")
     End Sub
 
     <Fact>
@@ -288,9 +310,8 @@ Public Class EventTests
     <Fact>
     Public Sub SpecialDateTakesTheScheduleOfAnotherDay()
         Dim today As Date = Date.Today
-        Dim states As String = host.Ask(String.Join(",", "recordingrule | exceptions | " & today.Year, today.Month, today.Day, host.Tomorrow), "states", "recording")(2)
-        Assert.EndsWith("2,2", states)
-        Assert.EndsWith("2,0", host.Ask("recordingrule | exceptions | ", "states", "recording")(2))
+        Assert.Equal("2", recording(host.Ask(String.Join(",", "recordingrule | exceptions | " & today.Year, today.Month, today.Day, host.Tomorrow), "states", "recording"), 2))
+        Assert.Equal("0", recording(host.Ask("recordingrule | exceptions | ", "states", "recording"), 2))
     End Sub
 
     <Fact>
@@ -353,6 +374,85 @@ Public Class EventTests
         Assert.Equal("gate,false,4", host.Value("SELECT name||','||data||','||resettime FROM DYNAMICEVENT WHERE deviceid=1 AND sourceid=5"))
         host.Ask("device | dynamicevent | remove | 1 | 5 | 0", "device", "dynamicevent", "removeresult", "1", "5", "ok")
         Assert.Null(host.Value("SELECT sourceid FROM DYNAMICEVENT WHERE deviceid=1"))
+    End Sub
+
+End Class
+
+''' <summary>
+''' The service whose clock the tests set forward (libfaketime, Debian's libfaketime, reads the
+''' offset from a file): one device, recording by a rule that is off in the quarter of the start
+''' only; metadata kept for an hour, with one item three hours old and one new.
+''' </summary>
+Public Class ClockFixture
+    Inherits ServiceHost
+
+    Private ReadOnly clockfile As String = Path.Combine(Root, "faketime")
+    Private ReadOnly jump As Lazy(Of List(Of String()))
+
+    Public Sub New()
+        File.WriteAllText(clockfile, "+0")
+        ServiceVariables("LD_PRELOAD") = "/usr/lib/x86_64-linux-gnu/faketime/libfaketime.so.1"
+        ServiceVariables("FAKETIME_TIMESTAMP_FILE") = clockfile
+        ServiceVariables("FAKETIME_CACHE_DURATION") = "1"
+        AddDevice(1, 10, 1, 0)
+        Dim quarter As Integer = Date.Now.Hour * 4 + Date.Now.Minute \ 15
+        Dim schedule As String = New String("3"c, 96).Remove(quarter, 1).Insert(quarter, "0")
+        Sql("INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'rule',60,120,300,?,?,?,?,?,?,?)", schedule, schedule, schedule, schedule, schedule, schedule, schedule)
+        Sql("UPDATE DEVICES SET recordingruleid=1")
+        Sql("UPDATE SYSTEM2 SET value='1' WHERE variable='METADATALIMIT'")
+        Start()
+        Dim data As cASQLData = metadata()
+        data.PrepareQuery(1, "INSERT INTO source(devicesourceid,deviceid,data1,data2,timestamp,year,month,day,hour) VALUES(21,1,?,'',?,0,0,0,0)")
+        data.RunOnce(1, "old", Date.UtcNow.AddHours(-3).ToFileTimeUtc())
+        data.RunOnce(1, "new", Date.UtcNow.ToFileTimeUtc())
+        data.Close()
+        jump = New Lazy(Of List(Of String()))(AddressOf jumpquarter)
+    End Sub
+
+    Public Function metadata() As cASQLData
+        metadata = New cASQLData
+        metadata.Open(Path.Combine(ServiceFolder, "data", "metadata.db"))
+    End Function
+
+    ''' <summary>The client's messages once the service's clock was set 15 minutes forward (done once).</summary>
+    Public Function Jumped() As List(Of String())
+        Return jump.Value
+    End Function
+
+    Private Function jumpquarter() As List(Of String())
+        Ask("net | ping", "net", "ping")
+        File.WriteAllText(clockfile, "+900")
+        WaitFor("system", "timezone")
+        WaitFor("states", "recording")
+        Return Messages()
+    End Function
+End Class
+
+''' <summary>The quarter-hour schedule and the periodic jobs, their time brought forward.</summary>
+<Collection("service")>
+Public Class ClockTests
+    Implements IClassFixture(Of ClockFixture)
+
+    Private ReadOnly host As ClockFixture
+
+    Public Sub New(ByVal fixture As ClockFixture)
+        host = fixture
+    End Sub
+
+    <Fact>
+    Public Sub QuarterTickAppliesTheNewQuarterSchedule()
+        Assert.Contains(host.Jumped(), Function(v) v(0) = "states" AndAlso v(1) = "recording" AndAlso v(2) = "1,2")
+    End Sub
+
+    <Fact>
+    Public Sub PeriodicJobsCleanOldMetadataAndTellClientsTheTimeZone()
+        Dim zone() As String = host.Jumped().First(Function(v) v(0) = "system" AndAlso v(1) = "timezone")
+        Assert.Equal(CStr(CInt(TimeZoneInfo.Local.GetUtcOffset(Date.Now).TotalMinutes)), zone(2))
+        Dim data As cASQLData = host.metadata()
+        Dim rows As cASQLResultSet = data.RunResult("SELECT group_concat(data1) FROM source")
+        data.Close()
+        Assert.True(rows.Read())
+        Assert.Equal("new", rows.Item(0))
     End Sub
 
 End Class
