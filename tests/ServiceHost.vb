@@ -35,10 +35,13 @@ Public Class ServiceHost
     Private client As cCommander
     Private connected As New ManualResetEvent(False)
     Private received As New List(Of String())
+    ''' <summary>Environment variables of the service's process (set before Start).</summary>
+    Protected ReadOnly ServiceVariables As New Dictionary(Of String, String)
 
     Public Sub New()
         Try
             copyfolder(buildoutput("005_camserverservice", "src"), ServiceFolder)
+            copyfolder(Path.Combine(buildoutput("005_camserverservice", "src"), "mail", "en"), Path.Combine(ServiceFolder, "mail", "en"))
             copyfolder(buildoutput("stubs", "adminserver"), Path.Combine(Root, "adminserver"))
             File.WriteAllText(Path.Combine(ServiceFolder, "server.ini"), "ADMIN=127.0.0.1" & vbLf & "LOCALIP=127.0.0.1" & vbLf & "MULTICASTSOURCEIP=127.0.0.1" & vbLf)
             ' The service's first start makes data/server.db with checkdbdata; so does this, with no start.
@@ -114,6 +117,11 @@ Public Class ServiceHost
         info.RedirectStandardOutput = output IsNot Nothing
         info.RedirectStandardError = output IsNot Nothing
         info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(ServiceFolder, "eventlog")
+        If program = "mono-service" Then
+            For Each variable As KeyValuePair(Of String, String) In ServiceVariables
+                info.EnvironmentVariables(variable.Key) = variable.Value
+            Next
+        End If
         Dim started As Process = Process.Start(info)
         SyncLock processes
             processes.Add(started)
