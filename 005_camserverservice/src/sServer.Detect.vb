@@ -23,11 +23,13 @@ Partial Public Class sServer
     ''' A recognised ONVIF device becomes the one that the next "device add" (devicetypeid 0,
     ''' dynamicid = its id) stores. Reply: "device", "detectresult", address, result (0 recognised,
     ''' -1 unreachable, -2 not recognised), ONVIF flag, native device type id, dynamic id, and for
-    ''' ONVIF the type name and the profiles (level 1 list of id, token, name at level 0).
+    ''' ONVIF the type name, the profiles (level 1 list of id, token, name at level 0) and the
+    ''' service addresses (device, media, PTZ, event, analytics, imaging at level 0).
     ''' </summary>
     Private Sub detectordevicedetected(ByVal clientcontext As Short, ByVal params As cAsyncDetectParams)
         Dim typename As String = ""
         Dim profiles As New List(Of String)
+        Dim addresses As String = ""
         If Not centrallock() Then Exit Sub
         If params.basicresult = 0 AndAlso params.basicisonvif Then
             detectorparams = params
@@ -36,8 +38,9 @@ Partial Public Class sServer
             For Each profile As cDynamicProfile In params.outdynamicprofiles
                 profiles.Add(AJoin(0, New String() {cConvert.ToString(profile.id), profile.token, profile.name}))
             Next
+            addresses = AJoin(0, New String() {params.outdynamicdeviceaddress, params.outdynamicmediaaddress, params.outdynamicptzaddress, params.outdynamiceventaddress, params.outdynamicanalyticsaddress, params.outdynamicimagingservice})
         End If
-        clientcommander.SendCommand(New String() {"device", "detectresult", params.address, cConvert.ToString(params.basicresult), cConvert.ToString(params.basicisonvif), cConvert.ToString(params.outnativetypeid), cConvert.ToString(params.outdynamicid), typename, AJoin(1, profiles.ToArray())}, clientcontext, False, 0, False)
+        clientcommander.SendCommand(New String() {"device", "detectresult", params.address, cConvert.ToString(params.basicresult), cConvert.ToString(params.basicisonvif), cConvert.ToString(params.outnativetypeid), cConvert.ToString(params.outdynamicid), typename, AJoin(1, profiles.ToArray()), addresses}, clientcontext, False, 0, False)
         centralunlock()
     End Sub
 

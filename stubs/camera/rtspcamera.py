@@ -92,7 +92,9 @@ class Server(GstRtspServer.RTSPServer):
         if self.args.audio != 'none':
             launch += ' ' + AUDIO[self.args.audio]
         factory.set_launch('( %s )' % launch)
-        factory.set_shared(True)
+        # One pipeline per viewer: a viewer that sets up the video alone leaves the audio branch
+        # unlinked, which puts a shared pipeline in error and turns every later viewer away (503).
+        factory.set_shared(False)
         factory.set_address_pool(self.pool)
         factory.add_role_from_structure(Gst.Structure.from_string(
             'user, media.factory.access=(boolean)true, media.factory.construct=(boolean)true')[0])
