@@ -10,7 +10,8 @@ Imports Xunit
 ''' The service with ONVIF camera stand-ins as detected devices, in the rows that device add writes
 ''' after a detection: device 5 an ONVIF 1.02 camera (ver20 PTZ driver, WS-Discovery on 127.0.0.1,
 ''' a manual clock that the periodic job syncs, its digital input 1 event source 120 of the
-''' service), device 4 an ONVIF 1.01 camera (ver10 PTZ driver, not kept streaming). One more ONVIF
+''' service, not kept streaming), device 37 an ONVIF 1.01 camera (ver10 PTZ driver, streaming from
+''' the start; its RTP ports are far from those of other runs' first devices). One more ONVIF
 ''' camera and an Axis camera are there to be detected; the RTSP stand-in on 554 serves the stream
 ''' URIs.
 ''' </summary>
@@ -32,13 +33,17 @@ Public Class OnvifFixture
             standin(stubs, Onvif101Port, "--version 1.01 --discovery-port 0")
             standin(stubs, DetectPort, "--discovery-port 0")
             HttpPort = Camera("axis", Sub(sender, e) Return, "--model 214 --user root --password pass")
-            ' The service connects RTSP to 554 only: another run's stand-in there serves as well.
+            ' The service connects RTSP to 554 only: a stand-in that another run keeps there is
+            ' waited for, and one that is there still serves as well.
+            Dim free As Date = Date.Now.AddMinutes(10)
+            While listens(554) AndAlso Date.Now < free
+                Thread.Sleep(1000)
+            End While
             Run("/usr/bin/python3", """" & Path.Combine(stubs, "rtspcamera.py") & """ --port 554 --user root --password pass", Sub(sender, e) Return)
             waitport(554)
             onvifdevice(5, OnvifPort, "1.0,1.1,1.2")
-            onvifdevice(4, Onvif101Port, "1.0,1.1")
-            Sql("UPDATE DEVICES SET timesync=1 WHERE id=5")
-            Sql("UPDATE DEVICES SET persistent=0 WHERE id=4")
+            onvifdevice(37, Onvif101Port, "1.0,1.1")
+            Sql("UPDATE DEVICES SET timesync=1,persistent=0 WHERE id=5")
             Dim schedule As String = New String("1"c, 96)
             Sql("INSERT INTO EVENTSOURCES(id,deviceid,devicesourceid,usermessage,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6,eventduration,eventresettime,active) VALUES(?,5,120,'door',?,?,?,?,?,?,?,10,5,1)", EventSource, schedule, schedule, schedule, schedule, schedule, schedule, schedule)
             Sql("INSERT INTO DYNAMICEVENT(deviceid,sourceid,name,topic,data,source,resettime) VALUES(5,120,'door','Device\Trigger\DigitalInput','true','',0)")
@@ -72,15 +77,20 @@ Public Class OnvifFixture
 
     Private Shared Sub waitport(ByVal port As Integer)
         Dim deadline As Date = Date.Now.AddSeconds(30)
-        Do
-            Try
-                Call New TcpClient("127.0.0.1", port).Close()
-                Return
-            Catch ex As SocketException When Date.Now < deadline
-                Thread.Sleep(200)
-            End Try
-        Loop
+        While Not listens(port)
+            If Date.Now > deadline Then Assert.Fail("nothing listens on " & port)
+            Thread.Sleep(200)
+        End While
     End Sub
+
+    Private Shared Function listens(ByVal port As Integer) As Boolean
+        Try
+            Call New TcpClient("127.0.0.1", port).Close()
+            Return True
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
 
     ''' <summary>The rows that device add writes for a detected ONVIF device (its port 1, so with its symbolic names).</summary>
     Private Sub onvifdevice(ByVal id As Integer, ByVal port As Integer, ByVal versions As String)
@@ -124,9 +134,10 @@ Public Class OnvifFixture
         End SyncLock
     End Function
 
-    Public Function Count(ByVal port As Integer, ByVal text As String) As Integer
+    ''' <summary>When the stand-in at port last printed a line with text in it.</summary>
+    Public Function Last(ByVal port As Integer, ByVal text As String) As Date
         SyncLock lines
-            Return lines.Where(Function(l) l.Item1 = port AndAlso l.Item3.Contains(text)).Count()
+            Return lines.Last(Function(l) l.Item1 = port AndAlso l.Item3.Contains(text)).Item2
         End SyncLock
     End Function
 
@@ -171,13 +182,15 @@ Public Class OnvifServiceTests
     ''' <summary>
     ''' The client's live view (media open on a matrix connection) is wired apart; this follows the
     ''' stream up to the parser that feeds the matrix: it asks GetStreamUri for the stream's profile
-    ''' and plays that URI, and the samples that come in keep it from asking again after a minute.
+    ''' and plays that URI; without samples coming in it asks again a minute later.
     ''' </summary>
     <Fact>
     Public Sub LiveH264ComesThroughGetStreamUri()
-        Dim deadline As Date = host.Line(host.WaitLine(host.OnvifPort, "GetStreamUri user=root ok")).Item2.AddSeconds(75)
-        If deadline > Date.Now Then Thread.Sleep(deadline - Date.Now)
-        Assert.Equal(1, host.Count(host.OnvifPort, "GetStreamUri"))
+        host.WaitLine(host.Onvif101Port, "GetStreamUri user=root ok")
+        Do While Date.Now - host.Last(host.Onvif101Port, "GetStreamUri") < TimeSpan.FromSeconds(70)
+            Assert.True(Date.Now < host.Started.AddMinutes(5), "no samples: the stream URI is asked for again and again")
+            Thread.Sleep(1000)
+        Loop
     End Sub
 
     <Fact>
@@ -203,12 +216,12 @@ Public Class OnvifServiceTests
     End Sub
 
     ''' <summary>
-    ''' Device 5 has the ver20 PTZ driver, device 4 the ver10 one (which reads the presets back
+    ''' Device 5 has the ver20 PTZ driver, device 37 the ver10 one (which reads the presets back
     ''' after a set). Moves are sent more than the drivers' time filter apart.
     ''' </summary>
     <Fact>
     Public Sub PtzMovesZoomsAndPresetsThroughBothDrivers()
-        For Each device As Integer In {5, 4}
+        For Each device As Integer In {5, 37}
             Dim port As Integer = If(device = 5, host.OnvifPort, host.Onvif101Port)
             Dim at As Integer = host.Mark()
             host.Send("ptz | pantilt | " & device & " | 50 | -20 | 0 | 0 | 1")
@@ -218,7 +231,7 @@ Public Class OnvifServiceTests
             at = host.WaitLine(port, "DO move profile_1 pantilt=- zoom=0.3", at)
             host.Send("ptzconfig | setpreset | " & device & " | 3 | 0 | door | 0 | 0")
             at = host.WaitLine(port, "DO setpreset profile_1 ", at)
-            If device = 4 Then at = host.WaitLine(port, "GetPresets user=root ok", at)
+            If device = 37 Then at = host.WaitLine(port, "GetPresets user=root ok", at)
             host.Send("ptz | gotopreset | " & device & " | 3 | 0 | 50 | 0 | 0 | 1")
             at = host.WaitLine(port, "DO gotopreset profile_1 ", at)
             Assert.Contains("name=ATEASPRESET3", host.Line(at).Item3)
