@@ -9,13 +9,14 @@ Imports Xunit
 ''' <summary>
 ''' The service with two Axis camera stand-ins and the mail sink. Device 1 (AXIS214, PTZ) records
 ''' on events (rule 1); device 2 (AXIS211) records by rule 2: continuously on tomorrow's weekday
-''' only. Device 3 is an ioImage camera (its own analytics). Every line the stand-ins print goes to
+''' only. Device 3 is an ioImage camera (its own analytics), device 4 a Sanyo camera (its analytics
+''' tags). Every line the stand-ins print goes to
 ''' one log.
 ''' </summary>
 Public Class EventFixture
     Inherits ServiceHost
 
-    Public ReadOnly Ports(3) As Integer
+    Public ReadOnly Ports(4) As Integer
     Public ReadOnly MailPort As Integer = FreePort()
     Public ReadOnly Tomorrow As Integer = (CInt(Date.Now.DayOfWeek) + 1) Mod 7
     Private ReadOnly log As New Text.StringBuilder
@@ -35,6 +36,9 @@ Public Class EventFixture
         AddDevice(3, 30, 1, 0)
         Sql("UPDATE DEVICES SET address=? WHERE id=3", "127.0.0.1:" & Ports(3))
         Sql("UPDATE STREAMS SET mediatypeid=3,profile='' WHERE deviceid=3")
+        Ports(4) = Camera("sanyo", AddressOf record, "--user root --password pass")
+        AddDevice(4, 40, 1, 0)
+        Sql("UPDATE DEVICES SET address=? WHERE id=4", "127.0.0.1:" & Ports(4))
         Dim repository As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
         Run("/usr/bin/python3", """" & Path.Combine(repository, "stubs", "smtp", "smtpsink.py") & """ --out mails --port " & MailPort, AddressOf record)
         Sql("INSERT INTO MOTIONCONFIGURATION(id,sensitivity,history,objectsize,fpm,mask) VALUES(1,60,30,20,60,?)", New String("0"c, 300))
@@ -135,7 +139,7 @@ Public Class EventTests
     <Fact>
     Public Sub InputChangeIsAnEventForClientsAndAdministrationUntilItsResetTime()
         input(0)
-        Dim id As Integer = eventsource(1, 21)
+        Dim id As Integer = eventsource(1, 32)
         input(1)
         Dim started() As String = waitevent(id, "1")
         Assert.Equal({"msg", "60", "1", "Server", "camera1"}, started.Skip(4).Take(5))
@@ -148,17 +152,17 @@ Public Class EventTests
     <Fact>
     Public Sub ConditionLockAndScheduleDecideWhetherAnInputIsAnEvent()
         input(1)
-        Dim id As Integer = eventsource(1, 21, condition:=1)
+        Dim id As Integer = eventsource(1, 32, condition:=1)
         input(0)
         waitevent(id, "1")
         input(1)
         waitevent(id, "0")
         Dim quarter As Integer = Date.Now.Hour * 4 + Date.Now.Minute \ 15
-        eventsource(1, 21, New String("0"c, 96).Remove((quarter + 2) Mod 96, 1).Insert((quarter + 2) Mod 96, "1"), 1)
+        eventsource(1, 32, New String("0"c, 96).Remove((quarter + 2) Mod 96, 1).Insert((quarter + 2) Mod 96, "1"), 1)
         input(0)
         noevent(id, 3)
         input(1)
-        eventsource(1, 21, condition:=1)
+        eventsource(1, 32, condition:=1)
         send("device | lockevents | 1")
         input(0)
         noevent(id, 3)
@@ -194,11 +198,21 @@ Public Class EventTests
         waitevent(id, "0")
     End Sub
 
+    ''' <summary>The Sanyo camera's digital-motion tag (21) starts and ends an event of its own.</summary>
+    <Fact>
+    Public Sub SanyoAnalyticsTagIsAnEvent()
+        Dim id As Integer = eventsource(4, 21)
+        host.Control(4, "motion=1")
+        waitevent(id, "1")
+        host.Control(4, "motion=0")
+        waitevent(id, "0")
+    End Sub
+
     ''' <summary>An input event records, goes to a preset, pulses an output, calls a URL and mails two snapshots.</summary>
     <Fact>
     Public Sub EventRunsItsActions()
         input(0)
-        Dim id As Integer = eventsource(1, 21)
+        Dim id As Integer = eventsource(1, 32)
         For Each action As String In {"remove | {0}", "add | {0} | 7 | 1 | 0 | 1", "ptz | {0} | 7 | 1 | 3", "output | {0} | 7 | 1 | 1 | 2000 | 1 | 0 | 0",
                                       "url | {0} | 7 | 1 | /local/event.cgi?n=1@root@pass |  |  |  |  |  |  |  |  | ",
                                       "mail | {0} | 7 | 1 | to@test | 2 | 500 | 127.0.0.1:" & host.MailPort & " | from@test |  | "}
@@ -256,16 +270,16 @@ Public Class EventTests
     <Fact>
     Public Sub MetadataStatisticsAndDetailsListTheEvents()
         input(0)
-        Dim id As Integer = eventsource(1, 21)
+        Dim id As Integer = eventsource(1, 32)
         input(1)
         waitevent(id, "1")
         input(0)
         waitevent(id, "0")
         Dim now As Date = Date.Now
-        Dim stats As String = host.Ask(String.Join(" | ", "metadata", "loadstats", 5, 1, 21, "", now.Year, now.Month, 0, 0), "metadata", "loadstats", "5")(6)
+        Dim stats As String = host.Ask(String.Join(" | ", "metadata", "loadstats", 5, 1, 32, "", now.Year, now.Month, 0, 0), "metadata", "loadstats", "5")(6)
         Assert.Contains(AJoin(0, CStr(now.Year), CStr(now.Month), CStr(now.Day), "1"), stats)
-        Dim details As String = host.Ask(String.Join(" | ", "metadata", "loaddetails", 6, 1, 21, "", now.Year, now.Month, now.Day, now.Hour), "metadata", "loaddetails", "6", "1")(4)
-        Assert.Contains(ChrW(&H1E) & AJoin(0, "21", ""), details)
+        Dim details As String = host.Ask(String.Join(" | ", "metadata", "loaddetails", 6, 1, 32, "", now.Year, now.Month, now.Day, now.Hour), "metadata", "loaddetails", "6", "1")(4)
+        Assert.Contains(ChrW(&H1E) & AJoin(0, "32", ""), details)
     End Sub
 
     <Fact>
@@ -335,7 +349,7 @@ Public Class EventTests
     <Fact>
     Public Sub ConfirmedExtendedEventIsNotSentAgain()
         input(0)
-        Dim id As Integer = eventsource(1, 21, New String("2"c, 96), extended:=1)
+        Dim id As Integer = eventsource(1, 32, New String("2"c, 96), extended:=1)
         Dim eventids As New List(Of String)
         For i As Integer = 0 To 1
             send("net | ping")
@@ -355,7 +369,7 @@ Public Class EventTests
     <Fact>
     Public Sub DynamicScheduleIsReportedAndFollowed()
         input(0)
-        Dim id As Integer = eventsource(1, 21, New String("0"c, 96), dynamicsource:=1, dynamicschedule:=777)
+        Dim id As Integer = eventsource(1, 32, New String("0"c, 96), dynamicsource:=1, dynamicschedule:=777)
         host.AdminSend("dynamicschedule | update | 777 | 1")
         Thread.Sleep(1000)
         input(1)
@@ -402,7 +416,7 @@ Public Class ClockFixture
         Sql("UPDATE SYSTEM2 SET value='1' WHERE variable='METADATALIMIT'")
         Start()
         Dim data As cASQLData = metadata()
-        data.PrepareQuery(1, "INSERT INTO source(devicesourceid,deviceid,data1,data2,timestamp,year,month,day,hour) VALUES(21,1,?,'',?,0,0,0,0)")
+        data.PrepareQuery(1, "INSERT INTO source(devicesourceid,deviceid,data1,data2,timestamp,year,month,day,hour) VALUES(32,1,?,'',?,0,0,0,0)")
         data.RunOnce(1, "old", Date.UtcNow.AddHours(-3).ToFileTimeUtc())
         data.RunOnce(1, "new", Date.UtcNow.ToFileTimeUtc())
         data.Close()

@@ -138,12 +138,18 @@ Partial Public Class sServer
     End Function
 
     ''' <summary>
-    ''' The analytic function of a device analytics source: Lineinputnumbers to Regionofinterest
-    ''' are the AnalyticFlags bits in order; any other source has none.
+    ''' The analytic function of a device analytics source, the tag the camera's I/O parser reports:
+    ''' as attachioparser polls them, the face tag (31) belongs to the crowded/exclusion group and
+    ''' the missing-object (20) and digital-motion (21) tags to the camera/area group; any other
+    ''' source has none.
     ''' </summary>
     Private Function convertanalyticsource(ByVal source As Integer) As AnalyticFlags
-        If source < DeviceSource.Lineinputnumbers OrElse source > DeviceSource.Regionofinterest Then Return AnalyticFlags.None
-        Return CType(1 << (source - DeviceSource.Lineinputnumbers), AnalyticFlags)
+        Select Case source
+            Case 20 : Return AnalyticFlags.camera
+            Case 21 : Return AnalyticFlags.areadetection
+            Case 31 : Return AnalyticFlags.crowded
+        End Select
+        Return AnalyticFlags.None
     End Function
 
     ''' <summary>

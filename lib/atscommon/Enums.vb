@@ -8,9 +8,10 @@ Public Delegate Sub MetaDataCallback(ByVal context As Short, ByVal deviceid As S
 ''' <summary>
 ''' Event sources of one device (0..255). Motion and ping are raised and scheduled under the same
 ''' number. Direction up to Virtualline - 1 are the server-side video analytics, the last of them
-''' the server motion (Event_motion_2). 7..11 are the licence plate sources, 21..28 the inputs,
-''' 51..100 the device's own event engine (DEVICEEVENTSOURCES id = source - 50) and 110 the manual
-''' recording.
+''' the server motion (Event_motion_2). 7..11 are the licence plate sources, Lineinputnumbers up to
+''' Regionofinterest the camera's own analytics (the tags its I/O parser reports), 32..39 the
+''' inputs, 51..100 the device's own event engine (DEVICEEVENTSOURCES id = source - 50) and 110
+''' the manual recording.
 ''' </summary>
 Public Enum DeviceSource As Integer
     Motion = 1
@@ -22,10 +23,10 @@ Public Enum DeviceSource As Integer
     Virtualline = 5
     Lineinputnumbersrecognition = 7
     Xmllineinputnumbersrecognition = 11
-    Lineinputnumbers = 12
-    Regionofinterest = 16
-    Input1 = 21
-    Input8 = 28
+    Lineinputnumbers = 20
+    Regionofinterest = 31
+    Input1 = 32
+    Input8 = 39
     intrusion = 51
     tripwire = 52
     fence = 53

@@ -16,13 +16,15 @@ Public Class cTimer
     Public Event Quarter(ByVal day As Integer, ByVal quarter As Integer)
 
     Private alarms As New Dictionary(Of Integer, cAlarm)
-    Private ticker As Timer
-    Private tickbusy As Integer
+    Private ticker As Thread
     Private lastquarter As Integer
 
     Public Sub New()
         lastquarter = GetDayIndex() * 96 + GetQuarterIndex()
-        ticker = New Timer(AddressOf tick, Nothing, TICKMS, TICKMS)
+        ' A thread of its own, so that a busy thread pool cannot hold the alarms back.
+        ticker = New Thread(AddressOf tickloop)
+        ticker.IsBackground = True
+        ticker.Start()
     End Sub
 
     ''' <summary>A monotonic time stamp in 100 ns units.</summary>
@@ -69,37 +71,38 @@ Public Class cTimer
         End SyncLock
     End Sub
 
-    Private Sub tick(ByVal state As Object)
-        ' A tick that overlaps a slow handler is skipped.
-        If Interlocked.Exchange(tickbusy, 1) = 1 Then Exit Sub
-        Try
-            Dim now As Date = Date.Now
-            Dim due As New List(Of Integer)
-            SyncLock alarms
-                Dim gone As New List(Of Integer)
-                For Each entry As KeyValuePair(Of Integer, cAlarm) In alarms
-                    If entry.Value.nextdate > now Then Continue For
-                    due.Add(entry.Key)
-                    If Not advance(entry.Value, now) Then gone.Add(entry.Key)
-                Next
-                For Each id As Integer In gone
-                    alarms.Remove(id)
-                Next
-            End SyncLock
+    Private Sub tickloop()
+        Do
+            Thread.Sleep(TICKMS)
+            tick()
+        Loop
+    End Sub
 
-            For Each id As Integer In due
-                RaiseEvent Alarm(id)
+    Private Sub tick()
+        Dim now As Date = Date.Now
+        Dim due As New List(Of Integer)
+        SyncLock alarms
+            Dim gone As New List(Of Integer)
+            For Each entry As KeyValuePair(Of Integer, cAlarm) In alarms
+                If entry.Value.nextdate > now Then Continue For
+                due.Add(entry.Key)
+                If Not advance(entry.Value, now) Then gone.Add(entry.Key)
             Next
+            For Each id As Integer In gone
+                alarms.Remove(id)
+            Next
+        End SyncLock
 
-            Dim day As Integer = CInt(now.DayOfWeek)
-            Dim quarter As Integer = now.Hour * 4 + now.Minute \ 15
-            If day * 96 + quarter <> lastquarter Then
-                lastquarter = day * 96 + quarter
-                RaiseEvent Quarter(day, quarter)
-            End If
-        Finally
-            tickbusy = 0
-        End Try
+        For Each id As Integer In due
+            RaiseEvent Alarm(id)
+        Next
+
+        Dim day As Integer = CInt(now.DayOfWeek)
+        Dim quarter As Integer = now.Hour * 4 + now.Minute \ 15
+        If day * 96 + quarter <> lastquarter Then
+            lastquarter = day * 96 + quarter
+            RaiseEvent Quarter(day, quarter)
+        End If
     End Sub
 
     ''' <summary>
