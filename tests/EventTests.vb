@@ -117,11 +117,6 @@ Public Class EventTests
         Assert.DoesNotContain(host.Messages(), Function(v) v(0) = "event" AndAlso v(1) = CStr(id))
     End Sub
 
-    ''' <summary>Sends commands that have no reply, and waits until the service has run them.</summary>
-    Private Sub send(ByVal commands As String)
-        host.Ask(commands & vbLf & "net | ping", "net", "ping")
-    End Sub
-
     Private Sub input(ByVal state As Integer)
         host.Control(1, "input=1&state=" & state)
     End Sub
@@ -163,10 +158,10 @@ Public Class EventTests
         noevent(id, 3)
         input(1)
         eventsource(1, 32, condition:=1)
-        send("device | lockevents | 1")
+        host.Send("device | lockevents | 1")
         input(0)
         noevent(id, 3)
-        send("device | unlockevents | 1")
+        host.Send("device | unlockevents | 1")
         waitevent(id, "1")
         input(1)
         waitevent(id, "0")
@@ -238,7 +233,7 @@ Public Class EventTests
     <Fact>
     Public Sub OutputPulseCommandSwitchesTheCameraOutput()
         Dim first As Integer = host.Mark()
-        send("output | pulse | 1 | 1 | 3")
+        host.Send("output | pulse | 1 | 1 | 3")
         host.WaitLog("OUTPUT 1 1 pulse=3000", first)
     End Sub
 
@@ -260,7 +255,7 @@ Public Class EventTests
         host.Ask("motiondetection | reset | 1" & vbLf & "motiondetection | add | 1", "motiondetection", "addresult", "1", "1", "ok")
         Assert.StartsWith(AJoin(0, "I", "1", ""), host.Ask("metadata | attach | 1 | I", "metadata", "data", "1")(3))
         Assert.StartsWith(AJoin(0, "M", "1", ""), host.Ask("metadata | attach | 1 | M", "metadata", "data", "1")(3))
-        send("metadata | detach | 1 | M")
+        host.Send("metadata | detach | 1 | M")
         Thread.Sleep(1000)
         host.Ask("net | ping", "net", "ping")
         Thread.Sleep(1500)
@@ -352,7 +347,7 @@ Public Class EventTests
         Dim id As Integer = eventsource(1, 32, New String("2"c, 96), extended:=1)
         Dim eventids As New List(Of String)
         For i As Integer = 0 To 1
-            send("net | ping")
+            host.Send("net | ping")
             input(1)
             eventids.Add(waitevent(id, "2")(11))
             input(0)

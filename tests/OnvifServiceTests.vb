@@ -141,10 +141,6 @@ Public Class OnvifFixture
         End SyncLock
     End Function
 
-    ''' <summary>Sends commands that have no reply, and waits until the service has run them.</summary>
-    Public Sub Send(ByVal commands As String)
-        Ask(commands & vbLf & "net | ping", "net", "ping")
-    End Sub
 End Class
 
 ''' <summary>ONVIF devices through the running service.</summary>

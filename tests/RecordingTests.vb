@@ -24,9 +24,9 @@ Public Class RecordingFixture
 
     Public Sub New()
         Try
-            CameraPort = camera("")
+            CameraPort = Camera("axis", Sub(sender, e) Return, "--user root --password pass")
             EdgeStart = Date.UtcNow
-            EdgePort = camera("--replay 554")
+            EdgePort = Camera("axis", Sub(sender, e) Return, "--user root --password pass --replay 554")
             rule(1, "3"c, 0)
             rule(2, "4"c, 1)
             For id As Integer = 1 To 4
@@ -75,22 +75,6 @@ Public Class RecordingFixture
         Dim s() As String = days.Select(Function(d) New String(d)).ToArray()
         Sql("INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6,prealarm,prealarmduration,prealarmrate) VALUES(?,?,60,120,300,?,?,?,?,?,?,?,?,5,3)", id, "rule" & id, s(0), s(1), s(2), s(3), s(4), s(5), s(6), prealarm)
     End Sub
-
-    ''' <summary>An Axis camera stand-in at a free port, once it accepts connections.</summary>
-    Private Function camera(ByVal arguments As String) As Integer
-        Dim port As Integer = FreePort()
-        Dim repository As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
-        Run("/usr/bin/python3", """" & Path.Combine(repository, "stubs", "camera", "httpcamera.py") & """ --brand axis --user root --password pass --port " & port & " " & arguments, Sub(sender, e) Return)
-        Eventually(Function()
-                       Try
-                           Call New TcpClient("127.0.0.1", port).Close()
-                           Return True
-                       Catch ex As SocketException
-                           Return False
-                       End Try
-                   End Function, 20, "camera not up: " & arguments)
-        Return port
-    End Function
 
     ''' <summary>Polls a condition for up to seconds.</summary>
     Public Shared Sub Eventually(ByVal condition As Func(Of Boolean), ByVal seconds As Integer, ByVal what As String)
@@ -181,11 +165,6 @@ Public Class RecordingTests
         If wait > TimeSpan.Zero Then Thread.Sleep(wait)
     End Sub
 
-    ''' <summary>Sends the commands and waits for the reply to a ping sent after them.</summary>
-    Private Sub send(ByVal commands As String)
-        host.Ask(commands & vbLf & "net | ping", "net", "ping")
-    End Sub
-
     ''' <summary>The rows (fields) of a result set sent as text, without its head.</summary>
     Private Shared Function rows(ByVal resultset As String) As List(Of String())
         Return ASplit(1, resultset).Skip(1).Select(Function(r) ASplit(0, r)).ToList()
@@ -236,7 +215,7 @@ Public Class RecordingTests
         Next
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
             Dim first As Long = ago(3), last As Long = ago(1)
-            send("media | load | 1 | 2 | 1 | " & first & " | " & last & " | " & link.Id & " | 0 | 0")
+            host.Send("media | load | 1 | 2 | 1 | " & first & " | " & last & " | " & link.Id & " | 0 | 0")
             Dim times As List(Of Long) = link.Wait(Function(s) link.Ends = 1)
             Assert.InRange(times.Count, 5, 15)
             Assert.Equal(times.OrderBy(Function(t) t), times)
@@ -251,7 +230,7 @@ Public Class RecordingTests
             Dim t As Long = ago(2)
             Dim frames As New List(Of Long)
             For Each request As String In {"loadsample | 1 | {0} | {1} | 0 | 1 | 0", "loadsample | 1 | {0} | {1} | 0 | 0 | 0", "loadsamplem | 1 | {0} | {1} | 0 | 1 | 0 | 0"}
-                send("media | " & String.Format(request, t, link.Id))
+                host.Send("media | " & String.Format(request, t, link.Id))
                 frames = link.Wait(Function(s) s.Count = frames.Count + 1)
             Next
             Assert.InRange(frames(0), t, t + 10000000)
@@ -259,7 +238,7 @@ Public Class RecordingTests
             Assert.Equal(frames(0), frames(2))
         End Using
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
-            send("media | loadpreview | 1 | 2 | 1 | " & ago(5) & " | " & ago(1) & " | 1 | " & link.Id)
+            host.Send("media | loadpreview | 1 | 2 | 1 | " & ago(5) & " | " & ago(1) & " | 1 | " & link.Id)
             Dim times As List(Of Long) = link.Wait(Function(s) link.Ends = 1)
             Assert.InRange(times.Count, 3, 5)
             Assert.All(times.Zip(times.Skip(1), Function(a, b) b - a), Sub(gap) Assert.InRange(gap, 8000000, 20000000))
@@ -285,7 +264,7 @@ Public Class RecordingTests
         Dim source As String = cConvert.ToString(host.InputSource)
         Dim control As String = "http://127.0.0.1:" & host.CameraPort & "/control?input=1&state="
         Dim t0 As Long = ago(0)
-        send("net | ping")
+        host.Send("net | ping")
         Using web As New Net.WebClient
             web.DownloadString(control & "1")
             host.WaitFor("event", source)
@@ -293,7 +272,7 @@ Public Class RecordingTests
             web.DownloadString(control & "0")
         End Using
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
-            send("media | load | 1 | 2 | 2 | " & t0 - 100000000 & " | " & ago(0) & " | " & link.Id & " | 0 | 0")
+            host.Send("media | load | 1 | 2 | 2 | " & t0 - 100000000 & " | " & ago(0) & " | " & link.Id & " | 0 | 0")
             Dim times As List(Of Long) = link.Wait(Function(s) link.Ends = 1)
             ' The pre-alarm (5 s) reaches back before the input changed.
             Assert.InRange(times.First(), t0 - 60000000, t0 - 20000000)
@@ -314,7 +293,7 @@ Public Class RecordingTests
         host.Ask("device | manualrecordingstop | 3 | 9 | 0 | 0", "device", "manualrecordingstop", "3", "9", "ok")
         host.Ask("device | manualrecordingstop | 3 | 9 | 0 | 0", "device", "manualrecordingstop", "3", "9", "notrunning")
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
-            send("media | load | 1 | 2 | 3 | " & t0 & " | " & ago(0) & " | " & link.Id & " | 0 | 0")
+            host.Send("media | load | 1 | 2 | 3 | " & t0 & " | " & ago(0) & " | " & link.Id & " | 0 | 0")
             Assert.InRange(link.Wait(Function(s) link.Ends = 1).Count, 5, 20)
         End Using
     End Sub
@@ -358,14 +337,14 @@ Public Class RecordingTests
         Assert.Contains(rows(reply(4)).Single(Function(r) r(1) = "4").Skip(2), Function(hour) hour.Trim("0"c) <> "")
         Dim first As Long = host.EdgeStart.AddSeconds(2).ToFileTimeUtc(), last As Long = first + 20000000
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
-            send("media | load2 | 1 | 2 | 4 | " & first & " | " & last & " | " & link.Id & " | 0 | 0")
+            host.Send("media | load2 | 1 | 2 | 4 | " & first & " | " & last & " | " & link.Id & " | 0 | 0")
             Dim times As List(Of Long) = link.Wait(Function(s) link.Ends = 1)
             Assert.InRange(times.Count, 5, 15)
             Assert.All(times, Sub(t) Assert.InRange(t, first, last))
         End Using
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
             ' Replay at a time of the recording as the list above has it, in real time.
-            send("media | loadsample2 | 4 | " & first & " | " & link.Id & " | 1 | 1 | 1 | 0 | 0")
+            host.Send("media | loadsample2 | 4 | " & first & " | " & link.Id & " | 1 | 1 | 1 | 0 | 0")
             Assert.All(link.Wait(Function(s) s.Count >= 5), Sub(time) Assert.InRange(time, first, ago(0)))
         End Using
     End Sub

@@ -230,6 +230,11 @@ Public Class ServiceHost
         Return Nothing
     End Function
 
+    ''' <summary>Sends commands that have no reply, and waits until the service has run them.</summary>
+    Public Sub Send(ByVal commands As String)
+        Ask(commands & vbLf & "net | ping", "net", "ping")
+    End Sub
+
     ''' <summary>Every message received since the last Ask.</summary>
     Public Function Messages() As List(Of String())
         SyncLock received
