@@ -44,20 +44,28 @@ Partial Public Class sServer
     ''' fails to attach is logged and left out; the others go on.
     ''' </summary>
     Private Sub attachbasedevices()
+        attachdevices(serverdataset, False)
+    End Sub
+
+    ''' <summary>
+    ''' Attaches the devices of dataset (the server's own, or a failed cluster peer's with cluster
+    ''' True) that have their stream 1, and starts their schedule.
+    ''' </summary>
+    Private Sub attachdevices(ByVal dataset As cServerDataSet, ByVal cluster As Boolean)
         Dim streamrows() As cServerDataSet.STREAMSRow
         Dim audiorow As cServerDataSet.DEVICESRow
         Dim devicerow As cServerDataSet.DEVICESRow
 
-        For i As Integer = 0 To serverdataset.DEVICES.Count - 1
-            devicerow = serverdataset.DEVICES(i)
-            streamrows = CType(serverdataset.STREAMS.Select("deviceid=" & cConvert.ToString(devicerow.id) & " AND streamid=1"), cServerDataSet.STREAMSRow())
+        For i As Integer = 0 To dataset.DEVICES.Count - 1
+            devicerow = dataset.DEVICES(i)
+            streamrows = CType(dataset.STREAMS.Select("deviceid=" & cConvert.ToString(devicerow.id) & " AND streamid=1"), cServerDataSet.STREAMSRow())
             If UBound(streamrows) = -1 Then Continue For
             Try
-                audiorow = getaudiodevicerow(devicerow, serverdataset)
-                attachdevice(devicerow, streamrows(0), audiorow, getdevicetype(audiorow, False), getdynamicaddressrow(CShort(devicerow.id), serverdataset), Nothing, False)
-                updatedevice(devicerow, getdevicetype(devicerow, False), timer.GetDayIndex(), timer.GetQuarterIndex(), False)
+                audiorow = getaudiodevicerow(devicerow, dataset)
+                attachdevice(devicerow, streamrows(0), audiorow, getdevicetype(audiorow, cluster), getdynamicaddressrow(CShort(devicerow.id), dataset), Nothing, cluster)
+                updatedevice(devicerow, getdevicetype(devicerow, cluster), timer.GetDayIndex(), timer.GetQuarterIndex(), cluster)
             Catch ex As Exception
-                writeloginfo("Device " & cConvert.ToString(devicerow.id) & " not attached: " & ex.Message, EventLogEntryType.Warning)
+                writeloginfo(If(cluster, "Cluster device ", "Device ") & cConvert.ToString(devicerow.id) & " not attached: " & ex.Message, EventLogEntryType.Warning)
             End Try
         Next
         sendrecorderstates(-1, 0)
@@ -75,23 +83,7 @@ Partial Public Class sServer
     ''' recording.
     ''' </summary>
     Private Sub attachclusterdevices()
-        Dim streamrows() As cServerDataSet.STREAMSRow
-        Dim audiorow As cServerDataSet.DEVICESRow
-        Dim devicerow As cServerDataSet.DEVICESRow
-
-        For i As Integer = 0 To clusterdataset.DEVICES.Count - 1
-            devicerow = clusterdataset.DEVICES(i)
-            streamrows = CType(clusterdataset.STREAMS.Select("deviceid=" & cConvert.ToString(devicerow.id) & " AND streamid=1"), cServerDataSet.STREAMSRow())
-            If UBound(streamrows) = -1 Then Continue For
-            Try
-                audiorow = getaudiodevicerow(devicerow, clusterdataset)
-                attachdevice(devicerow, streamrows(0), audiorow, getdevicetype(audiorow, True), getdynamicaddressrow(CShort(devicerow.id), clusterdataset), Nothing, True)
-                updatedevice(devicerow, getdevicetype(devicerow, True), timer.GetDayIndex(), timer.GetQuarterIndex(), True)
-            Catch ex As Exception
-                writeloginfo("Cluster device " & cConvert.ToString(devicerow.id) & " not attached: " & ex.Message, EventLogEntryType.Warning)
-            End Try
-        Next
-        sendrecorderstates(-1, 0)
+        attachdevices(clusterdataset, True)
     End Sub
 
     Private Sub detachclusterdevices(ByVal finalclose As Boolean)

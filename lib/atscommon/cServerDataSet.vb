@@ -66,6 +66,111 @@ Public MustInherit Class cTypedDataRow
     End Function
 End Class
 
+''' <summary>The columns a device type row has in both datasets (DEVICETYPES, DYNAMICTYPES).</summary>
+Public MustInherit Class cDeviceTypeRow
+    Inherits cTypedDataRow
+
+    Protected Sub New(ByVal builder As DataRowBuilder)
+        MyBase.New(builder)
+    End Sub
+
+    Public ReadOnly Property typename As String
+        Get
+            Return field(Of String)("typename")
+        End Get
+    End Property
+
+    Public ReadOnly Property autptz As Integer
+        Get
+            Return field(Of Integer)("autptz")
+        End Get
+    End Property
+
+    Public ReadOnly Property ports As Integer
+        Get
+            Return field(Of Integer)("ports")
+        End Get
+    End Property
+
+    Public ReadOnly Property brandid As Integer
+        Get
+            Return field(Of Integer)("brandid")
+        End Get
+    End Property
+
+    Public ReadOnly Property motiondetection As Integer
+        Get
+            Return field(Of Integer)("motiondetection")
+        End Get
+    End Property
+
+    Public ReadOnly Property inputs As Integer
+        Get
+            Return field(Of Integer)("inputs")
+        End Get
+    End Property
+
+    Public ReadOnly Property outputs As Integer
+        Get
+            Return field(Of Integer)("outputs")
+        End Get
+    End Property
+
+    Public ReadOnly Property audiomode As Integer
+        Get
+            Return field(Of Integer)("audiomode")
+        End Get
+    End Property
+
+    Public ReadOnly Property friendname As String
+        Get
+            Return field(Of String)("friendname")
+        End Get
+    End Property
+
+    Public ReadOnly Property customstreams As Integer
+        Get
+            Return field(Of Integer)("customstreams")
+        End Get
+    End Property
+
+    Public ReadOnly Property autotracking As Integer
+        Get
+            Return field(Of Integer)("autotracking")
+        End Get
+    End Property
+
+    Public ReadOnly Property patrolling As Integer
+        Get
+            Return field(Of Integer)("patrolling")
+        End Get
+    End Property
+
+    Public ReadOnly Property relativezoom As Integer
+        Get
+            Return field(Of Integer)("relativezoom")
+        End Get
+    End Property
+
+    Public ReadOnly Property fakevideo As Integer
+        Get
+            Return field(Of Integer)("fakevideo")
+        End Get
+    End Property
+
+    Public ReadOnly Property virtualports As Integer
+        Get
+            Return field(Of Integer)("virtualports")
+        End Get
+    End Property
+
+    Public ReadOnly Property sharedtypeid As Integer
+        Get
+            Return field(Of Integer)("sharedtypeid")
+        End Get
+    End Property
+End Class
+
 ''' <summary>
 ''' The server's own tables, filled from server.db. The whole dataset travels as XML (GetXml) to
 ''' the administration server, and a cluster peer's dataset is read back with ReadXml.
@@ -372,106 +477,10 @@ Public Class cServerDataSet
     End Class
 
     Public Class DYNAMICTYPESRow
-        Inherits cTypedDataRow
+        Inherits cDeviceTypeRow
         Friend Sub New(ByVal builder As DataRowBuilder)
             MyBase.New(builder)
         End Sub
-
-        Public ReadOnly Property typename As String
-            Get
-                Return field(Of String)("typename")
-            End Get
-        End Property
-
-        Public ReadOnly Property autptz As Integer
-            Get
-                Return field(Of Integer)("autptz")
-            End Get
-        End Property
-
-        Public ReadOnly Property ports As Integer
-            Get
-                Return field(Of Integer)("ports")
-            End Get
-        End Property
-
-        Public ReadOnly Property brandid As Integer
-            Get
-                Return field(Of Integer)("brandid")
-            End Get
-        End Property
-
-        Public ReadOnly Property motiondetection As Integer
-            Get
-                Return field(Of Integer)("motiondetection")
-            End Get
-        End Property
-
-        Public ReadOnly Property inputs As Integer
-            Get
-                Return field(Of Integer)("inputs")
-            End Get
-        End Property
-
-        Public ReadOnly Property outputs As Integer
-            Get
-                Return field(Of Integer)("outputs")
-            End Get
-        End Property
-
-        Public ReadOnly Property audiomode As Integer
-            Get
-                Return field(Of Integer)("audiomode")
-            End Get
-        End Property
-
-        Public ReadOnly Property friendname As String
-            Get
-                Return field(Of String)("friendname")
-            End Get
-        End Property
-
-        Public ReadOnly Property customstreams As Integer
-            Get
-                Return field(Of Integer)("customstreams")
-            End Get
-        End Property
-
-        Public ReadOnly Property autotracking As Integer
-            Get
-                Return field(Of Integer)("autotracking")
-            End Get
-        End Property
-
-        Public ReadOnly Property patrolling As Integer
-            Get
-                Return field(Of Integer)("patrolling")
-            End Get
-        End Property
-
-        Public ReadOnly Property relativezoom As Integer
-            Get
-                Return field(Of Integer)("relativezoom")
-            End Get
-        End Property
-
-        Public ReadOnly Property fakevideo As Integer
-            Get
-                Return field(Of Integer)("fakevideo")
-            End Get
-        End Property
-
-        Public ReadOnly Property virtualports As Integer
-            Get
-                Return field(Of Integer)("virtualports")
-            End Get
-        End Property
-
-        Public ReadOnly Property sharedtypeid As Integer
-            Get
-                Return field(Of Integer)("sharedtypeid")
-            End Get
-        End Property
 
         Public ReadOnly Property authtype As Integer
             Get
