@@ -42,7 +42,6 @@ Public Class EventFixture
         Dim repository As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
         Run("/usr/bin/python3", """" & Path.Combine(repository, "stubs", "smtp", "smtpsink.py") & """ --out mails --port " & MailPort, AddressOf record)
         Sql("INSERT INTO MOTIONCONFIGURATION(id,sensitivity,history,objectsize,fpm,mask) VALUES(1,60,30,20,60,?)", New String("0"c, 300))
-        Sql("INSERT INTO NOTIFICATION(id,event,email) VALUES(9999,'test',0)")
         Start()
     End Sub
 

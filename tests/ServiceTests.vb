@@ -1,13 +1,12 @@
 Imports atscomm
 Imports Xunit
 
-''' <summary>The service with one Axis PTZ camera (nobody answers at its port) and a notification row.</summary>
+''' <summary>The service with one Axis PTZ camera (nobody answers at its port).</summary>
 Public Class ServiceFixture
     Inherits ServiceHost
 
     Public Sub New()
         AddDevice(1, 110, FreePort(), 1)
-        Sql("INSERT INTO NOTIFICATION(id,event,email) VALUES(1,'disk',0)")
         Start()
     End Sub
 End Class

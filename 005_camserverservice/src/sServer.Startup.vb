@@ -44,6 +44,15 @@ Partial Public Class sServer
         Next
         ' The metadata limit is in hours (17520 is two years), as the migration sets it.
         ok = ok And data.RunOnce(2, "METADATALIMIT", "17520")
+        ' One row for each system notification that runsystemnotificationscore mails, off until
+        ' notification define sets it.
+        data.PrepareQuery(3, "INSERT OR IGNORE INTO NOTIFICATION(id,event,email) VALUES(?,?,0)")
+        Dim notifications() As String = {"1", "media store write error", "2", "installation disk write error",
+            "3", "installation disk full", "4", "failover", "1001", "installation disk space low",
+            "1002", "administration link lost", "2001", "administration link up", "2002", "new day", "9999", "test mail"}
+        For i As Integer = 0 To UBound(notifications) Step 2
+            ok = ok And data.RunOnce(3, notifications(i), notifications(i + 1))
+        Next
         data.EnsureAtomicStop()
         data.Close()
         Return ok
