@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports atscommon
 Imports atscomm
+Imports atsnet
 Imports Xunit
 
 ''' <summary>
@@ -116,13 +117,12 @@ Public Class AdminTests
         host.WaitFor("system", "license", "3", "0", "0")
     End Sub
 
+    ''' <summary>The stand-in, as licence server, sends the typed data replication licence as 0.</summary>
     <Fact>
-    Public Sub DataReplicateControlAndDataRowsFillAPlateList()
-        host.AdminSend("server | update | 7 | Server | lan | wan | 0 | 0 | 1" & vbLf & "data | replicate | control | 21 | 1" & vbLf &
-                       "data | replicate | datarows | 21 | 1 | 2 | 1 | 0 | 6 | AB123\x1eCD456")
-        host.AdminWaitFor("data | replicate | result | 21 | ok")
-        Dim rows As String = mStrings.AJoin(1, mStrings.AJoin(0, "2", "1"), "AB123", "CD456")
-        host.Ask("addon | lpr | list | 1 | 6 | 0 | 10", "addon", "lpr", "list", "1", rows)
+    Public Sub DataReplicateIsRefusedWithoutItsLicence()
+        host.AdminSend("server | update | 7 | Server | lan | wan | 5 | 0 | 1" & vbLf & "data | replicate | control | 21 | 1" & vbLf &
+                       "data | replicate | datarows | 21 | 1 | 1 | 1 | 0 | 6 | AB123")
+        host.AdminWaitFor("data | replicate | result | 21 | error")
     End Sub
 
     <Fact>
@@ -151,6 +151,87 @@ Public Class AdminTests
     Private Shared Function countof(ByVal text As String, ByVal part As String) As Integer
         Return (text.Length - text.Replace(part, "").Length) \ part.Length
     End Function
+
+End Class
+
+''' <summary>
+''' The service with the test itself as its administration server: the stand-in always refuses,
+''' so only this test's own lines license data replication, as a licensed installation's are.
+''' </summary>
+Public Class LicensedAdminFixture
+    Inherits ServiceHost
+
+    Private ReadOnly link As New cCommander(ConnectionType.Administrator, "", "", 0)
+    Private ReadOnly listener As cMasterListener
+    Private ReadOnly received As New List(Of String)
+
+    Public Sub New()
+        link.SetConnectionParams(1, New Byte(7) {}, New Byte(7) {}, New Byte(15) {}, New Byte(15) {})
+        AddHandler link.Command,
+            Sub(sender, values, clientcontext, servercontext)
+                If values(2) = "system" AndAlso values(3) = "identification" Then
+                    link.SendCommand(New String() {"system", "identification", "ok", CStr(ADMINID), "0", "Server", "0", "0", "0", "1", Convert.ToBase64String(New Byte(15) {}), "1"}, clientcontext, False, 0, False)
+                End If
+                SyncLock received
+                    received.Add(String.Join(" | ", values.Skip(2)))
+                    Threading.Monitor.PulseAll(received)
+                End SyncLock
+            End Sub
+        listener = New cMasterListener("127.0.0.1", AdminPort, Sub(socket, group) link.AddConnectionEx(socket))
+        RunService()
+        WaitFor("system | identification")
+    End Sub
+
+    ''' <summary>Sends the lines (fields separated by " | ") to the service.</summary>
+    Public Sub Send(ByVal ParamArray lines() As String)
+        For Each line As String In lines
+            link.SendCommandToAll(line.Split(New String() {" | "}, StringSplitOptions.None))
+        Next
+    End Sub
+
+    ''' <summary>Waits for a line from the service that begins with text.</summary>
+    Public Overloads Sub WaitFor(ByVal text As String)
+        Dim deadline As Date = Date.Now.AddSeconds(90)
+        SyncLock received
+            While Not received.Exists(Function(line) line.StartsWith(text)) AndAlso Date.Now < deadline
+                Threading.Monitor.Wait(received, 1000)
+            End While
+            Assert.True(received.Exists(Function(line) line.StartsWith(text)), "no " & text)
+        End SyncLock
+    End Sub
+
+    Public Overrides Sub Dispose()
+        listener.Close()
+        link.Close()
+        MyBase.Dispose()
+    End Sub
+End Class
+
+<Collection("service")>
+Public Class LicensedAdminTests
+    Implements IClassFixture(Of LicensedAdminFixture)
+
+    Private ReadOnly host As LicensedAdminFixture
+
+    Public Sub New(ByVal fixture As LicensedAdminFixture)
+        host = fixture
+    End Sub
+
+    <Fact>
+    Public Sub DataReplicateControlAndDataRowsFillAPlateList()
+        host.Send("server | update | 7 | Server | lan | wan | 0 | 0 | 1", "data | replicate | control | 21 | 1",
+                  "data | replicate | datarows | 21 | 1 | 2 | 1 | 0 | 6 | " & mStrings.AJoin(1, "AB123", "CD456"))
+        host.WaitFor("data | replicate | result | 21 | ok")
+        Dim metadata As New atsasqlnet.cASQLData
+        Assert.True(metadata.Open(Path.Combine(host.ServiceFolder, "data", "metadata.db")))
+        Dim plates As atsasqlnet.cASQLResultSet = metadata.RunResult("SELECT plate FROM plate WHERE code=6 ORDER BY plate")
+        Dim found As New List(Of String)
+        While plates.Read()
+            found.Add(plates.Item(0))
+        End While
+        metadata.Close()
+        Assert.Equal(New String() {"AB123", "CD456"}, found.ToArray())
+    End Sub
 
 End Class
 

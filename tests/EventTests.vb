@@ -41,7 +41,7 @@ Public Class EventFixture
         Sql("UPDATE DEVICES SET address=? WHERE id=4", "127.0.0.1:" & Ports(4))
         Dim repository As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
         Run("/usr/bin/python3", """" & Path.Combine(repository, "stubs", "smtp", "smtpsink.py") & """ --out mails --port " & MailPort, AddressOf record)
-        Sql("INSERT INTO MOTIONCONFIGURATION(id,sensitivity,history,objectsize,fpm,mask) VALUES(1,60,30,20,60,?)", New String("0"c, 300))
+        Sql("UPDATE MOTIONCONFIGURATION SET mask=? WHERE id=1", New String("0"c, 300))
         Start()
     End Sub
 

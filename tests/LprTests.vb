@@ -6,7 +6,7 @@ Imports Xunit
 ''' <summary>
 ''' The service with the LPR engine stand-in installed in lpr\ (stubs/lpr), a fake-video device 1
 ''' set up for recognition as addon lpr device add leaves it, with an event source for plates of no
-''' list and a plate file for its frames, and a device 2 with an LPR event source.
+''' list, and a device 2 with an LPR event source.
 ''' </summary>
 Public Class LprFixture
     Inherits ServiceHost
@@ -15,7 +15,6 @@ Public Class LprFixture
         Dim lpr As String = Path.Combine(ServiceFolder, "lpr")
         Directory.CreateDirectory(lpr)
         File.Copy(Path.Combine(buildoutput("stubs", "lpr"), "lprengine.dll"), Path.Combine(lpr, "lprengine.dll"))
-        File.WriteAllText(Path.Combine(lpr, "plate1.txt"), "AB123")
         Directory.CreateDirectory(Path.Combine(ServiceFolder, "fake"))
         File.Copy(Path.GetFullPath(Path.Combine(buildoutput("stubs", "camera"), "..", "..", "..", "media", "frame3.jpg")), Path.Combine(ServiceFolder, "fake", "fake.jpg"))
         AddDevice(1, 10002, FreePort(), 0)
@@ -88,8 +87,8 @@ Public Class LprTests
     End Sub
 
     ''' <summary>
-    ''' Device 1's frames go to the engine, which would read AB123 on them, and its plate event
-    ''' source is scheduled; but the engine's licence field licenses no recognition, so neither a
+    ''' Device 1's frames go to the engine, and its plate event source is scheduled; but the
+    ''' engine's licence field licenses no recognition, so neither a
     ''' plate event nor plate metadata comes, for the events or for a client watching.
     ''' </summary>
     <Fact>

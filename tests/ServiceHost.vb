@@ -102,10 +102,23 @@ Public Class ServiceHost
         Return data
     End Function
 
-    ''' <summary>A device with its stream 1, as device add writes them, at 127.0.0.1:port.</summary>
+    ''' <summary>
+    ''' A device as device add writes it, at 127.0.0.1:port: its row, stream 1, its motion
+    ''' configuration and, at video input 1, a symbolic name for each input and output of its type
+    ''' (from the administration stand-in's data file). The service adds its recording rule row.
+    ''' </summary>
     Public Sub AddDevice(ByVal id As Integer, ByVal devicetypeid As Integer, ByVal port As Integer, ByVal ptz As Integer)
         Sql("INSERT INTO DEVICES(id,name,devicetypeid,address,port,username,password,ptz,persistent,geofontset,geosymbol,geocolor,mediastoreid) VALUES(?,?,?,'127.0.0.1',?,'root','pass',?,1,'Webdings',78,9109504,1)", id, "camera" & id, devicetypeid, port, ptz)
         Sql("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,resolutionid,framerate,primaryframerate,secondaryframerate,compression,profile,bitrate,maxbitrate,bitratepriority,rotation,custom,virtual,token,buffer) VALUES(?,1,1,0,0,600,180,0,'axrtpu',0,0,0,0,1,0,'',0)", id)
+        Sql("INSERT INTO MOTIONCONFIGURATION(id,sensitivity,history,objectsize,fpm,mask) VALUES(?,60,30,20,60,?)", id, New String("F"c, 300))
+        If port <> 1 Then Return
+        Dim types As New cAdministratorDataSet
+        types.ReadXml(Path.Combine(Root, "adminserver", "administrator.xml"))
+        For Each type As cAdministratorDataSet.DEVICETYPESRow In types.DEVICETYPES.Select("id=" & devicetypeid)
+            For nameid As Integer = 1 To type.inputs + type.outputs
+                Sql("INSERT INTO SYMBOLICNAMES(deviceid,[group],nameid,name) VALUES(?,?,?,'')", id, If(nameid <= type.inputs, "INPUT", "OUTPUT"), If(nameid <= type.inputs, nameid, nameid - type.inputs))
+            Next
+        Next
     End Sub
 
     ''' <summary>Starts a program (mono for .exe) that Dispose kills.</summary>
@@ -170,13 +183,7 @@ Public Class ServiceHost
                         Monitor.PulseAll(adminoutput)
                     End SyncLock
                 End Sub)
-            Run("mono-service", "--debug -d:""" & ServiceFolder & """ -l:""" & Path.Combine(Root, "service.lock") & """ camserverservice.exe",
-                Sub(sender, e)
-                    SyncLock serviceoutput
-                        serviceoutput.AppendLine(e.Data)
-                        Monitor.PulseAll(serviceoutput)
-                    End SyncLock
-                End Sub)
+            RunService()
             SyncLock adminoutput
                 Dim deadline As Date = Date.Now.AddSeconds(90)
                 While Not adminoutput.ToString().Contains("dataset | set | server") AndAlso Date.Now < deadline
@@ -200,6 +207,17 @@ Public Class ServiceHost
             Dispose()
             Throw
         End Try
+    End Sub
+
+    ''' <summary>The service under mono-service, its output kept for ServiceWaitFor.</summary>
+    Public Sub RunService()
+        Run("mono-service", "--debug -d:""" & ServiceFolder & """ -l:""" & Path.Combine(Root, "service.lock") & """ camserverservice.exe",
+            Sub(sender, e)
+                SyncLock serviceoutput
+                    serviceoutput.AppendLine(e.Data)
+                    Monitor.PulseAll(serviceoutput)
+                End SyncLock
+            End Sub)
     End Sub
 
     ''' <summary>
@@ -277,7 +295,7 @@ Public Class ServiceHost
         Return Nothing
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         If client IsNot Nothing Then client.Close()
         For Each started As Process In processes
             Try

@@ -638,7 +638,7 @@ Partial Public Class sServer
 
             ' Static types always use no authentication. Dynamic types read authtype from their
             ' row.
-            .authtype = 0
+            .authtype = cDeviceType.AUTHTYPE.NONE
         End With
 
         ' A sharedtypeid of 0 means the type is its own shared type.

@@ -457,8 +457,8 @@ Partial Public Class sServer
 
                 Case cDeviceType.Brands.Sanyo
                     hasmotiondetection = devicetype.motiondetection > 0
-                    hasanalytics = (devicetype.analytics And (AnalyticFlags.crowded Or AnalyticFlags.exclusion)) > 0
-                    hasvideoanalytics = (devicetype.analytics And (AnalyticFlags.camera Or AnalyticFlags.faceprotect Or AnalyticFlags.areadetection)) > 0
+                    hasanalytics = (devicetype.analytics And (cDeviceType.Analytics.crowded Or cDeviceType.Analytics.exclusion)) > 0
+                    hasvideoanalytics = (devicetype.analytics And (cDeviceType.Analytics.camera Or cDeviceType.Analytics.faceprotect Or cDeviceType.Analytics.areadetection)) > 0
 
                     If hasmotiondetection Then metadatacodes.Add("M")
                     If hasanalytics Or hasvideoanalytics Then metadatacodes.Add("A")
@@ -574,7 +574,11 @@ Partial Public Class sServer
         motionwindows = serverdataset.MOTIONWINDOWS.Select("deviceid=" & cConvert.ToString(deviceid))
 
         ' attach window
-        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then basemotionparsers(deviceid - 1).DetachAll() : basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Brands.axis, 0, motionwindows)
+        ' Only an attached Axis motion parser has a core per window; another would get Axis cores.
+        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then
+            basemotionparsers(deviceid - 1).DetachAll()
+            basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Detections.mowing, 0, motionwindows)
+        End If
 
 
         ' send updates to clients

@@ -54,13 +54,17 @@ Partial Public Class sServer
     Private Sub handlemotiondetectionreset(ByVal clientcontext As Short, ByVal deviceid As Short)
         Dim motionwindows() As cServerDataSet.MOTIONWINDOWSRow
         Dim values(2) As String
-        ' The database is changed first, then the dataset is refreshed. An attached Axis motion
-        ' parser (the one with a core per window) is then rebuilt from the refreshed rows.
+        ' The database is changed first, then the dataset is refreshed. The parser is then rebuilt
+        ' from the refreshed rows, so it matches the stored windows.
         serverdata.RunOnce("DELETE FROM MOTIONWINDOWS WHERE deviceid=" + cConvert.ToString(deviceid))
         refreshserverdataset("MOTIONWINDOWS", "deviceid,windowid", "")
         motionwindows = CType(serverdataset.MOTIONWINDOWS.Select("deviceid=" + cConvert.ToString(deviceid)), cServerDataSet.MOTIONWINDOWSRow())
         ' Device ids are 1-based. Device 1 uses basemotionparsers(0).
-        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then basemotionparsers(deviceid - 1).DetachAll() : basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Brands.axis, 0, motionwindows)
+        ' Only an attached Axis motion parser has a core per window; another would get Axis cores.
+        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then
+            basemotionparsers(deviceid - 1).DetachAll()
+            basemotionparsers(deviceid - 1).AttachAll(1, 0, motionwindows)
+        End If
         values(0) = "motiondetection"
         values(1) = "reset"
         values(2) = cConvert.ToString(deviceid)
@@ -80,7 +84,10 @@ Partial Public Class sServer
         serverdata.RunOnce("DELETE FROM MOTIONWINDOWS WHERE deviceid=" + cConvert.ToString(deviceid) + " AND windowid=" + cConvert.ToString(windowid))
         refreshserverdataset("MOTIONWINDOWS", "deviceid,windowid", "")
         motionwindows = CType(serverdataset.MOTIONWINDOWS.Select("deviceid=" + cConvert.ToString(deviceid)), cServerDataSet.MOTIONWINDOWSRow())
-        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then basemotionparsers(deviceid - 1).DetachAll() : basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Brands.axis, 0, motionwindows)
+        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then
+            basemotionparsers(deviceid - 1).DetachAll()
+            basemotionparsers(deviceid - 1).AttachAll(1, 0, motionwindows)
+        End If
         values(0) = "motiondetection"
         values(1) = "remove"
         values(2) = cConvert.ToString(deviceid)
@@ -101,7 +108,10 @@ Partial Public Class sServer
         serverdata.RunOnce("UPDATE MOTIONWINDOWS SET left=" + cConvert.ToString(left) + ",top=" + cConvert.ToString(top) + ",right=" + cConvert.ToString(right) + ",bottom=" + cConvert.ToString(bottom) + ",sensitivity=" + cConvert.ToString(sensitivity) + ",history=" + cConvert.ToString(history) + ",objectsize=" + cConvert.ToString(objectsize) + " WHERE deviceid = " + cConvert.ToString(deviceid) + " AND windowid = " + cConvert.ToString(windowid))
         refreshserverdataset("MOTIONWINDOWS", "deviceid,windowid", "")
         motionwindows = CType(serverdataset.MOTIONWINDOWS.Select("deviceid=" + cConvert.ToString(deviceid)), cServerDataSet.MOTIONWINDOWSRow())
-        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then basemotionparsers(deviceid - 1).DetachAll() : basemotionparsers(deviceid - 1).AttachAll(cDeviceType.Brands.axis, 0, motionwindows)
+        If basedevicedescriptors(deviceid - 1).motionattached AndAlso basedevicedescriptors(deviceid - 1).brandid = cDeviceType.Brands.axis Then
+            basemotionparsers(deviceid - 1).DetachAll()
+            basemotionparsers(deviceid - 1).AttachAll(1, 0, motionwindows)
+        End If
         values(0) = "motiondetection"
         values(1) = "update"
         values(2) = cConvert.ToString(deviceid)

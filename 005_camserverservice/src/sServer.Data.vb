@@ -63,8 +63,8 @@ Partial Public Class sServer
         Next
         serverdata.EnsureAtomicStart()
         For Each target As Integer In targets
-            serverdata.RunOnce("DELETE FROM PRESETS WHERE deviceid=" & cConvert.ToString(target))
-            serverdata.RunOnce("INSERT INTO PRESETS(deviceid,id,type,name) SELECT " & cConvert.ToString(target) & ",id,type,name FROM PRESETS WHERE deviceid=" & cConvert.ToString(target - detailoffset))
+            runparameterized(serverdata, "DELETE FROM PRESETS WHERE deviceid=?", target)
+            runparameterized(serverdata, "INSERT INTO PRESETS(deviceid,id,type,name) SELECT ?,id,type,name FROM PRESETS WHERE deviceid=?", target, target - detailoffset)
         Next
         serverdata.EnsureAtomicStop()
         refreshserverdataset("PRESETS", "deviceid,id", "")
@@ -218,7 +218,7 @@ Partial Public Class sServer
             datareplicationtimer.Change(DATAREPLICATEINTERVAL, -1)
             ParseDeviceEventSource(eventsourceid, sourceserverid, deviceid, source)
             metadata.EnsureAtomicStart()
-            If tablecode = 1 AndAlso type = 1 Then metadata.RunOnce("DELETE FROM plate WHERE code=" & cConvert.ToString(datacode))
+            If tablecode = 1 AndAlso type = 1 Then runparameterized(metadata, "DELETE FROM plate WHERE code=?", datacode)
             For Each item As String In items
                 If tablecode = 1 Then
                     ok = ok And runparameterized(metadata, "INSERT INTO plate(plate,code) VALUES(?,?)", item, datacode)

@@ -1,6 +1,15 @@
 Partial Public Class sServer
 
     ''' <summary>
+    ''' Never set. The code names a device type's flag values through its fields
+    ''' (cDeviceType.Analytics.crowded, cDeviceType.AUTHTYPE.NONE), and VB, being case-insensitive,
+    ''' lets no type nest an enum beside a field of the same name. A member named as its type lets
+    ''' such a name bind to the field's enum (only its constants are read, the field is never
+    ''' evaluated) while cDeviceType.Brands and As cDeviceType still bind to the type.
+    ''' </summary>
+    Private Shared ReadOnly cDeviceType As cDeviceType
+
+    ''' <summary>
     ''' Builds one device: its descriptor (with the backed-up counters of a reattach), media parser
     ''' and matrix channel, PTZ driver and tour when the device has PTZ, and for a local device its
     ''' motion, I/O, ping and event parsers and, for Axis, its edge storage. The parsers that the

@@ -30,6 +30,11 @@ Public Class cDeviceType
         mowing = 1
     End Enum
 
+    ' How a dynamic (ONVIF) type authenticates its SOAP requests; static types use NONE.
+    Public Enum AuthTypes
+        NONE = 0
+    End Enum
+
     Public typename As String
     Public friendname As String
     Public autptz As Integer
@@ -46,6 +51,6 @@ Public Class cDeviceType
     Public fakevideo As Integer
     Public virtualports As Integer
     Public sharedtypeid As Integer
-    Public authtype As Integer
+    Public authtype As AuthTypes
     Public analytics As AnalyticFlags
 End Class

@@ -482,9 +482,9 @@ Public Class cServerDataSet
             MyBase.New(builder)
         End Sub
 
-        Public ReadOnly Property authtype As Integer
+        Public ReadOnly Property authtype As cDeviceType.AuthTypes
             Get
-                Return field(Of Integer)("authtype")
+                Return CType(field(Of Integer)("authtype"), cDeviceType.AuthTypes)
             End Get
         End Property
     End Class

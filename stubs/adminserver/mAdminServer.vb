@@ -8,8 +8,8 @@
 ''' mono adminserver.exe [--port 8501] [--id 1] [--name Server] [--level 1] [--data file]
 ''' --id: the server id given to a service that asks for none (its FORCEDSERVERID wins);
 ''' --level: the feature level sent, which must not be below the service's FEATURELEVEL.
-''' As licence server it always refuses: the licensed device count it sends is 0, typed lines
-''' included.
+''' As licence server it always refuses: the licensed device count and the data replication
+''' licence it sends are 0, typed lines included.
 ''' </summary>
 Module mAdminServer
 
@@ -60,14 +60,17 @@ Module mAdminServer
     End Function
 
     ''' <summary>
-    ''' Typed lines license no device either: the licensed device count of "system
-    ''' identification" and of "server update" is sent as 0.
+    ''' Typed lines license nothing either: the licensed device count of "system
+    ''' identification" and of "server update", and the data replication licence of "server
+    ''' update" (replicatedata1), are sent as 0.
     ''' </summary>
     Private Function refuselicence(ByVal fields() As String) As String()
-        Dim index As Integer = -1
-        If fields.Length > 4 AndAlso fields(0) = "system" AndAlso fields(1) = "identification" Then index = 4
-        If fields.Length > 6 AndAlso fields(0) = "server" AndAlso fields(1) = "update" Then index = 6
-        If index > 0 Then fields(index) = "0"
+        If fields.Length > 4 AndAlso fields(0) = "system" AndAlso fields(1) = "identification" Then fields(4) = "0"
+        If fields.Length > 6 AndAlso fields(0) = "server" AndAlso fields(1) = "update" Then
+            For index As Integer = 6 To Math.Min(8, fields.Length - 1) Step 2
+                fields(index) = "0"
+            Next
+        End If
         Return fields
     End Function
 
