@@ -140,6 +140,10 @@ Public Class EventTests
         host.AdminWaitFor(String.Join(" | ", started.Take(5)))
         input(0)
         waitevent(id, "0")
+        ' A reattached device is polled again at once.
+        host.Ask("device | reattach | 1", "device", "reattach", "1")
+        input(1)
+        waitevent(id, "1")
     End Sub
 
     ''' <summary>Condition 1 makes an open input the active state; a locked device or an unscheduled quarter raises nothing.</summary>

@@ -102,7 +102,7 @@ End Class
 ''' HTTP cameras of each brand, each a stand-in at its own port: 1 Axis (AXIS214, audio and
 ''' talk-back), 2 Axis (AXIS211, the second Axis parser), 3 IQeye, 4 Sanyo (audio, talk-back),
 ''' 5 Panasonic BB-HCM735 (audio), 6 Panasonic WV-NS202 (audio), 7 the program's own MJPEG type,
-''' 8 the fake-video device, 9 an Axis camera for the down-and-back job.
+''' 8 the fake-video device, 9 an Axis camera for the down-and-back job, 10 a mobile camera.
 ''' </summary>
 Public Class LiveHttpFixture
     Inherits ServiceHost
@@ -123,6 +123,8 @@ Public Class LiveHttpFixture
             AddDevice(deviceid, types(i), 1, 0)
             Sql("UPDATE DEVICES SET address=?,audiomode=?,persistent=? WHERE id=?", "127.0.0.1:" & If(brands(i) = "", 1, CameraPorts(deviceid)), audio(i), If(deviceid = 9, 1, 0), deviceid)
         Next
+        AddDevice(10, 10001, 1, 0)
+        Sql("UPDATE DEVICES SET address='[atsm]phone',persistent=0 WHERE id=10")
         Directory.CreateDirectory(Path.Combine(ServiceFolder, "fake"))
         File.WriteAllBytes(Path.Combine(ServiceFolder, "fake", "fake.jpg"), Frames(2))
         Sql("UPDATE SYSTEM SET value=? WHERE variable='VIRTUALPORT'", VirtualPort.ToString())
@@ -159,6 +161,32 @@ Public Class LiveHttpTests
                 Dim sample() As Byte = link.WaitSample(0)
                 Assert.True(sample IsNot Nothing AndAlso host.IsFrame(sample, deviceid), "device " & deviceid)
                 If deviceid = 8 Then Assert.Equal(host.Frames(2), sample.Skip(cSample.HEADERSIZE))
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A mobile camera pushes its frames on a Proxy connection that camera open hands to its
+    ''' device: each frame reaches a viewer once, whether camera open comes before or after the
+    ''' first viewer.
+    ''' </summary>
+    <Fact>
+    Public Sub MobileCameraFramesReachAViewerOnce()
+        host.Ask("camera | prepare | [atsm]phone", "camera", "prepareresult", "[atsm]phone", "10")
+        For Each viewerfirst As Boolean In {False, True}
+            Using camera As New MediaLink(host.ServerPort, eConnectionGroup.Proxy)
+                Dim viewer As MediaLink = If(viewerfirst, MediaLink.View(host, 10, 0), Nothing)
+                host.Ask("camera | open | [atsm]phone | 10 | " & camera.Id & " | video", "camera", "openresult", "[atsm]phone", "10", CStr(camera.Id), "ok")
+                If viewer Is Nothing Then viewer = MediaLink.View(host, 10, 0)
+                Using viewer
+                    ' The receiver passes the payloads on whatever their sample header says.
+                    For Each frame As Byte() In host.Frames
+                        camera.SendAudio(Text.Encoding.ASCII.GetBytes("--ateasboundary" & vbCrLf & "Content-Length:" & frame.Length & vbCrLf).Concat(frame).ToArray())
+                    Next
+                    Dim samples As List(Of Byte()) = viewer.WaitSamples(0, host.Frames.Length + 1, 5)
+                    Assert.Equal(host.Frames.Length, samples.Count)
+                    Assert.True(samples.All(Function(sample) host.IsFrame(sample, 10)), "viewer first: " & viewerfirst)
+                End Using
             End Using
         Next
     End Sub

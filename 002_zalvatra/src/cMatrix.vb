@@ -191,6 +191,13 @@ Public Class cMatrix
         Return open
 
     End Function
+    ''' <summary>Whether the channel holds its video parser (audio False) or its audio parser attached.</summary>
+    Public Function IsParserAttached(ByVal deviceid As Short, ByVal audio As Boolean) As Boolean
+
+        If (matrixchannels(deviceid - 1) Is Nothing) Then Return False
+        Return If(audio, matrixchannels(deviceid - 1).audioattached, matrixchannels(deviceid - 1).videoattached)
+
+    End Function
     Public Sub SetVideoParserReference(ByVal deviceid As Short, ByVal mjpgparser As cMJPEGParser)
 
         matrixchannels(deviceid - 1).mjpegparser = mjpgparser

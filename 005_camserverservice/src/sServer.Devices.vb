@@ -12,9 +12,9 @@ Partial Public Class sServer
     ''' <summary>
     ''' Builds one device: its descriptor (with the backed-up counters of a reattach), media parser
     ''' and matrix channel, PTZ driver and tour when the device has PTZ, and for a local device its
-    ''' motion, I/O, ping and event parsers and, for Axis, its edge storage. The parsers that the
-    ''' schedule switches (motion, inputs, ping) stay idle until updatedevice. Cluster devices take
-    ''' the slots id + 200 and get media, matrix and PTZ only.
+    ''' motion, I/O, ping and event parsers and, for Axis, its edge storage; then applies the current
+    ''' schedule (updatedevice), so the device works once this returns. Cluster devices take the
+    ''' slots id + 200 and get media, matrix and PTZ only.
     ''' </summary>
     Private Sub attachdevice(ByVal devicerow As cServerDataSet.DEVICESRow, ByVal streamrow As cServerDataSet.STREAMSRow, ByVal audiodevicerow As cServerDataSet.DEVICESRow, ByVal audiodevicetype As cDeviceType, ByVal dynamicaddressrow As cServerDataSet.DYNAMICADDRESSRow, ByVal backup As cBackupDescriptor, ByVal cluster As Boolean)
         Dim deviceid As Short = CShort(devicerow.id + If(cluster, 200, 0))
@@ -29,16 +29,17 @@ Partial Public Class sServer
             attachptzdriver(devicerow, streamrow, devicetype, dynamicaddressrow, cluster)
             attachtour(devicerow, cluster)
         End If
-        If cluster Then Return
-
-        If devicetype.motiondetection <> Motiondetection.None Then attachmotionparser(devicerow, devicetype)
-        attachioparser(devicerow, devicetype, dynamicaddressrow)
-        attachipping(devicerow)
-        attacheventparser(devicerow, devicetype, dynamicaddressrow)
-        If devicetype.brandid = cDeviceType.Brands.axis Then
-            baseedgestorage(deviceid - 1) = New cAxisEdgeStorage(serverid, devicerow.address, devicerow.username, devicerow.password, devicerow.usessl, deviceid, devicerow.port)
-            baseedgestorage(deviceid - 1).timer = timer
+        If Not cluster Then
+            If devicetype.motiondetection <> Motiondetection.None Then attachmotionparser(devicerow, devicetype)
+            attachioparser(devicerow, devicetype, dynamicaddressrow)
+            attachipping(devicerow)
+            attacheventparser(devicerow, devicetype, dynamicaddressrow)
+            If devicetype.brandid = cDeviceType.Brands.axis Then
+                baseedgestorage(deviceid - 1) = New cAxisEdgeStorage(serverid, devicerow.address, devicerow.username, devicerow.password, devicerow.usessl, deviceid, devicerow.port)
+                baseedgestorage(deviceid - 1).timer = timer
+            End If
         End If
+        updatedevice(devicerow, devicetype, timer.GetDayIndex(), timer.GetQuarterIndex(), cluster)
     End Sub
 
     Private Sub detachedgestorage(ByVal deviceid As Short)
@@ -58,7 +59,7 @@ Partial Public Class sServer
 
     ''' <summary>
     ''' Attaches the devices of dataset (the server's own, or a failed cluster peer's with cluster
-    ''' True) that have their stream 1, and starts their schedule.
+    ''' True) that have their stream 1.
     ''' </summary>
     Private Sub attachdevices(ByVal dataset As cServerDataSet, ByVal cluster As Boolean)
         Dim streamrows() As cServerDataSet.STREAMSRow
@@ -72,7 +73,6 @@ Partial Public Class sServer
             Try
                 audiorow = getaudiodevicerow(devicerow, dataset)
                 attachdevice(devicerow, streamrows(0), audiorow, getdevicetype(audiorow, cluster), getdynamicaddressrow(CShort(devicerow.id), dataset), Nothing, cluster)
-                updatedevice(devicerow, getdevicetype(devicerow, cluster), timer.GetDayIndex(), timer.GetQuarterIndex(), cluster)
             Catch ex As Exception
                 writeloginfo(If(cluster, "Cluster device ", "Device ") & cConvert.ToString(devicerow.id) & " not attached: " & ex.Message, EventLogEntryType.Warning)
             End Try

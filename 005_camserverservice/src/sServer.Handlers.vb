@@ -209,15 +209,17 @@ Partial Public Class sServer
         If receiver IsNot Nothing Then
             Dim video As priraren.cATEASMJPEGParser2 = TryCast(basemjpegparsers(deviceid - 1), priraren.cATEASMJPEGParser2)
             Dim audio As priraren.cNORTEVIOAudioParser = TryCast(baseaudioparsers(deviceid - 1), priraren.cNORTEVIOAudioParser)
+            ' The matrix attaches the parser for its first viewer; here it is attached again only
+            ' where the matrix holds it attached already.
             If stream = "video" AndAlso video IsNot Nothing Then
                 video.Detach()
                 video.SetReceiver(receiver)
-                video.Attach()
+                If basematrix.IsParserAttached(deviceid, False) Then video.Attach()
                 result = "ok"
             ElseIf stream = "audio" AndAlso audio IsNot Nothing Then
                 audio.Detach()
                 audio.SetReceiver(receiver)
-                audio.Attach()
+                If basematrix.IsParserAttached(deviceid, True) Then audio.Attach()
                 result = "ok"
             Else
                 receiver.Close()
