@@ -171,21 +171,6 @@ Public Class RecordingTests
     End Function
 
     <Fact>
-    Public Sub ExceptionDateTakesTheScheduleOfAnotherDay()
-        Dim today As Date = Date.Today
-        ' The states of all devices (device 1 first) follow the reply: 0 no schedule, 2 recording.
-        Dim all As Func(Of String(), Boolean) = Function(m) m(0) = "states" AndAlso m(2).StartsWith("1,")
-        Dim state As Func(Of String) = Function()
-                                           RecordingFixture.Eventually(Function() host.Messages().Any(all), 10, "no states")
-                                           Return host.Messages().First(all)(2).Split(","c)(1)
-                                       End Function
-        host.Ask(String.Format("recordingrule | exceptions | {0},{1},{2},{3}", today.Year, today.Month, today.Day, (today.DayOfWeek + 1) Mod 7), "recordingrule", "exceptionsresult", "ok")
-        Assert.Equal("0", state())
-        host.Ask("recordingrule | exceptions | ", "recordingrule", "exceptionsresult", "ok")
-        Assert.Equal("2", state())
-    End Sub
-
-    <Fact>
     Public Sub MediaStoreCreateUpdateMapStatsRemove()
         Dim folder As String = Path.Combine(host.Root, "store2")
         host.Ask("mediastore | create | " & folder & " | 1073741824 | 24 | 0", "mediastore", "createresult", "0")

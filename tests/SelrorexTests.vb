@@ -8,6 +8,15 @@ Imports atstiming
 Imports selrorex
 Imports Xunit
 
+''' <summary>
+''' Runs with no other class beside it: its RTSP session waits on pool threads (socket callbacks,
+''' the reorder timer), which other classes' blocked threads can hold for seconds under Mono.
+''' </summary>
+<CollectionDefinition("alone", DisableParallelization:=True)>
+Public Class AloneCollection
+End Class
+
+<Collection("alone")>
 Public Class SelrorexTests
 
     ' SPS (High 4:4:4, 1920x1080 coded as 1088 lines and cropped, with an emulation prevention
@@ -104,7 +113,8 @@ Public Class SelrorexTests
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
         Dim methods As New List(Of String)
-        Dim peer = Tasks.Task.Run(
+        ' The peer has a thread of its own: the parser's callbacks and timer need the pool's.
+        Dim peer As New Thread(
             Sub()
                 Using client = listener.AcceptTcpClient(), stream = client.GetStream()
                     Dim sdp As String = "v=0" & vbCrLf & "o=- 1 1 IN IP4 127.0.0.1" & vbCrLf & "s=test" & vbCrLf & "t=0 0" & vbCrLf & "m=video 0 RTP/AVP 96" & vbCrLf &
@@ -140,6 +150,8 @@ Public Class SelrorexTests
                     Loop
                 End Using
             End Sub)
+        peer.IsBackground = True
+        peer.Start()
         Dim parser As New cRTSPParser(1, 1, 3, "rtsp://127.0.0.1:" & port & "/axis-media/media.amp", 554, "", "", RTPTransport.tcp, 22208, False, New cTimer, False, 80, 443, "", "", False, False)
         Dim received As cSample = Nothing
         Dim arrived As New ManualResetEvent(False)

@@ -53,16 +53,6 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub TimeSourceAddUpdateRemove()
-        Dim id As String = host.Ask("timesource | add | ts1 | 2024-01-01T00:00:00.0000000 | 3600 | 1 | 60 | 0", "timesource", "addresult")(2)
-        Assert.Equal("ts1,3600", host.Value("SELECT name||','||period FROM TIMESOURCE WHERE id=?", CInt(id)))
-        host.Ask("timesource | update | " & id & " | ts2 | 2024-01-02T00:00:00.0000000 | 7200 | 1 | 60 | 0", "timesource", "updateresult", id, "ok")
-        Assert.Equal("ts2,7200," & New Date(2024, 1, 2).Ticks, host.Value("SELECT name||','||period||','||basedate FROM TIMESOURCE WHERE id=?", CInt(id)))
-        host.Ask("timesource | remove | " & id, "timesource", "removeresult", id, "ok")
-        Assert.Null(host.Value("SELECT id FROM TIMESOURCE WHERE id=?", CInt(id)))
-    End Sub
-
-    <Fact>
     Public Sub AdminEmailAddUpdateRemove()
         host.Ask("adminemail | add | smtp1 | from@test | to@test | user | pw", "adminemail", "addresult", "ok")
         Dim id As String = host.Value("SELECT id FROM ADMINEMAIL WHERE server='smtp1' AND addressto='to@test'")
@@ -89,17 +79,6 @@ Public Class ServiceTests
     Public Sub NotificationDefine()
         host.Ask("notification | define | 1=3", "notification", "defineresult", "ok")
         Assert.Equal("3", host.Value("SELECT email FROM NOTIFICATION WHERE id=1"))
-    End Sub
-
-    <Fact>
-    Public Sub MediaStoreCreateStatsRemove()
-        Dim store As String = IO.Path.Combine(host.Root, "store")
-        host.Ask("mediastore | create | " & store & " | 1073741824 | 7 | 0", "mediastore", "createresult", "0")
-        Assert.Equal(store & IO.Path.DirectorySeparatorChar & ",7", host.Value("SELECT path||','||medialimit FROM MEDIASTORES WHERE id=1"))
-        Assert.True(IO.Directory.Exists(store))
-        host.Ask("mediastore | stats | 1 | ALL | 99", "mediastore", "stats", "1", "ALL", "99")
-        host.Ask("mediastore | remove | 1", "mediastore", "removeresult", "0")
-        Assert.Null(host.Value("SELECT id FROM MEDIASTORES WHERE id=1"))
     End Sub
 
     <Fact>

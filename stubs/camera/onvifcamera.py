@@ -140,6 +140,9 @@ def seconds(duration, default):
     return int(d or 0) * 86400 + int(h or 0) * 3600 + int(mi or 0) * 60 + float(s or 0)
 
 
+LOGLOCK = threading.Lock()
+
+
 class Camera:
     def __init__(self, args):
         self.args, self.lock = args, threading.Condition()
@@ -167,10 +170,11 @@ class Camera:
 
     def log(self, line):
         line = time.strftime('%H:%M:%S ') + line
-        print(line, flush=True)
-        if self.args.log:
-            with open(self.args.log, 'a') as f:
-                f.write(line + '\n')
+        with LOGLOCK:  # lines from several threads stay whole
+            print(line, flush=True)
+            if self.args.log:
+                with open(self.args.log, 'a') as f:
+                    f.write(line + '\n')
 
     def record(self, line):
         with self.lock:
