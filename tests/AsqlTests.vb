@@ -17,7 +17,7 @@ Public Class AsqlTests
         Dim data As cASQLData = opendata()
         data.EnsureAtomicStart()
         For i As Integer = 1 To 5
-            data.RunOnce("INSERT INTO t(id,[group]) VALUES(" & i & ",'g" & i & "')")
+            data.RunOnce("INSERT INTO t(id,[group]) SELECT COUNT(*)+1,'g'||(COUNT(*)+1) FROM t")
         Next
         data.EnsureAtomicStop()
         Dim result As cASQLResultSet = data.RunResult("SELECT id,[group] FROM t ORDER BY id", 1, 2)

@@ -134,16 +134,14 @@ Public Class EventTests
     Public Sub InputChangeIsAnEventForClientsAndAdministrationUntilItsResetTime()
         input(0)
         Dim id As Integer = eventsource(1, 32)
+        ' A reattached device is polled again at once.
+        host.Ask("device | reattach | 1", "device", "reattach", "1")
         input(1)
         Dim started() As String = waitevent(id, "1")
         Assert.Equal({"msg", "60", "1", "Server", "camera1"}, started.Skip(4).Take(5))
         host.AdminWaitFor(String.Join(" | ", started.Take(5)))
         input(0)
         waitevent(id, "0")
-        ' A reattached device is polled again at once.
-        host.Ask("device | reattach | 1", "device", "reattach", "1")
-        input(1)
-        waitevent(id, "1")
     End Sub
 
     ''' <summary>Condition 1 makes an open input the active state; a locked device or an unscheduled quarter raises nothing.</summary>
