@@ -163,7 +163,7 @@ Public Class LicensedAdminFixture
 
     Private ReadOnly link As New cCommander(ConnectionType.Administrator, "", "", 0)
     Private ReadOnly listener As cMasterListener
-    Private ReadOnly received As New List(Of String)
+    Private ReadOnly received As New Text.StringBuilder
 
     Public Sub New()
         link.SetConnectionParams(1, New Byte(7) {}, New Byte(7) {}, New Byte(15) {}, New Byte(15) {})
@@ -173,7 +173,7 @@ Public Class LicensedAdminFixture
                     link.SendCommand(New String() {"system", "identification", "ok", CStr(ADMINID), "0", "Server", "0", "0", "0", "1", Convert.ToBase64String(New Byte(15) {}), "1"}, clientcontext, False, 0, False)
                 End If
                 SyncLock received
-                    received.Add(String.Join(" | ", values.Skip(2)))
+                    received.AppendLine(String.Join(" | ", values.Skip(2)))
                     Threading.Monitor.PulseAll(received)
                 End SyncLock
             End Sub
@@ -189,15 +189,9 @@ Public Class LicensedAdminFixture
         Next
     End Sub
 
-    ''' <summary>Waits for a line from the service that begins with text.</summary>
+    ''' <summary>Waits until the service has sent text.</summary>
     Public Overloads Sub WaitFor(ByVal text As String)
-        Dim deadline As Date = Date.Now.AddSeconds(90)
-        SyncLock received
-            While Not received.Exists(Function(line) line.StartsWith(text)) AndAlso Date.Now < deadline
-                Threading.Monitor.Wait(received, 1000)
-            End While
-            Assert.True(received.Exists(Function(line) line.StartsWith(text)), "no " & text)
-        End SyncLock
+        waitoutput(received, text, 1)
     End Sub
 
     Public Overrides Sub Dispose()

@@ -115,8 +115,10 @@ Public Class ServiceHost
         Dim types As New cAdministratorDataSet
         types.ReadXml(Path.Combine(Root, "adminserver", "administrator.xml"))
         For Each type As cAdministratorDataSet.DEVICETYPESRow In types.DEVICETYPES.Select("id=" & devicetypeid)
-            For nameid As Integer = 1 To type.inputs + type.outputs
-                Sql("INSERT INTO SYMBOLICNAMES(deviceid,[group],nameid,name) VALUES(?,?,?,'')", id, If(nameid <= type.inputs, "INPUT", "OUTPUT"), If(nameid <= type.inputs, nameid, nameid - type.inputs))
+            For Each group As String In {"INPUT", "OUTPUT"}
+                For nameid As Integer = 1 To If(group = "INPUT", type.inputs, type.outputs)
+                    Sql("INSERT INTO SYMBOLICNAMES(deviceid,[group],nameid,name) VALUES(?,?,?,'')", id, group, nameid)
+                Next
             Next
         Next
     End Sub
@@ -282,7 +284,7 @@ Public Class ServiceHost
         Return waitoutput(serviceoutput, text, 1)
     End Function
 
-    Private Shared Function waitoutput(ByVal output As Text.StringBuilder, ByVal text As String, ByVal count As Integer) As String
+    Protected Shared Function waitoutput(ByVal output As Text.StringBuilder, ByVal text As String, ByVal count As Integer) As String
         Dim deadline As Date = Date.Now.AddSeconds(90)
         SyncLock output
             Do

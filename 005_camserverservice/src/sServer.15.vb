@@ -687,7 +687,7 @@ Partial Public Class sServer
         Dim datarows() As cServerDataSet.SPECIALDATESRow
 
 
-        datestamp = Today
+        datestamp = Now
 
         ' With no dataset, the real weekday is used.
         If dataset Is Nothing Then Return actualday

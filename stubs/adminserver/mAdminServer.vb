@@ -66,11 +66,8 @@ Module mAdminServer
     ''' </summary>
     Private Function refuselicence(ByVal fields() As String) As String()
         If fields.Length > 4 AndAlso fields(0) = "system" AndAlso fields(1) = "identification" Then fields(4) = "0"
-        If fields.Length > 6 AndAlso fields(0) = "server" AndAlso fields(1) = "update" Then
-            For index As Integer = 6 To Math.Min(8, fields.Length - 1) Step 2
-                fields(index) = "0"
-            Next
-        End If
+        If fields.Length > 6 AndAlso fields(0) = "server" AndAlso fields(1) = "update" Then fields(6) = "0"
+        If fields.Length > 8 AndAlso fields(0) = "server" AndAlso fields(1) = "update" Then fields(8) = "0"
         Return fields
     End Function
 
