@@ -45,9 +45,9 @@ Public Class EventFixture
         Start()
     End Sub
 
-    Private Sub record(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
+    Private Sub record(ByVal line As String)
         SyncLock log
-            log.AppendLine(e.Data)
+            log.AppendLine(line)
             Monitor.PulseAll(log)
         End SyncLock
     End Sub

@@ -119,7 +119,7 @@ Public Class LiveHttpFixture
         Dim audio() As Integer = {2, 0, 0, 2, 1, 1, 0, 0, 0}
         For i As Integer = 0 To 8
             Dim deviceid As Integer = i + 1
-            If brands(i) <> "" Then CameraPorts(deviceid) = Camera(brands(i), Sub(sender, e) Return, "--user root --password pass --talkback """ & TalkBack(deviceid) & """")
+            If brands(i) <> "" Then CameraPorts(deviceid) = Camera(brands(i), Sub(line) Return, "--user root --password pass --talkback """ & TalkBack(deviceid) & """")
             AddDevice(deviceid, types(i), 1, 0)
             Sql("UPDATE DEVICES SET address=?,audiomode=?,persistent=? WHERE id=?", "127.0.0.1:" & If(brands(i) = "", 1, CameraPorts(deviceid)), audio(i), If(deviceid = 9, 1, 0), deviceid)
         Next
@@ -296,7 +296,7 @@ Public Class LiveRtspFixture
     Inherits ServiceHost
 
     Public Sub New()
-        Run("/usr/bin/python3", """" & Path.Combine(LiveHttpFixture.StubFolder, "rtspcamera.py") & """ --port 554 --user root --password pass", Sub(sender, e) Return)
+        Run("/usr/bin/python3", """" & Path.Combine(LiveHttpFixture.StubFolder, "rtspcamera.py") & """ --port 554 --user root --password pass", Sub(line) Return)
         Dim deadline As Date = Date.Now.AddSeconds(30)
         Do
             Try

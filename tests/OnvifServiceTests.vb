@@ -32,14 +32,14 @@ Public Class OnvifFixture
             standin(stubs, OnvifPort, "--version 1.02 --tz CET-1CEST")
             standin(stubs, Onvif101Port, "--version 1.01 --discovery-port 0")
             standin(stubs, DetectPort, "--discovery-port 0")
-            HttpPort = Camera("axis", Sub(sender, e) Return, "--model 214 --user root --password pass")
+            HttpPort = Camera("axis", Sub(line) Return, "--model 214 --user root --password pass")
             ' The service connects RTSP to 554 only: a stand-in that another run keeps there is
             ' waited for, and one that is there still serves as well.
             Dim free As Date = Date.Now.AddMinutes(10)
             While listens(554) AndAlso Date.Now < free
                 Thread.Sleep(1000)
             End While
-            Run("/usr/bin/python3", """" & Path.Combine(stubs, "rtspcamera.py") & """ --port 554 --user root --password pass", Sub(sender, e) Return)
+            Run("/usr/bin/python3", """" & Path.Combine(stubs, "rtspcamera.py") & """ --port 554 --user root --password pass", Sub(line) Return)
             waitport(554)
             onvifdevice(5, OnvifPort, "1.0,1.1,1.2")
             onvifdevice(37, Onvif101Port, "1.0,1.1")
@@ -65,10 +65,9 @@ Public Class OnvifFixture
 
     Private Sub standin(ByVal stubs As String, ByVal port As Integer, ByVal arguments As String)
         Run("/usr/bin/python3", """" & Path.Combine(stubs, "onvifcamera.py") & """ --port " & port & " --user root --password pass " & arguments,
-            Sub(sender, e)
-                If e.Data Is Nothing Then Return
+            Sub(line)
                 SyncLock lines
-                    lines.Add(Tuple.Create(port, Date.Now, e.Data))
+                    lines.Add(Tuple.Create(port, Date.Now, line))
                     Monitor.PulseAll(lines)
                 End SyncLock
             End Sub)

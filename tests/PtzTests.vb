@@ -17,7 +17,7 @@ Public Class PtzFixture
         Dim types() As Integer = {110, 51, 40}
         For i As Integer = 0 To 2
             Dim deviceid As Integer = i + 1
-            Dim port As Integer = Camera(brands(i), Sub(sender, e) record(deviceid, e.Data))
+            Dim port As Integer = Camera(brands(i), Sub(line) record(deviceid, line))
             AddDevice(deviceid, types(i), 1, 1)
             Sql("UPDATE DEVICES SET address=? WHERE id=?", "127.0.0.1:" & port, deviceid)
         Next
@@ -26,7 +26,7 @@ Public Class PtzFixture
 
     ''' <summary>The stand-in prints "HH:MM:SS PTZ url" for each PTZ request.</summary>
     Private Sub record(ByVal deviceid As Integer, ByVal line As String)
-        If line Is Nothing OrElse Not line.Substring(Math.Min(8, line.Length)).StartsWith(" PTZ ") Then Return
+        If Not line.Substring(Math.Min(8, line.Length)).StartsWith(" PTZ ") Then Return
         SyncLock requests
             requests.Add(Tuple.Create(deviceid, Date.Now, line.Substring(13)))
             Monitor.PulseAll(requests)

@@ -24,9 +24,9 @@ Public Class RecordingFixture
 
     Public Sub New()
         Try
-            CameraPort = Camera("axis", Sub(sender, e) Return, "--user root --password pass")
+            CameraPort = Camera("axis", Sub(line) Return, "--user root --password pass")
             EdgeStart = Date.UtcNow
-            EdgePort = Camera("axis", Sub(sender, e) Return, "--user root --password pass --replay 554")
+            EdgePort = Camera("axis", Sub(line) Return, "--user root --password pass --replay 554")
             rule(1, "3"c, 0)
             rule(2, "4"c, 1)
             For id As Integer = 1 To 4
@@ -249,19 +249,20 @@ Public Class RecordingTests
         Dim source As String = cConvert.ToString(host.InputSource)
         Dim control As String = "http://127.0.0.1:" & host.CameraPort & "/control?input=1&state="
         Dim t0 As Long = ago(0)
+        Dim began As Long
         host.Send("net | ping")
         Using web As New Net.WebClient
             web.DownloadString(control & "1")
-            host.WaitFor("event", source)
+            began = cConvert.ToDate(host.WaitFor("event", source)(2)).ToFileTime()
             Thread.Sleep(2000)
             web.DownloadString(control & "0")
         End Using
         Using link As New RecordingFixture.cMediaLink(host.ServerPort)
             host.Send("media | load | 1 | 2 | 2 | " & t0 - 100000000 & " | " & ago(0) & " | " & link.Id & " | 0 | 0")
             Dim times As List(Of Long) = link.Wait(Function(s) link.Ends = 1)
-            ' The pre-alarm (5 s) reaches back before the input changed.
-            Assert.InRange(times.First(), t0 - 60000000, t0 - 20000000)
-            Assert.True(times.Last() > t0)
+            ' The pre-alarm (5 s) reaches back before the event began.
+            Assert.InRange(times.First(), began - 60000000, began - 20000000)
+            Assert.True(times.Last() > began)
         End Using
         Dim range As String = Date.Now.AddMinutes(-1).Ticks & " | " & Date.Now.Ticks
         Assert.Contains(rows(host.Ask("media | loadevents | 2 | " & range, "media", "loadevents", "2")(5)), Function(r) r(1) = source)

@@ -124,7 +124,7 @@ Public Class ServiceHost
     End Sub
 
     ''' <summary>Starts a program (mono for .exe) that Dispose kills.</summary>
-    Public Function Run(ByVal program As String, ByVal arguments As String, Optional ByVal output As DataReceivedEventHandler = Nothing) As Process
+    Public Function Run(ByVal program As String, ByVal arguments As String, Optional ByVal output As Action(Of String) = Nothing) As Process
         Dim info As New ProcessStartInfo(If(program.EndsWith(".exe"), "mono", program), If(program.EndsWith(".exe"), """" & program & """ ", "") & arguments)
         info.UseShellExecute = False
         info.WorkingDirectory = Root
@@ -141,11 +141,21 @@ Public Class ServiceHost
         SyncLock processes
             processes.Add(started)
         End SyncLock
+        ' Each stream is read on a thread of its own: Mono's BeginOutputReadLine holds a pool thread
+        ' for as long as the process runs, and the pool adds threads only slowly, so the pool work
+        ' that the tests wait for (socket and WebClient completions) came late in a full run.
         If output IsNot Nothing Then
-            AddHandler started.OutputDataReceived, output
-            AddHandler started.ErrorDataReceived, output
-            started.BeginOutputReadLine()
-            started.BeginErrorReadLine()
+            For Each stream As StreamReader In {started.StandardOutput, started.StandardError}
+                Dim reader As New Thread(Sub()
+                                             Dim line As String = stream.ReadLine()
+                                             While line IsNot Nothing
+                                                 output(line)
+                                                 line = stream.ReadLine()
+                                             End While
+                                         End Sub)
+                reader.IsBackground = True
+                reader.Start()
+            Next
         End If
         Return started
     End Function
@@ -154,7 +164,7 @@ Public Class ServiceHost
     ''' Starts an HTTP camera stand-in (stubs/camera/httpcamera.py) of a brand at a free port, its
     ''' output lines going to output, and returns the port once it accepts connections.
     ''' </summary>
-    Public Function Camera(ByVal brand As String, ByVal output As DataReceivedEventHandler, Optional ByVal arguments As String = "") As Integer
+    Public Function Camera(ByVal brand As String, ByVal output As Action(Of String), Optional ByVal arguments As String = "") As Integer
         Dim port As Integer = FreePort()
         Dim root As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Parent.Parent.Parent.FullName
         Run("/usr/bin/python3", """" & Path.Combine(root, "stubs", "camera", "httpcamera.py") & """ --brand " & brand & " --port " & port & " " & arguments, output)
@@ -179,9 +189,9 @@ Public Class ServiceHost
     Public Sub Start()
         Try
             admin = Run(Path.Combine(Root, "adminserver", "adminserver.exe"), "--port " & AdminPort & " --id " & ADMINID,
-                Sub(sender, e)
+                Sub(line)
                     SyncLock adminoutput
-                        adminoutput.AppendLine(e.Data)
+                        adminoutput.AppendLine(line)
                         Monitor.PulseAll(adminoutput)
                     End SyncLock
                 End Sub)
@@ -214,9 +224,9 @@ Public Class ServiceHost
     ''' <summary>The service under mono-service, its output kept for ServiceWaitFor.</summary>
     Public Sub RunService()
         Run("mono-service", "--debug -d:""" & ServiceFolder & """ -l:""" & Path.Combine(Root, "service.lock") & """ camserverservice.exe",
-            Sub(sender, e)
+            Sub(line)
                 SyncLock serviceoutput
-                    serviceoutput.AppendLine(e.Data)
+                    serviceoutput.AppendLine(line)
                     Monitor.PulseAll(serviceoutput)
                 End SyncLock
             End Sub)
