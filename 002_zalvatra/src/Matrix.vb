@@ -387,6 +387,7 @@ Public Class cUnicastStream
 
   Public Overrides Sub Close()
     mediasender.Close()
+    connected = False
   End Sub
 
   Private Sub disconnectedinvoker(ByVal sender As cMediaSender, ByVal connectionid As Long)
