@@ -119,6 +119,9 @@ Public Class cUploadMatrix
             Return -2
         End If
 
+        ' A second open on the same connection closes the uploader it replaces.
+        If uploadchannels(context).uploadflag Then uploadchannels(context).uploader.Close()
+
         Select Case brandid
             Case 1
                 uploadchannels(context).serverreceiver.Setup(480, 0)
