@@ -388,7 +388,7 @@ Public MustInherit Class cRTPReceiver
                     End If
                 End If
             End If
-            rtppacketstamp = rtptimestamp + rtpoverflow * 4294967295
+            rtppacketstamp = rtptimestamp + rtpoverflow * 4294967296L
             rtptimestampdiff = rtppacketstamp - rtptimereference
             rtprel = (rtptimestampdiff / rtptimestampfrequency) * 10000000
         End If
