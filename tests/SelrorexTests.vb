@@ -103,9 +103,10 @@ Public Class SelrorexTests
     End Sub
 
     ''' <summary>
-    ''' A scripted RTSP camera: answers OPTIONS, DESCRIBE, SETUP (TCP interleaved) and PLAY, then
-    ''' sends one IDR slice on channel 0. The parser is made as the service makes it, with an HTTPS
-    ''' port set on the device, which must not matter without HTTP tunnelling.
+    ''' A scripted RTSP camera: answers OPTIONS, DESCRIBE (the first with a 401 that has a body),
+    ''' SETUP (TCP interleaved) and PLAY, then sends one IDR slice on channel 0. The parser is made
+    ''' as the service makes it, with an HTTPS port set on the device, which must not matter without
+    ''' HTTP tunnelling.
     ''' </summary>
     <Fact>
     Public Sub RtspSessionDeliversSamples()
@@ -141,6 +142,9 @@ Public Class SelrorexTests
                             Case "SETUP" : reply &= "Session: 4711" & vbCrLf & "Transport: RTP/AVP/TCP;unicast;interleaved=0-1" & vbCrLf & vbCrLf
                             Case Else : reply &= "Session: 4711" & vbCrLf & vbCrLf
                         End Select
+                        If method = "DESCRIBE" AndAlso Not request.ToString().Contains("Authorization: Basic") Then
+                            reply = "RTSP/1.0 401 Unauthorized" & vbCrLf & "CSeq: " & cseq & vbCrLf & "WWW-Authenticate: Basic realm=""cam""" & vbCrLf & "Content-Length: 12" & vbCrLf & vbCrLf & "Unauthorized"
+                        End If
                         Dim bytes As Byte() = Encoding.ASCII.GetBytes(reply)
                         If method = "PLAY" Then
                             Dim packet As Byte() = rtp(96, 1, 9000, True, &H65, &H88, 7)
@@ -152,7 +156,7 @@ Public Class SelrorexTests
             End Sub)
         peer.IsBackground = True
         peer.Start()
-        Dim parser As New cRTSPParser(1, 1, 3, "rtsp://127.0.0.1:" & port & "/axis-media/media.amp", 554, "", "", RTPTransport.tcp, 22208, False, New cTimer, False, 80, 443, "", "", False, False)
+        Dim parser As New cRTSPParser(1, 1, 3, "rtsp://127.0.0.1:" & port & "/axis-media/media.amp", 554, "root", "pass", RTPTransport.tcp, 22208, False, New cTimer, False, 80, 443, "", "", False, False)
         Dim received As cSample = Nothing
         Dim arrived As New ManualResetEvent(False)
         AddHandler parser.MediaSample, Sub(deviceid, sample)
@@ -164,7 +168,7 @@ Public Class SelrorexTests
         parser.Detach(True)
         listener.Stop()
         Assert.True(ok, String.Join(",", methods))
-        Assert.Equal({"OPTIONS", "DESCRIBE", "SETUP", "PLAY"}, methods.Take(4))
+        Assert.Equal({"OPTIONS", "DESCRIBE", "DESCRIBE", "SETUP", "PLAY"}, methods.Take(5))
         Assert.Equal(3S, received.deviceid)
         Assert.True(received.specialvideokeyframe)
     End Sub

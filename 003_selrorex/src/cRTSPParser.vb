@@ -1642,7 +1642,8 @@ Public Class cRTSPParser
     ''' <summary>
     ''' Consumes one received chunk as a state machine on receivetype: 100 is the HTTP header of the
     ''' tunnel GET, 101 skips a 401 body, 0 is an RTSP header or the start of an interleaved frame,
-    ''' 1 is an RTSP body (SDP), 2 is an interleaved frame header and 3 is an interleaved payload. A
+    ''' 1 is an RTSP body (SDP), 4 is another RTSP body that is skipped, 2 is an interleaved frame
+    ''' header and 3 is an interleaved payload. A
     ''' response or frame may span chunks, and the progress is kept in rtspstate between calls. Each
     ''' pass advances offset or changes the type, and the loop runs until the chunk is used up.
     ''' </summary>
@@ -1766,6 +1767,11 @@ Public Class cRTSPParser
                             offset += (tunnelend + 3) - tunnellength
                             rtspstate.mainresponsestring = rtspstate.mainresponsestring.Substring(0, tunnelend + 3)
                             parsertspresponsestring(rtspstate)
+                            If (rtspstate.receivetype = 0) AndAlso (rtspstate.parseerror = False) AndAlso parsecontentlength(rtspstate, rtspstate.mainresponsestring, "RTSP") Then
+                                rtspstate.rtspdatasize = rtspstate.contentrtsplength
+                                rtspstate.rtspdataread = 0
+                                rtspstate.receivetype = 4
+                            End If
                             rtspstate.mainresponsestring = ""
                             If reconnectflag = True Then
                                 Exit Do
@@ -1812,6 +1818,20 @@ Public Class cRTSPParser
                                     sendcontrolcommand(rtspstate)
                                 End If
                         End Select
+                    End If
+                    '
+                Case 4
+                    'RTSP content that is not used, skipped according to the content-length header.
+                    mainread = rtspstate.rtspdatasize - rtspstate.rtspdataread
+                    If mainread > datasize - offset Then
+                        mainread = datasize - offset
+                    End If
+                    offset += mainread
+                    rtspstate.rtspdataread += mainread
+                    If rtspstate.rtspdataread = rtspstate.rtspdatasize Then
+                        rtspstate.rtspdatasize = 0
+                        rtspstate.rtspdataread = 0
+                        rtspstate.receivetype = 0
                     End If
                     '
                 Case 2
@@ -3536,7 +3556,7 @@ Public Class cRTSPParser
         While (start + 4) <= size
             itemtype = cBitPower.FastConvert2(data, start)
             itemlength = cBitPower.FastConvert2(data, start + 2)
-            If (start + itemlength) > size Then Exit While
+            If (itemlength = 0) Or ((start + itemlength) > size) Then Exit While
             Select Case itemtype
                 Case 16
                     If itemlength < 20 Then Exit While
