@@ -75,7 +75,7 @@ Public Class cFakeMJPEGParser
 
         Try
             ' FileShare.None fails if the file is open elsewhere, and then no frame is loaded.
-            fstream = New FileStream(Me.fakepath + FAKEFILE, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            fstream = New FileStream(Me.fakepath + FAKEFILE, FileMode.Open, FileAccess.Read, FileShare.None)
         Catch ex As Exception
             Return
         End Try
@@ -137,7 +137,11 @@ Public Class cFakeMJPEGParser
 #Region "FAKE MJPEG"
 
     Private Sub fakemjpegdatacallback(ByVal state As Object)
-        createsample()
+        Try
+            createsample()
+        Catch ex As Exception
+            Return
+        End Try
         firesample(deviceid, newsample)
     End Sub
 
