@@ -321,6 +321,7 @@ Public MustInherit Class cHTTPParser
         Try
             uri = New Uri(url)
         Catch ex As System.UriFormatException
+            If clientcontext <> -1 Then Me.onexecuteresult(clientcontext, command, -2, userdata, 0, Nothing)
             Return
         End Try
 
