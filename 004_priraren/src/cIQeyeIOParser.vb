@@ -64,7 +64,8 @@ Public Class cIQeyeIOParser
             state.sessionid = activatesessions(output - 1)
             ' The event is never signalled, so this fires once after pulse1 ms. The matching
             ' counter decides whether the relay is reversed.
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf deactivateoutputcallback, state, pulse1, True)
+            state.waitevent = New ManualResetEvent(False)
+            state.registration = ThreadPool.RegisterWaitForSingleObject(state.waitevent, AddressOf deactivateoutputcallback, state, pulse1, True)
         End If
         sessionhandle.Set()
     End Sub
@@ -81,7 +82,8 @@ Public Class cIQeyeIOParser
             state.clientcontext = clientcontext
             state.output = output
             state.sessionid = deactivatesessions(output - 1)
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf activateoutputcallback, state, pulse1, True)
+            state.waitevent = New ManualResetEvent(False)
+            state.registration = ThreadPool.RegisterWaitForSingleObject(state.waitevent, AddressOf activateoutputcallback, state, pulse1, True)
         End If
         sessionhandle.Set()
     End Sub
@@ -155,6 +157,8 @@ Public Class cIQeyeIOParser
         output = outputstate.output
 
         sessionhandle.WaitOne()
+        outputstate.registration.Unregister(Nothing)
+        outputstate.waitevent.Close()
         ' Runs only if no ActivateOutput happened after the one that set this pulse.
         If outputstate.sessionid = activatesessions(output - 1) Then
             deactivateoutputcore(clientcontext, output)
@@ -170,6 +174,8 @@ Public Class cIQeyeIOParser
         output = outputstate.output
 
         sessionhandle.WaitOne()
+        outputstate.registration.Unregister(Nothing)
+        outputstate.waitevent.Close()
         If outputstate.sessionid = deactivatesessions(output - 1) Then
             activateoutputcore(clientcontext, output)
         End If
@@ -180,5 +186,7 @@ Public Class cIQeyeIOParser
         Public clientcontext As Short
         Public output As Integer
         Public sessionid As Int64
+        Public waitevent As ManualResetEvent
+        Public registration As RegisteredWaitHandle
     End Class
 End Class
