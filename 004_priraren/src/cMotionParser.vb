@@ -60,10 +60,12 @@ Public Class cMotionParser
             ' stored value in AttachAll, so this may be set before or after attaching.
             For tempint = 0 To MAXCOREPARSERS - 1
                 If motioncoreparsers(tempint) IsNot Nothing Then
-                    motioncoreparsers(tempint).MetaDataContext = value
-                    ' Each core's ID becomes its slot plus one, which equals windowid for Axis
-                    ' cores.
-                    motioncoreparsers(tempint).MetaDataID = tempint + 1
+                    motioncoreparsers(tempint).MetaDataContext = metadatacontextproperty
+                    ' Each Axis core's ID becomes its slot plus one, which equals its windowid.
+                    ' Other cores keep the ID given in AttachAll.
+                    If TypeOf motioncoreparsers(tempint) Is cAxisMotionParserCore Then
+                        motioncoreparsers(tempint).MetaDataID = tempint + 1
+                    End If
                 End If
             Next
         End Set
