@@ -27,6 +27,8 @@ Public Class cONVIFIOParser
 		Public output As Integer
 		Public token As String
 		Public sessionid As Long
+		Public waitevent As Threading.ManualResetEvent
+		Public waithandle As Threading.RegisteredWaitHandle
 
 	End Class
 
@@ -40,7 +42,8 @@ Public Class cONVIFIOParser
 	Private outputhandle As New Threading.AutoResetEvent(True)
 	Private timerhandle As New Threading.AutoResetEvent(True)
 	''' <summary>
-	''' One counter per output, indexed by output - 1, so the eight slots cover outputs 1 to 8.
+	''' One counter per output, indexed by output - 1. The eight initial slots cover outputs 1 to 8
+	''' and grow when a device reports more outputs.
 	''' </summary>
 	Private activatesessions(7) As Long
 	Private deactivatesessions(7) As Long
@@ -92,7 +95,8 @@ Public Class cONVIFIOParser
 			' pulse1 ms. Example: an activation with pulse 5000 gets session 1, and a second
 			' activation 2 s later gets session 2. The first callback then finds 1 <> 2 and
 			' leaves the relay on; only the second one switches it off.
-			Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), New Threading.WaitOrTimerCallback(AddressOf deactivateoutputcallback), outputstate, pulse1, True)
+			outputstate.waitevent = New Threading.ManualResetEvent(False)
+			outputstate.waithandle = Threading.ThreadPool.RegisterWaitForSingleObject(outputstate.waitevent, New Threading.WaitOrTimerCallback(AddressOf deactivateoutputcallback), outputstate, pulse1, True)
 		End If
 
 		sessionhandle.Set()
@@ -126,7 +130,8 @@ Public Class cONVIFIOParser
 			outputstate.sessionid = deactivatesessions(output - 1)
 			' Same one-shot wait as in ActivateOutput, with the deactivation counter deciding
 			' whether the re-activation still applies.
-			Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), New Threading.WaitOrTimerCallback(AddressOf activateoutputcallback), outputstate, pulse1, True)
+			outputstate.waitevent = New Threading.ManualResetEvent(False)
+			outputstate.waithandle = Threading.ThreadPool.RegisterWaitForSingleObject(outputstate.waitevent, New Threading.WaitOrTimerCallback(AddressOf activateoutputcallback), outputstate, pulse1, True)
 		End If
 
 		sessionhandle.Set()
@@ -262,6 +267,12 @@ Public Class cONVIFIOParser
 
 		' Fetch new outputs
 		outputhandle.WaitOne()
+		sessionhandle.WaitOne()
+		If UBound(e.Result) > UBound(activatesessions) Then
+			ReDim Preserve activatesessions(UBound(e.Result))
+			ReDim Preserve deactivatesessions(UBound(e.Result))
+		End If
+		sessionhandle.Set()
 		' The token list is replaced under outputhandle, so the output calls never see a
 		' half-built array. An empty result gives outputcount 0 and an empty array.
 		outputcount = UBound(e.Result) + 1
@@ -341,6 +352,9 @@ Public Class cONVIFIOParser
 
 		sessionhandle.WaitOne()
 
+		outputstate.waithandle.Unregister(Nothing)
+		outputstate.waitevent.Close()
+
 		' Checking if session ID is valid
 		If outputstate.sessionid = activatesessions(output - 1) Then
 			deactivateoutputcore(token)
@@ -361,6 +375,9 @@ Public Class cONVIFIOParser
 		Dim token As String = outputstate.token
 
 		sessionhandle.WaitOne()
+
+		outputstate.waithandle.Unregister(Nothing)
+		outputstate.waitevent.Close()
 
 		' Checking if session ID is valid
 		If outputstate.sessionid = deactivatesessions(output - 1) Then
