@@ -41,36 +41,44 @@ Public Class cPanasonicIOParser
 
     Public Overrides Sub ActivateOutput(ByVal clientcontext As Short, ByVal output As Integer, Optional ByVal pulse1 As Integer = Integer.MaxValue)
         sessionhandle.WaitOne()
-        activateoutputcore(clientcontext, output, pulse1)
-        ' Counted under the lock, so the id captured below belongs to this activation.
-        activatesessions(output - 1) = activatesessions(output - 1) + 1
+        Try
+            activateoutputcore(clientcontext, output, pulse1)
+            ' Counted under the lock, so the id captured below belongs to this activation.
+            activatesessions(output - 1) = activatesessions(output - 1) + 1
 
-        ' Integer.MaxValue means a latched switch with no pulse.
-        If pulse1 < Integer.MaxValue Then
-            Dim state As New cOutputState
-            state.clientcontext = clientcontext
-            state.output = output
-            state.sessionid = activatesessions(output - 1)
-            ' The event is never set, so the callback runs only when pulse1 milliseconds have
-            ' passed, and only once.
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf deactivateoutputcallback, state, pulse1, True)
-        End If
-        sessionhandle.Set()
+            ' Integer.MaxValue means a latched switch with no pulse.
+            If pulse1 < Integer.MaxValue Then
+                Dim state As New cOutputState
+                state.clientcontext = clientcontext
+                state.output = output
+                state.sessionid = activatesessions(output - 1)
+                ' The event is never set, so the callback runs only when pulse1 milliseconds have
+                ' passed, and only once.
+                state.waitevent = New ManualResetEvent(False)
+                state.registration = ThreadPool.RegisterWaitForSingleObject(state.waitevent, AddressOf deactivateoutputcallback, state, pulse1, True)
+            End If
+        Finally
+            sessionhandle.Set()
+        End Try
     End Sub
 
     Public Overrides Sub DeactivateOutput(ByVal clientcontext As Short, ByVal output As Integer, Optional ByVal pulse1 As Integer = Integer.MaxValue)
         sessionhandle.WaitOne()
-        deactivateoutputcore(clientcontext, output)
-        deactivatesessions(output - 1) = deactivatesessions(output - 1) + 1
+        Try
+            deactivateoutputcore(clientcontext, output)
+            deactivatesessions(output - 1) = deactivatesessions(output - 1) + 1
 
-        If pulse1 < Integer.MaxValue Then
-            Dim state As New cOutputState
-            state.clientcontext = clientcontext
-            state.output = output
-            state.sessionid = deactivatesessions(output - 1)
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf activateoutputcallback, state, pulse1, True)
-        End If
-        sessionhandle.Set()
+            If pulse1 < Integer.MaxValue Then
+                Dim state As New cOutputState
+                state.clientcontext = clientcontext
+                state.output = output
+                state.sessionid = deactivatesessions(output - 1)
+                state.waitevent = New ManualResetEvent(False)
+                state.registration = ThreadPool.RegisterWaitForSingleObject(state.waitevent, AddressOf activateoutputcallback, state, pulse1, True)
+            End If
+        Finally
+            sessionhandle.Set()
+        End Try
     End Sub
 
     Protected Overrides Function checkinputdatacallback(ByVal clientcontext As Short, ByVal data() As Byte, ByVal datasize As Integer, ByVal userdata As Object) As Boolean
@@ -161,6 +169,8 @@ Public Class cPanasonicIOParser
         output = cstate.output
 
         sessionhandle.WaitOne()
+        cstate.registration.Unregister(Nothing)
+        cstate.waitevent.Close()
         ' A later ActivateOutput raised the counter, so this stale pulse must not cut the newer
         ' activation short.
         If cstate.sessionid = activatesessions(output - 1) Then
@@ -179,6 +189,8 @@ Public Class cPanasonicIOParser
         output = cstate.output
 
         sessionhandle.WaitOne()
+        cstate.registration.Unregister(Nothing)
+        cstate.waitevent.Close()
         ' Same rule for pulses that started with a deactivation.
         If cstate.sessionid = deactivatesessions(output - 1) Then
             activateoutputcore(clientcontext, output)
@@ -190,6 +202,8 @@ Public Class cPanasonicIOParser
         Public clientcontext As Short
         Public output As Integer
         Public sessionid As Long
+        Public waitevent As ManualResetEvent
+        Public registration As RegisteredWaitHandle
     End Class
 
 End Class
