@@ -242,7 +242,7 @@ Public Class cPanasonicMJPEGParser
             commenttype = cBitPower.FastConvert2(comment, commentoffset)
             len3 = cBitPower.FastConvert2(comment, commentoffset + 2)
 
-            If commentoffset + len3 > size Then Exit While
+            If len3 <= 0 OrElse commentoffset + len3 > size Then Exit While
 
             Select Case commenttype
                 Case &H10   'viewpoint
