@@ -293,6 +293,7 @@ Public Class cPanasonicMJPEGParser2
             commenttype = cBitPower.FastConvert2(comment, commentoffset)
             len3 = cBitPower.FastConvert2(comment, commentoffset + 2)
 
+            If len3 < 1 Then Exit While
             If commentoffset + len3 > size Then Exit While
 
             Select Case commenttype
