@@ -102,7 +102,8 @@ Public Class cioImageIOParser
             state.sessionid = activatesessions(output - 1)
             ' The event is never signalled, so this acts as a one-shot timer of pulse1 ms.
             ' Integer.MaxValue means no timed reversal.
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf deactivateoutputcallback, state, pulse1, True)
+            state.waitevent = New ManualResetEvent(False)
+            state.registration = ThreadPool.RegisterWaitForSingleObject(state.waitevent, AddressOf deactivateoutputcallback, state, pulse1, True)
         End If
         sessionhandle.Set()
     End Sub
@@ -119,7 +120,8 @@ Public Class cioImageIOParser
             state.clientcontext = clientcontext
             state.output = output
             state.sessionid = deactivatesessions(output - 1)
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf activateoutputcallback, state, pulse1, True)
+            state.waitevent = New ManualResetEvent(False)
+            state.registration = ThreadPool.RegisterWaitForSingleObject(state.waitevent, AddressOf activateoutputcallback, state, pulse1, True)
         End If
         sessionhandle.Set()
     End Sub
@@ -233,6 +235,8 @@ Public Class cioImageIOParser
         output = outputstate.output
 
         sessionhandle.WaitOne()
+        outputstate.registration.Unregister(Nothing)
+        outputstate.waitevent.Close()
         If outputstate.sessionid = activatesessions(output - 1) Then
             deactivateoutputcore(clientcontext, output)
         End If
@@ -247,6 +251,8 @@ Public Class cioImageIOParser
         output = outputstate.output
 
         sessionhandle.WaitOne()
+        outputstate.registration.Unregister(Nothing)
+        outputstate.waitevent.Close()
         If outputstate.sessionid = deactivatesessions(output - 1) Then
             activateoutputcore(clientcontext, output)
         End If
@@ -270,5 +276,7 @@ Public Class cioImageIOParser
         Public clientcontext As Short
         Public output As Integer
         Public sessionid As Int64
+        Public waitevent As ManualResetEvent
+        Public registration As RegisteredWaitHandle
     End Class
 End Class
