@@ -177,8 +177,8 @@ Public Class cPanasonicAudioParser2
 						readoffset = 0
 						readtype = 3
 					End If
-				' State 4 skips the CR/LF after the type line, and the payload starts at the
-				' first other byte. State 3 does the same before the next boundary.
+				' State 4 skips the CR/LF up to the second LF after the type line, and the
+				' payload starts at the next byte. State 3 skips CR/LF before the next boundary.
 				Case 3, 4
 					' Look for CRLF
 					readlength = datasize - index
@@ -196,6 +196,14 @@ Public Class cPanasonicAudioParser2
 							Exit For
 						Else
 							index += 1
+							If readtype = 4 AndAlso currentchar = 10 Then
+								readoffset += 1
+								If readoffset = 2 Then
+									readoffset = 0
+									readtype = 2
+									Exit For
+								End If
+							End If
 						End If
 					Next
 			End Select
