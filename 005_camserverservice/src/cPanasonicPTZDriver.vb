@@ -162,7 +162,9 @@ Public Class cPanasonicPTZDriver
     Try
       uri = New Uri(fullurl)
     Catch ex As UriFormatException
-      ' A malformed address means nothing is sent.
+      ' A malformed address means nothing is sent. A traced command still completes, on a pool
+      ' thread, as the caller may hold ptzhandle.
+      If traced Then ThreadPool.UnsafeQueueUserWorkItem(Sub(unused) continuewithptzcommands(), Nothing)
       Return
     End Try
 
