@@ -329,12 +329,14 @@ Public Class EventTests
         Dim id As Integer = cCommon.GetExternalEventSource(1, 5)
         host.AdminSend("eventdevice | add | " & id & " | 7 | 1 | 0 | 0")
         host.AdminSend("eventdevice | output | " & id & " | 7 | 1 | 1 | 2147483647 | 1 | 0 | 0")
+        host.AdminSend("eventdevice | output | " & id & " | 7 | 1 | 2 | -1 | 1 | 0 | 0")
         Thread.Sleep(1000)
         Dim first As Integer = host.Mark()
         host.AdminSend("event | " & id & " | 2024-01-01T00:00:00.0000000 | 1 | relayed | 60 | 5 | other | element |  |  | 0")
         host.WaitLog("OUTPUT 1 1", first)
         host.AdminSend("event | " & id & " | 2024-01-01T00:00:05.0000000 | 0 |  | 0 | 0 |  |  |  |  | 0")
         host.WaitLog("OUTPUT 1 0", first)
+        host.WaitLog("OUTPUT 2 0", first)
         host.AdminSend("eventdevice | remove | " & id)
     End Sub
 

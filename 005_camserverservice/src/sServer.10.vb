@@ -504,10 +504,10 @@ Partial Public Class sServer
                     Dim output As Integer = stoppedtimer.eventoutputrows(p).output
                     Dim interval As Integer = stoppedtimer.eventoutputrows(p).pulse1
                     Dim activator As Integer = stoppedtimer.eventoutputrows(p).pulse2
-                    ' Only rows whose stored pulse1 is exactly Int32.MaxValue are reversed
+                    ' Only rows whose stored pulse1 is -1 or Int32.MaxValue are reversed
                     ' here. Each output is switched to the opposite of what the start step
                     ' set.
-                    If interval = Int32.MaxValue Then
+                    If interval = -1 Or interval = Int32.MaxValue Then
                         If activator = 1 Then
                             baseioparsers(eventdevice - 1).DeactivateOutput(-2, output, Int32.MaxValue)
                         Else
