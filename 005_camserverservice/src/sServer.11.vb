@@ -237,6 +237,7 @@ Partial Public Class sServer
         ' The delete and all the inserts run between EnsureAtomicStart and EnsureAtomicStop. The
         ' dataset refresh comes only after the stop.
         serverdata.EnsureAtomicStart()
+        Try
 
         ' Remove any existing restrictions
         serverdata.RunOnce("DELETE FROM RESTRICTIONS WHERE userid=" & atscomm.cConvert.ToString(userid) & " AND userinternalid=" & atscomm.cConvert.ToString(userinternalid))
@@ -257,7 +258,9 @@ Partial Public Class sServer
             Next
         End If
 
-        serverdata.EnsureAtomicStop()
+        Finally
+            serverdata.EnsureAtomicStop()
+        End Try
 
         ' Refresh server dataset and database rights
         refreshserverdataset("RESTRICTIONS", "userinternalid", "")
