@@ -446,6 +446,7 @@ Partial Public Class sServer
                 IO.File.Copy(rootpath & "atsupdate.dll", updatebinpath & "atsupdate.dll", True)
                 IO.File.Copy(rootpath & "atsvbpower.dll", updatebinpath & "atsvbpower.dll", True)
             Catch e
+                writeloginfo("update files could not be copied: " & e.Message, EventLogEntryType.Error)
             End Try
 
             'compose an update struct for the thread based on the asynchronous download complete event
@@ -458,9 +459,11 @@ Partial Public Class sServer
             End If
 
             'JUMP IN A SINGLE THREADED APARTMENT AND START UPDATE
-            thread = New cParametrizedThread(AddressOf updatethreadjob, updatestate)
-            thread.ApartmentState = ApartmentState.STA
-            thread.Start()
+            If e Is Nothing Then
+                thread = New cParametrizedThread(AddressOf updatethreadjob, updatestate)
+                thread.ApartmentState = ApartmentState.STA
+                thread.Start()
+            End If
         End If
 
         'remove myself from the update class, execute and execute only once
