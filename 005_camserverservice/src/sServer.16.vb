@@ -471,6 +471,11 @@ Partial Public Class sServer
                     ' metadataqueuehandle is used as a lock around the queue. Every WaitOne must
                     ' be followed by Set, or all worker threads block here.
                     metadataqueuehandle.WaitOne()
+                    If metadataqueue.Count = 0 Then
+                        ' Another worker already took the item that woke this one.
+                        metadataqueuehandle.Set()
+                        Continue While
+                    End If
                     data = metadataqueue.Dequeue
                     ' The empty check and the Reset happen while the queue event is held, so they
                     ' stay together. Once the queue is empty, workers wait in WaitAny until
