@@ -136,10 +136,11 @@ Partial Public Class sServer
 
         End If
 
-        ' If one element fails to serialize, the whole list is emptied. success stays True, so the
-        ' client gets "ok" with no entries rather than a partial list.
+        ' If one element fails to serialize, the whole list is emptied. success is set to False, so
+        ' the client gets "error" with no entries rather than a partial list.
         If numproblems > 0 Then
             ReDim list((-1))
+            success = False
         End If
 
         Dim strslist As String = atscomm.mStrings.AJoin(1, list)
@@ -268,6 +269,7 @@ Partial Public Class sServer
 
         If numproblems > 0 Then
             ReDim list((-1))
+            success = False
         End If
 
         Dim strslist As String = atscomm.mStrings.AJoin(1, list)
@@ -386,6 +388,7 @@ Partial Public Class sServer
 
         If numproblems > 0 Then
             ReDim list((-1))
+            success = False
         End If
 
         Dim strslist As String = atscomm.mStrings.AJoin(1, list)
@@ -504,6 +507,7 @@ Partial Public Class sServer
 
         If numproblems > 0 Then
             ReDim list((-1))
+            success = False
         End If
 
         Dim strslist As String = atscomm.mStrings.AJoin(1, list)
@@ -622,6 +626,7 @@ Partial Public Class sServer
 
         If numproblems > 0 Then
             ReDim list((-1))
+            success = False
         End If
 
         Dim strslist As String = atscomm.mStrings.AJoin(1, list)
@@ -772,6 +777,7 @@ Partial Public Class sServer
 
         If numproblems > 0 Then
             ReDim list((-1))
+            success = False
         End If
 
         Dim strslist As String = atscomm.mStrings.AJoin(1, list)
