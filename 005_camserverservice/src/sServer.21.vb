@@ -349,6 +349,7 @@ Partial Public Class sServer
         ' If the lock is not obtained, the whole tick is skipped and no counter advances, so
         ' skipped ticks delay every action.
         If Not centrallock() Then Return
+        Try
 
         periodicdatacleaningcounter += 1
         periodictimezonecounter += 1
@@ -374,7 +375,9 @@ Partial Public Class sServer
             periodictimesyncaction()
         End If
 
+        Finally
         centralunlock()
+        End Try
 
     End Sub
 
