@@ -41,6 +41,7 @@ Partial Public Class sServer
         Dim values(UBound(quotes)) As String
         newdatacommand.CommandText = "SELECT * FROM " & table
         Dim datareader As Data.OleDb.OleDbDataReader = newdatacommand.ExecuteReader()
+        Try
         While datareader.Read()
             For i = 0 To UBound(values)
                 values(i) = atscomm.cConvert.ToString(datareader(i))
@@ -55,7 +56,9 @@ Partial Public Class sServer
             isdatacommand.CommandText = "INSERT INTO " & table & "(" & columns & ") VALUES(" & String.Join(",", values) & ")"
             isdatacommand.ExecuteNonQuery()
         End While
-        datareader.Close()
+        Finally
+            datareader.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -206,6 +209,7 @@ Partial Public Class sServer
 
             'inserting data
             datadestination.EnsureAtomicStart()
+            Try
             While (datareader.Read())
                 For i = 0 To columnscollection.Count - 1
                     ' Datareader column i lines up with columnscollection(i) because SELECT *
@@ -220,16 +224,28 @@ Partial Public Class sServer
                             End If
                             destinationvalues(i) = "'" & destinationvalues(i).Replace("'", "''") & "'"
                         Case Data.OleDb.OleDbType.Date
-                            Dim t As Date = CType(datareader(i), Date)
-                            ' Dates are stored in the form returned by ASQLSaveDate, not as date
-                            ' literals.
-                            destinationvalues(i) = atscomm.cConvert.ToString(atsasqlnet.mASQL.ASQLSaveDate(t))
+                            If IsDBNull(datareader(i)) Then
+                                destinationvalues(i) = "NULL"
+                            Else
+                                Dim t As Date = CType(datareader(i), Date)
+                                ' Dates are stored in the form returned by ASQLSaveDate, not as date
+                                ' literals.
+                                destinationvalues(i) = atscomm.cConvert.ToString(atsasqlnet.mASQL.ASQLSaveDate(t))
+                            End If
                         Case Data.OleDb.OleDbType.Integer, Data.OleDb.OleDbType.SmallInt
-                            Dim t As Integer = CType(datareader(i), Integer)
-                            destinationvalues(i) = atscomm.cConvert.ToString(t)
+                            If IsDBNull(datareader(i)) Then
+                                destinationvalues(i) = "NULL"
+                            Else
+                                Dim t As Integer = CType(datareader(i), Integer)
+                                destinationvalues(i) = atscomm.cConvert.ToString(t)
+                            End If
                         Case Data.OleDb.OleDbType.Boolean
-                            Dim t As Boolean = CType(datareader(i), Boolean)
-                            destinationvalues(i) = atscomm.cConvert.ToString(t)
+                            If IsDBNull(datareader(i)) Then
+                                destinationvalues(i) = "NULL"
+                            Else
+                                Dim t As Boolean = CType(datareader(i), Boolean)
+                                destinationvalues(i) = atscomm.cConvert.ToString(t)
+                            End If
                         Case Else
                             destinationvalues(i) = atscomm.cConvert.ToString(datareader(i))
                     End Select
@@ -239,8 +255,10 @@ Partial Public Class sServer
                 Dim datacommand As String = "INSERT INTO " & sourcetablename & "(" & sourcetablecolumns & ") VALUES(" & String.Join(",", destinationvalues) & ")"
                 result = datadestination.RunOnce(datacommand)
             End While
-            datadestination.EnsureAtomicStop()
-            datareader.Close()
+            Finally
+                datadestination.EnsureAtomicStop()
+                datareader.Close()
+            End Try
         Next
     End Sub
 #End Region
