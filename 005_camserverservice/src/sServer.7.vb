@@ -227,6 +227,7 @@ Partial Public Class sServer
         ' keep backup info and detach devices
         For deviceindex = 0 To UBound(deviceisids) Step 1
             deviceid = cConvert.ToShort(deviceisids(deviceindex))
+            If backupinfos.ContainsKey(deviceid) Then Continue For
             backupinfos.Add(deviceid, getbackupdescriptor(basedevicedescriptors(deviceid - 1)))
             detachdevice(deviceid, False)
         Next deviceindex
@@ -234,6 +235,7 @@ Partial Public Class sServer
 
         ' reattach devices
         For deviceindex = 0 To UBound(deviceisids) Step 1
+            If Not backupinfos.ContainsKey(cConvert.ToShort(deviceisids(deviceindex))) Then Continue For
             ' Each id needs a DEVICES row and a stream 1 row, or devices(0) and streams(0) throw.
             ' DEVICES was refreshed above, so attach sees the new values.
             devices = serverdataset.DEVICES.Select("id=" & deviceisids(deviceindex))
@@ -242,6 +244,7 @@ Partial Public Class sServer
             streams = serverdataset.STREAMS.Select("deviceid=" & deviceisids(deviceindex) & " AND streamid=1")
             audiodevicerow = getaudiodevicerow(devices(0), serverdataset)
             attachdevice(devices(0), streams(0), audiodevicerow, getdevicetype(audiodevicerow, False), getdynamicaddressrow(devices(0).id, serverdataset), backupinfos(devices(0).id), False)
+            backupinfos.Remove(devices(0).id)
 
         Next deviceindex
 
@@ -290,6 +293,10 @@ Partial Public Class sServer
         ' default USER CASE: static recording rules
         ' determine record rule: look up recording rule id in DRR 
         Dim rows() As DEVICERECORDINGRULERow = serverdataset2.DEVICERECORDINGRULE.Select("deviceid=" & cConvert.ToString(devicerow.id))
+        If UBound(rows) = -1 Then
+            recordaudio = False
+            Return (-1)
+        End If
 
         ' determine recording rule to apply
         If context = 0 OrElse UBound(rows) = -1 Then
@@ -665,8 +672,10 @@ Partial Public Class sServer
                 For windowno = 0 To UBound(basedevicedescriptors(deviceid - 1).motionawindows) Step 1
                     basedevicedescriptors(deviceid - 1).motionawindows(windowno) = 0
                 Next windowno
-                basemotionparsers(deviceid - 1).MetaDataContext = (-1)
-                managemotiondetection(devicerow(0), devicetype, timer.GetDayIndex, timer.GetQuarterIndex)
+                If Not basemotionparsers(deviceid - 1) Is Nothing Then
+                    basemotionparsers(deviceid - 1).MetaDataContext = (-1)
+                    managemotiondetection(devicerow(0), devicetype, timer.GetDayIndex, timer.GetQuarterIndex)
+                End If
 
             Case "L"
                 If lprengine Is Nothing Then Exit Sub
