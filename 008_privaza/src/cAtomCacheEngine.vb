@@ -97,6 +97,7 @@ Public Class cAtomCacheEngine
     ' An existing key is never queued twice; a valid entry stays unchanged.
     If atomcachedictionary.TryGetValue(id, atomcache) Then
       If atomcache.invalid Then
+        atomsize = atomsize - atomcache.size + size
         atomcache.size = size
         atomcache.index = index
         atomcache.invalid = False
