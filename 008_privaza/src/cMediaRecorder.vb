@@ -672,7 +672,7 @@ skip_removeatoms:
         'The sender context is used as the key in the dictionary object.
         Dim surrogatekey As Integer = sendercontext
         Call loadsampledictionaryhandle.WaitOne()
-        If Me.loadsamplethreadingcounter > Me.loadsamplelimiter Then
+        If Me.loadsamplethreadingcounter >= Me.loadsamplelimiter Then
             Call loadsampledictionaryhandle.Set()
             Return
         ElseIf Me.loadsamplekeydictionary.ContainsKey(surrogatekey) Then
@@ -2501,6 +2501,7 @@ SENDENDSAMPLE:
         outcoder = Nothing
 
         If Me.sharedmutex.TryEnter = False Then
+            backuptask.InvokeCallback()
             Return
         End If
 
