@@ -232,9 +232,11 @@ Public Class cAxisPTZDriver
 		Dim url As Uri
 
 		Try
-			' A URL that fails to parse returns here without sending anything.
+			' A URL that fails to parse returns here without sending anything. A traced command still
+			' completes, on a pool thread, as the caller may hold ptzhandle.
 			url = new Uri(fullurl)
 		Catch e As UriFormatException
+			If traced Then Threading.ThreadPool.UnsafeQueueUserWorkItem(Sub(unused) continuewithptzcommands(), Nothing)
 			Exit Sub
 		End Try
 

@@ -228,6 +228,9 @@ Public Class cSanyoPTZDriver
         Try
             uri = New Uri(pageaddress)
         Catch ex As UriFormatException
+            ' A traced command still completes, on a pool thread, as the caller may hold ptzhandle.
+            If traced2 = 1 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(unused) continuewithpantiltcommands(), Nothing)
+            If traced2 = 2 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(unused) continuewithzoomcommands(), Nothing)
             Exit Sub
         End Try
 
