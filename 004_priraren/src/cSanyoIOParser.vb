@@ -59,6 +59,8 @@ Public Class cSanyoIOParser
         ''' Copy of the output's session counter when the timed reversal was scheduled.
         ''' </summary>
         Public sessionid As Long
+        Public waitevent As Threading.ManualResetEvent
+        Public registration As Threading.RegisteredWaitHandle
     End Class
 
 
@@ -198,7 +200,8 @@ Public Class cSanyoIOParser
             outputstate.clientcontext = clientcontext
             outputstate.output = output
             outputstate.sessionid = activatesessions(output - 1)
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf deactivateoutputcallback, outputstate, pulse1, True)
+            outputstate.waitevent = New Threading.ManualResetEvent(False)
+            outputstate.registration = System.Threading.ThreadPool.RegisterWaitForSingleObject(outputstate.waitevent, AddressOf deactivateoutputcallback, outputstate, pulse1, True)
         End If
 
         sessionhandle.Set()
@@ -229,7 +232,8 @@ Public Class cSanyoIOParser
             outputstate.sessionid = deactivatesessions(output - 1)
             ' The mirror case: after a timed deactivation, the output is turned back on unless a
             ' newer deactivation happened.
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf activateoutputcallback, outputstate, pulse1, True)
+            outputstate.waitevent = New Threading.ManualResetEvent(False)
+            outputstate.registration = System.Threading.ThreadPool.RegisterWaitForSingleObject(outputstate.waitevent, AddressOf activateoutputcallback, outputstate, pulse1, True)
         End If
 
         sessionhandle.Set()
@@ -441,6 +445,8 @@ Public Class cSanyoIOParser
             clientcontext = .clientcontext
             output = .output
             sessionhandle.WaitOne()
+            .registration.Unregister(Nothing)
+            .waitevent.Close()
             ' Acts only if no newer activation happened after this one was scheduled.
             If .sessionid = activatesessions(output - 1) Then
                 deactivateoutputcore2(clientcontext, customheaders, output)
@@ -464,6 +470,8 @@ Public Class cSanyoIOParser
             clientcontext = .clientcontext
             output = .output
             sessionhandle.WaitOne()
+            .registration.Unregister(Nothing)
+            .waitevent.Close()
             If .sessionid = deactivatesessions(output - 1) Then
                 activateoutputcore2(clientcontext, customheaders, output)
             End If
