@@ -17,7 +17,7 @@ Public Class cSanyoPTZDriver
     ''' Window, in GetRelativeTimeStamp units, within which a movement command after another sent
     ''' command is dropped.
     ''' </summary>
-    Private Const TIMEFILTER As Long = 300 * 1000 'ATS-3451
+    Private Const TIMEFILTER As Long = 300 * 1000
     Private Const PANTILTINTERVAL As Single = 12.5 'speed steps
     Private Const ZOOMINTERVAL As Single = 25.0 'speed steps
     Private Const NOBSESSGETINTERVAL1 As Integer = 100
@@ -31,36 +31,34 @@ Public Class cSanyoPTZDriver
     Private Const COMMANDNOBSESS As String = "/index.html"
 
     'variables
-    Private netcred As NetworkCredential  'ATS-3283
+    Private netcred As NetworkCredential
     Private fulladdress As String
-    Private lastcommandstamp As Long 'ATS-3451
-    Private commandstamp As Long   'ATS-3451
-    Private nobsessvalue As String 'store NOBSESS value from camera ATS-2917
-    Private nobsesshandle As New AutoResetEvent(True) 'ATS-2917
+    Private lastcommandstamp As Long
+    Private commandstamp As Long
+    Private nobsessvalue As String 'store NOBSESS value from camera
+    Private nobsesshandle As New AutoResetEvent(True)
     Private nobsesstimer As New Threading.Timer(AddressOf nobsesstimercallback, Nothing, Threading.Timeout.Infinite, _
-                                         Threading.Timeout.Infinite) 'ATS-2917
+                                         Threading.Timeout.Infinite)
 
     Public Sub New(ByVal address As String, ByVal username As String, ByVal password As String, usessl As Integer)
-        MyBase.New(address, 0, username, password, True, usessl, False) 'ATS-3674
+        MyBase.New(address, 0, username, password, True, usessl, False)
 
         fulladdress = getfulladdress("")
 
-        'ATS-3283
         If username <> "" Or password <> "" Then
             netcred = New NetworkCredential(username, password)
         Else
             netcred = Nothing
         End If
 
-        'ATS-2917
         nobsesstimer.Change(NOBSESSGETINTERVAL1, NOBSESSGETINTERVAL2)
     End Sub
 
     'Close. Public
     Public Overrides Sub Close()
         'stop the timer
-        nobsesstimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite) 'ATS-2917
-        nobsesstimer.Dispose() 'ATS-3645
+        nobsesstimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+        nobsesstimer.Dispose()
 
     End Sub
 
@@ -79,15 +77,15 @@ Public Class cSanyoPTZDriver
             ' The command code carries direction. Speed parameters are added only for movement,
             ' never for a stop.
             page += "cmd=" & cConvert.ToString(getpantiltcommand(pantiltcommand.value1, pantiltcommand.value2))
-            'suc_speed not needed, removed ATS-3595
+            'suc_speed not needed, removed
             If (pantiltcommand.value1 <> 0) OrElse (pantiltcommand.value2 <> 0) Then page += "&p_speed=" & cConvert.ToString(convertpantiltspeed(pantiltcommand.value1)) & _
                 "&t_speed=" & cConvert.ToString(convertpantiltspeed(pantiltcommand.value2))
             pantiltcommand.type = 0
             isnowaiting = 1
             ' Stops get the longer ZEROTIMEOUT, which also exempts them from the filter below.
             If pantiltcommand.value1 = 0 And pantiltcommand.value2 = 0 Then timeout = ZEROTIMEOUT
-            commandstamp = timer.GetRelativeTimeStamp() 'ATS-3451
-            'This part makes sure a zero command does not cancel a following command. ATS-3451:
+            commandstamp = timer.GetRelativeTimeStamp()
+            'This part makes sure a zero command does not cancel a following command.
             If timeout = NORMALTIMEOUT AndAlso commandstamp - lastcommandstamp < TIMEFILTER Then
                 Exit Sub
             Else
@@ -110,8 +108,8 @@ Public Class cSanyoPTZDriver
             zoomcommand.type = 0
             isnowaiting = 1
             If zoomcommand.value1 = 0 Then timeout = ZEROTIMEOUT
-            commandstamp = timer.GetRelativeTimeStamp() 'ATS-3451
-            'This part makes sure a zero command does not cancel the next command. ATS-3451:
+            commandstamp = timer.GetRelativeTimeStamp()
+            'This part makes sure a zero command does not cancel the next command.
             If timeout = NORMALTIMEOUT AndAlso commandstamp - lastcommandstamp < TIMEFILTER Then
                 Exit Sub
             Else
@@ -149,7 +147,7 @@ Public Class cSanyoPTZDriver
 
         ' Only the auto-tracking command sends the NOBSESS cookie. All other commands go out
         ' without it.
-        openurl2(page, ZEROTIMEOUT, 0, True) 'ATS-2917
+        openurl2(page, ZEROTIMEOUT, 0, True)
     End Sub
 
     'sendpatrollingcommand. Protected Overrides
@@ -236,14 +234,13 @@ Public Class cSanyoPTZDriver
 
         'set up request
         request = WebRequest.Create(uri)
-        request.PreAuthenticate = True 'ATS-3283
+        request.PreAuthenticate = True
         request.Proxy = Nothing
-        request.Credentials = netcred  'ATS-3283
-        request.Headers.Add("Cache-Control", "no-cache") 'ATS-3283
-        request.KeepAlive = False 'ATS-3643
+        request.Credentials = netcred
+        request.Headers.Add("Cache-Control", "no-cache")
+        request.KeepAlive = False
         request.Timeout = timeout
 
-        'ATS-2917:
         If usecustomheader Then
             header = getcustomheaders()
             If header IsNot Nothing Then request.Headers.Add(header)
@@ -265,7 +262,7 @@ Public Class cSanyoPTZDriver
                 'openurlztraced
                 ThreadPool.UnsafeQueueUserWorkItem(AddressOf openurlztracedcore, request)
             Case 3
-                'openurlindexpage ATS-3607
+                'openurlindexpage
                 ThreadPool.UnsafeQueueUserWorkItem(AddressOf openurlnobsesscore, request)
         End Select
 
@@ -371,7 +368,7 @@ Public Class cSanyoPTZDriver
 
     End Sub
 
-    'openurlnobsesscore. Private 'ATS-2917
+    'openurlnobsesscore. Private
     Private Sub openurlnobsesscore(ByVal state As Object)
         Dim result As IAsyncResult
         Dim request As HttpWebRequest = DirectCast(state, HttpWebRequest)
@@ -510,7 +507,7 @@ Public Class cSanyoPTZDriver
 
     End Sub
 
-    'nobsessresponsecallback. Private 'ATS-2917
+    'nobsessresponsecallback. Private
     Private Sub nobsessresponsecallback(ByVal ar As IAsyncResult)
         Dim pos1 As Integer
         Dim request As HttpWebRequest = DirectCast(ar.AsyncState, HttpWebRequest)
@@ -583,7 +580,7 @@ Public Class cSanyoPTZDriver
 
     End Sub
 
-    'nobsesstimercallback. Private  'ATS-2917
+    'nobsesstimercallback. Private
     Private Sub nobsesstimercallback(state As Object)
         Dim page As String = COMMANDNOBSESS
 
