@@ -40,8 +40,8 @@ Public Class ServiceHost
 
     Public Sub New()
         Try
-            copyfolder(buildoutput("005_camserverservice", "src"), ServiceFolder)
-            copyfolder(Path.Combine(buildoutput("005_camserverservice", "src"), "mail", "en"), Path.Combine(ServiceFolder, "mail", "en"))
+            copyfolder(buildoutput("camserver_service", "src"), ServiceFolder)
+            copyfolder(Path.Combine(buildoutput("camserver_service", "src"), "mail", "en"), Path.Combine(ServiceFolder, "mail", "en"))
             copyfolder(buildoutput("stubs", "adminserver"), Path.Combine(Root, "adminserver"))
             File.WriteAllText(Path.Combine(ServiceFolder, "server.ini"), "ADMIN=127.0.0.1" & vbLf & "LOCALIP=127.0.0.1" & vbLf & "MULTICASTSOURCEIP=127.0.0.1" & vbLf)
             ' The service's first start makes data/server.db with checkdbdata; so does this, with no start.
