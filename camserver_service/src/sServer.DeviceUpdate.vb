@@ -299,8 +299,8 @@ Partial Public Class sServer
         End If
 
         ' determine recording rule to apply
-        If context = 0 OrElse UBound(rows) = -1 Then
-            ' no context or no alternative rules -> use master recording rule
+        If context = 0 Then
+            ' no context -> use master recording rule
             recordingruleid = masterrecordingruleid
         Else
             Select Case context
