@@ -560,9 +560,9 @@ Public Class cRTSPParser
         requestobject.ProtocolVersion = HttpVersion.Version10
         requestobject.UserAgent = "NORTEVIO"
         requestobject.ContentType = "application/x-rtsp-tunnelled"
-        ' HttpWebRequest does not allow more bytes to be written than the declared length, so all
-        ' base64 commands of one HTTPS session must fit in 32767 bytes.
-        requestobject.ContentLength = 32767
+        ' HttpWebRequest does not allow more bytes to be written than the declared length, so the
+        ' length declared covers all base64 commands of one HTTPS session, keepalives included.
+        requestobject.ContentLength = Integer.MaxValue
         requestobject.Method = "POST"
         requestobject.Headers.Add("Pragma", "no-cache")
         requestobject.Headers.Add("Cache-Control", "no-cache")
